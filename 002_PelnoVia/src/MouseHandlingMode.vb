@@ -1,0 +1,6 @@
+Public Enum MouseHandlingMode
+	None
+	Panning
+	Zooming
+	DragZooming
+End Enum

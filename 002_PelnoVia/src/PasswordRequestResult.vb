@@ -1,0 +1,6 @@
+Public Enum PasswordRequestResult
+	Unknown
+	ValidAnswer
+	InvalidPassword
+	Cancelled
+End Enum

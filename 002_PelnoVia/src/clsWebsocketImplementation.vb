@@ -1,0 +1,3 @@
+Public Class clsWebsocketImplementation
+
+End Class

@@ -1,0 +1,24 @@
+Option Explicit On
+Option Strict On
+Imports System.Text.RegularExpressions
+
+Public Module modDataKonfigSNameValidator
+
+    ''' <summary>
+    ''' First character is a letter or underscore, and at least two characters in total: "a"
+    ''' fails, "a1" passes.
+    ''' </summary>
+    Private Const _ValidSNamePattern As String = "^[A-Za-z_][A-Za-z0-9_]+$"
+
+    Private ReadOnly _ValidSNameRegex As New Regex(_ValidSNamePattern)
+
+
+    Public Function IsValidSName(dksname As String) As Boolean
+
+        If String.IsNullOrWhiteSpace(dksname) Then Return False
+
+        Return _ValidSNameRegex.IsMatch(dksname)
+
+    End Function
+
+End Module

@@ -1,0 +1,9 @@
+Public Enum DiagramType
+    ''' <summary>
+    ''' Unset is zero, the value a freshly created DiagramType holds.
+    ''' </summary>
+    Unset
+    Line
+    Bar
+    Pie
+End Enum

@@ -1,0 +1,6 @@
+Partial Class simonDKSearcher
+    Inherits Global.SimonVis.SimonControlBase
+
+    Friend WithEvents Control As Global.SimonVis.simonDKSearcher
+
+End Class
