@@ -9,3 +9,10 @@ Public Interface IDevOpsChangeable
     Function GetDevOpsSaveType() As DevOpsSaveType
 
 End Interface
+
+''' <summary>
+''' The typed form: a DevOps-changeable item that also compares itself shallowly with another of its type.
+''' </summary>
+Public Interface IDevOpsChangeable(Of T)
+    Inherits IDevOpsChangeable, IShallowEquatable(Of T)
+End Interface

@@ -326,7 +326,7 @@ Public Class clsUserProfile
             {.DisplayName = displayname,
              .HostIdentifier = hostname,
              .ProfileGroup = groupname,
-             .ProfileType = CType(If(isRemote, UserProfileType.Online, UserProfileType.Manual), UserProfileType),
+             .ProfileType = CType(If(isRemote, UserProfileType.Online, UserProfileType.Lokal), UserProfileType),
              .LoginName = username
             }
 
@@ -439,7 +439,7 @@ Public Class clsUserProfile
                             .DisplayName = display,
                             .HostIdentifier = hostname,
                             .ProfileGroup = group,
-                            .ProfileType = CType(If(router, UserProfileType.Online, UserProfileType.Manual), UserProfileType),
+                            .ProfileType = CType(If(router, UserProfileType.Online, UserProfileType.Lokal), UserProfileType),
                             .LoginName = user
                         }
 
@@ -492,7 +492,7 @@ Public Class clsUserProfile
                             .DisplayName = display,
                             .HostIdentifier = hostname,
                             .ProfileGroup = group,
-                            .ProfileType = CType(If(router, UserProfileType.Online, UserProfileType.Manual), UserProfileType),
+                            .ProfileType = CType(If(router, UserProfileType.Online, UserProfileType.Lokal), UserProfileType),
                             .LoginName = user
                         }
 
@@ -1037,7 +1037,7 @@ Public Class clsUserProfileHandler
             {.DisplayName = displayname,
              .HostIdentifier = hostname,
              .ProfileGroup = groupname,
-             .ProfileType = CType(If(isRemote, UserProfileType.Online, UserProfileType.Manual), UserProfileType),
+             .ProfileType = CType(If(isRemote, UserProfileType.Online, UserProfileType.Lokal), UserProfileType),
              .LoginName = username
             }
 

@@ -178,7 +178,7 @@ Public Class clsBACnetProperty
     ''' <summary>
     ''' The OneOf result holds either True or an UnequalPropertyValueInfo.
     ''' </summary>
-    Public Function ShallowEquals(other As clsBACnetProperty) As OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo)
+    Public Function ShallowEquals(other As clsBACnetProperty) As OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo) Implements IDevOpsChangeable(Of clsBACnetProperty).ShallowEquals
         Return ShallowCompareHelper.AreShallowEqual(Me, other)
     End Function
 
@@ -194,6 +194,12 @@ End Class
 Public Class ShallowEqualPropertyAttribute : Inherits Attribute
     Public ReadOnly Property EnableTextDiff As Boolean
     Public ReadOnly Property NormaliseWhitespace As Boolean
+    ''' <summary>Named argument: the property's value is part of what the item stands for.</summary>
+    Public Property IncludeValue As Boolean
+    ''' <summary>Named argument: the property is checked for equality.</summary>
+    Public Property CheckForEqual As Boolean
+    ''' <summary>Named argument: a change of this property's value is reacted upon.</summary>
+    Public Property ReactsOnChangedValueFromThisProperty As Boolean
     Public Sub New(Optional enableTextDiff As Boolean = True, Optional normaliseWhitespace As Boolean = False)
         ' ReadOnly auto-properties, assigned here through their backing fields, so the values are
         ' fixed once the attribute exists.

@@ -38,7 +38,7 @@ Public Class clsBACnetTransport
         sname = identifierValues(0)
     End Sub
 
-    Public Function ShallowEquals(other As clsBACnetTransport) As OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo)
+    Public Function ShallowEquals(other As clsBACnetTransport) As OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo) Implements IDevOpsChangeable(Of clsBACnetTransport).ShallowEquals
         Return ShallowCompareHelper.AreShallowEqual(Me, other)
     End Function
 

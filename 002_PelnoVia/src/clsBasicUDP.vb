@@ -207,7 +207,7 @@ Public Class clsBasicUDP
         sName = identifierValues(0)
     End Sub
 
-    Public Function ShallowEquals(other As clsBasicUDP) As OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo)
+    Public Function ShallowEquals(other As clsBasicUDP) As OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo) Implements IDevOpsChangeable(Of clsBasicUDP).ShallowEquals
         Return ShallowCompareHelper.AreShallowEqual(Me, other)
     End Function
 

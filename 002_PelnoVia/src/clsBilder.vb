@@ -144,7 +144,7 @@ Public Class clsBilder
         Return DevOpsSaveType.Images
     End Function
 
-    Public Function ShallowEquals(other As clsBilder) As OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo)
+    Public Function ShallowEquals(other As clsBilder) As OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo) Implements IDevOpsChangeable(Of clsBilder).ShallowEquals
         Return ShallowCompareHelper.AreShallowEqual(Me, other)
     End Function
 

@@ -92,7 +92,7 @@ Partial Public MustInherit Class clsCacheBase
 
                 Case DataKonfigTyp._Numeric
                     If Value = "" Then Value = CStr(0)
-                    tDK.lastvaluenum(True, 1) = CDbl(Value)
+                    tDK.lastvaluenumeric(True, 1) = CDbl(Value)
                     tDK.valuetyp = DataKonfigTyp._Numeric
                 Case DataKonfigTyp._String
 

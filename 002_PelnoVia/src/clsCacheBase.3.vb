@@ -146,7 +146,7 @@ Partial Public MustInherit Class clsCacheBase
             uniLocalIPs = GetLocalIPv4Addresses(BindingIPs)
             ' One client is created for each local address returned. Each is bound to a port
             ' chosen by the OS, so the packet goes out from every address.
-            For Each loc In uniLocalIPs
+            For Each loc As IPAddress In uniLocalIPs
                 _sndUDPClient = New UdpClient(New Net.IPEndPoint(loc, 0))
                 _sndUDPClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, 1)
                 ' DontRoute keeps the packets on directly attached networks instead of passing
@@ -227,7 +227,7 @@ Partial Public MustInherit Class clsCacheBase
             Dim udpEncoding As New System.Text.ASCIIEncoding
             Const PACKAGE_DELIMITER As String = "|"
 
-            For Each loc In GetLocalIPv4Addresses()
+            For Each loc As IPAddress In GetLocalIPv4Addresses()
                 Try
                     ' Each local address gets its own client inside its own Try. A failure on one
                     ' address is logged, and the other addresses are still used.
@@ -295,7 +295,7 @@ Partial Public MustInherit Class clsCacheBase
                 ' on a separate long-running task and is not awaited.
                 TrySync(
                     Sub()
-                        Dim _XNSystemNEW As New clsXNSystem(_newID, _bez, _nr, _wert, False)
+                        Dim _XNSystemNEW As New clsXNSystem With {.ID = _newID, .BEZ = _bez, .WERTNR = _nr, .WERTTEXT = _wert, .IsCrypted = False}
                         CachedXNSystem.Add(_XNSystemNEW)
                         Dim x = Task.Factory.StartNew(Sub() _task(), TaskCreationOptions.LongRunning)
                         x = Nothing

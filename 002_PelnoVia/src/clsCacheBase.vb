@@ -441,10 +441,6 @@ Partial Public MustInherit Class clsCacheBase
     ''' </summary>
     Public MustOverride Function DBWSQLExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection, Optional SQLParameters As List(Of Common.DbParameter) = Nothing) As Integer
     Public MustOverride Function DBWSQLExecuteScalar(ByRef commandobj As Common.DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
-    ''' <summary>
-    ''' ChangeDict is keyed by property, so each property can appear at most once per call.
-    ''' </summary>
-    Public MustOverride Function DBWDKSetProperty(ByRef dkobj As clsDataKonfig, ByRef ChangeDict As Dictionary(Of clsDataKonfig.enumDKProperties, Object)) As Integer
 
     ''' <summary>
     ''' When no subject is given, the German text "Kein Betreff" ("no subject") is used.

@@ -275,7 +275,7 @@ Public Class clsDataKonfig
                 Case DataKonfigTyp._Integer
                     ' Integer.TryParse only accepts text in the Int32 range, although
                     ' lastvalueint is a Long. "3000000000" fails and stores 0.
-                    If Not Integer.TryParse(value, Me.lastvalueint) Then
+                    If Not Long.TryParse(value, Me.lastvalueint) Then
                         Me.lastvalueint = 0
                     End If
                 Case DataKonfigTyp._Numeric
@@ -325,7 +325,7 @@ Public Class clsDataKonfig
                         Me.lastvaluebool = 0
                     End If
                 Case DataKonfigTyp._Integer
-                    If Not Integer.TryParse(value, Me.lastvalueint) Then
+                    If Not Long.TryParse(value, Me.lastvalueint) Then
                         Me.lastvalueint = 0
                     End If
                 Case DataKonfigTyp._Numeric
@@ -378,7 +378,7 @@ Public Class clsDataKonfig
                         Me.lastvaluebool = 0
                     End If
                 Case DataKonfigTyp._Integer
-                    If Not Integer.TryParse(value, Me.lastvalueint) Then
+                    If Not Long.TryParse(value, Me.lastvalueint) Then
                         Me.lastvalueint = 0
                     End If
                 Case DataKonfigTyp._Numeric
@@ -425,7 +425,7 @@ Public Class clsDataKonfig
             ' unchanged. The ByRef write-back runs these setters with their default notify.
             Select Case Me.valuetyp
                 Case DataKonfigTyp._Integer
-                    If Integer.TryParse(value, Me.beforelastvalueint) Then
+                    If Long.TryParse(value, Me.beforelastvalueint) Then
                         Me.beforelastvalueint = value
                     Else
                         Me.beforelastvalueint = 0

@@ -199,7 +199,7 @@ Public Class clsIODKMetaData
             Return New InvalidMetaData("Placeholder is set to false, so sname has to be set", Me)
         End If
 
-        If DKType = clsDataKonfig.DataKonfigTyp.Undefined Then
+        If DKType = clsDataKonfig.DataKonfigTyp._nix Then
             Return New InvalidMetaData("No valid data type", Me)
         End If
 

@@ -153,7 +153,7 @@ Public Class clsMacroVorlage
     <XmlIgnore()>
     Public ReadOnly Property GetParamNames As String
         Get
-            Return modStringBuilder.GetFormattedParamValues(Of clsMacroVorlage)(Me, "paramName{0:00}", 10)
+            Return modStringBuilder.GetFormattedParamValues(Me, "paramName{0:00}", 10)
         End Get
     End Property
 

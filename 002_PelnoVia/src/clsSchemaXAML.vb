@@ -127,7 +127,7 @@ Public Class clsSchemaXAML
     ''' Returns either OneOf True or an UnequalPropertyValueInfo describing a difference, based on
     ''' the ShallowEqualProperty attributes.
     ''' </summary>
-    Public Function ShallowEquals(other As clsSchemaXAML) As OneOf.OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo)
+    Public Function ShallowEquals(other As clsSchemaXAML) As OneOf.OneOf(Of OneOf.Types.True, UnequalPropertyValueInfo) Implements IDevOpsChangeable(Of clsSchemaXAML).ShallowEquals
         Return ShallowCompareHelper.AreShallowEqual(Of clsSchemaXAML)(Me, other)
     End Function
 

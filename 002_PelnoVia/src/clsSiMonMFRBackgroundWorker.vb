@@ -2,7 +2,6 @@ Option Explicit On
 Option Strict On
 
 Imports Microsoft.VisualBasic
-Imports System.ComponentModel.INotifyPropertyChanged
 Imports System.ComponentModel
 
 ''' <summary>

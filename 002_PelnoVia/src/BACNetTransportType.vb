@@ -1,0 +1,6 @@
+''' <summary>
+''' How a BACnet transport reaches its devices.
+''' </summary>
+Public Enum BACNetTransportType
+    UDP
+End Enum

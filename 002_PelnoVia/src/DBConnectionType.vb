@@ -1,0 +1,6 @@
+''' <summary>
+''' The database connection a DB call works on.
+''' </summary>
+Public Enum DBConnectionType
+    ConfigConnection
+End Enum
