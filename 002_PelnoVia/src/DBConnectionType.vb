@@ -3,4 +3,5 @@
 ''' </summary>
 Public Enum DBConnectionType
     ConfigConnection
+    HistoryConnection
 End Enum

@@ -49,20 +49,21 @@ Public Class IniRegexParser
 
     Private Const _StringDefaultValue As String = ""
     ''' <summary>
-    ''' The lookbehind rejects a key preceded by '#' and optional whitespace, so commented-out
-    ''' entries are skipped. Keys are case-sensitive and not anchored to a line start, so the
-    ''' first match anywhere in the text wins. DBTYPE accepts only a single 1 or 2.
+    ''' The lookbehind rejects a key preceded by '#' and optional blanks on the same line, so
+    ''' commented-out entries are skipped while a "#" line above a key does not hide it. Keys are
+    ''' case-sensitive and not anchored to a line start, so the first match anywhere in the text
+    ''' wins. DBTYPE accepts only a single 1 or 2.
     ''' </summary>
-    Private Shared ReadOnly _DBTypeRegex As New Regex("(?<!\s*#\s*)DBTYPE=([12]{1})")
-    Private Shared ReadOnly _DBServerCRegex As New Regex("(?<!\s*#\s*)DBSERVERC=(.*)")
-    Private Shared ReadOnly _DBServerHRegex As New Regex("(?<!\s*#\s*)DBSERVERH=(.*)")
-    Private Shared ReadOnly _DBCRegex As New Regex("(?<!\s*#\s*)DBC=(.*)")
-    Private Shared ReadOnly _DBHRegex As New Regex("(?<!\s*#\s*)DBH=(.*)")
-    Private Shared ReadOnly _DBUserCRegex As New Regex("(?<!\s*#\s*)DBUserC=(.*)")
-    Private Shared ReadOnly _DBUserHRegex As New Regex("(?<!\s*#\s*)DBUserH=(.*)")
-    Private Shared ReadOnly _DBPassCRegex As New Regex("(?<!\s*#\s*)DBPassC=(.*)")
-    Private Shared ReadOnly _DBPassHRegex As New Regex("(?<!\s*#\s*)DBPassH=(.*)")
-    Private Shared ReadOnly _DBCryptRegex As New Regex("(?<!\s*#\s*)Crypt=(.*)")
+    Private Shared ReadOnly _DBTypeRegex As New Regex("(?<!#[ \t]*)DBTYPE=([12]{1})")
+    Private Shared ReadOnly _DBServerCRegex As New Regex("(?<!#[ \t]*)DBSERVERC=(.*)")
+    Private Shared ReadOnly _DBServerHRegex As New Regex("(?<!#[ \t]*)DBSERVERH=(.*)")
+    Private Shared ReadOnly _DBCRegex As New Regex("(?<!#[ \t]*)DBC=(.*)")
+    Private Shared ReadOnly _DBHRegex As New Regex("(?<!#[ \t]*)DBH=(.*)")
+    Private Shared ReadOnly _DBUserCRegex As New Regex("(?<!#[ \t]*)DBUserC=(.*)")
+    Private Shared ReadOnly _DBUserHRegex As New Regex("(?<!#[ \t]*)DBUserH=(.*)")
+    Private Shared ReadOnly _DBPassCRegex As New Regex("(?<!#[ \t]*)DBPassC=(.*)")
+    Private Shared ReadOnly _DBPassHRegex As New Regex("(?<!#[ \t]*)DBPassH=(.*)")
+    Private Shared ReadOnly _DBCryptRegex As New Regex("(?<!#[ \t]*)Crypt=(.*)")
 
     <System.Diagnostics.CodeAnalysis.SuppressMessage("Code Quality", "IDE0079:Remove unnecessary suppression")>
     <System.Diagnostics.CodeAnalysis.SuppressMessage("Catch block should log or re-throw the exception.", "GlobalLogCatchException")>

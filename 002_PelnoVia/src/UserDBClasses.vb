@@ -431,7 +431,7 @@ Public Class clsUserProfile
                         Dim user = temp(2)
                         Dim pwd = temp(3)
                         ' Only the exact text "1" makes the profile Online. Any other value,
-                        ' including "true" or " 1", gives Manual.
+                        ' including "true" or " 1", gives Lokal.
                         Dim router = String.Equals(temp(4), "1")
                         Dim hostname = temp(5)
 

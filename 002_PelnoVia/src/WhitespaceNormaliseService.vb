@@ -31,8 +31,8 @@ Public Class WhitespaceNormaliseService
         If String.IsNullOrWhiteSpace(input) Then
             normalisedString = input
         Else
-            ' Where NewLine is \n, the output equals the input.
-            normalisedString = _FindNewLinesWithoutCarriageReturnRegex.Replace(input, Function(match) Environment.NewLine)
+            ' Every lone \n becomes \r\n on every platform, so "a\nb" and "a\r\nb" compare equal.
+            normalisedString = _FindNewLinesWithoutCarriageReturnRegex.Replace(input, Function(match) vbCrLf)
         End If
 
         Return normalisedString

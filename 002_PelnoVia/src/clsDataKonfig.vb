@@ -211,6 +211,8 @@ Public Class clsDataKonfig
         _String
         <Description("XAML")>
         _XAML
+        <Description("Dictionary")>
+        _Dictionary
     End Enum
 
     ''' <summary>
@@ -273,8 +275,7 @@ Public Class clsDataKonfig
                         Me.lastvaluebool = 0
                     End If
                 Case DataKonfigTyp._Integer
-                    ' Integer.TryParse only accepts text in the Int32 range, although
-                    ' lastvalueint is a Long. "3000000000" fails and stores 0.
+                    ' Long.TryParse, as lastvalueint is a Long: "3000000000" is kept.
                     If Not Long.TryParse(value, Me.lastvalueint) Then
                         Me.lastvalueint = 0
                     End If

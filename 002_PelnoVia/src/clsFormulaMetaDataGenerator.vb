@@ -108,6 +108,8 @@ Public Class clsFormulaMetaDataGenerator
             End If
         Next
 
+        ' The split code ends without a line break, so the last AppendLine's break is taken off again.
+        If result.Length > 0 Then result.Length -= Environment.NewLine.Length
         output = result.ToString
         Return True
     End Function

@@ -176,6 +176,8 @@ Public Class clsMacroMetaDataGenerator
             End If
         Next
 
+        ' The split code ends without a line break, so the last AppendLine's break is taken off again.
+        If fullCodeSb.Length > 0 Then fullCodeSb.Length -= Environment.NewLine.Length
         output = fullCodeSb.ToString()
 
         Return True

@@ -153,7 +153,7 @@ Public MustInherit Class clsMetaDataParserBase(Of T)
         ' CRLF is tried before LF, so Windows endings do not leave a trailing CR. A lone CR is not
         ' split. Empty code gives one empty line, and a trailing newline gives an empty last
         ' element.
-        Return _MacroCode.Split({Environment.NewLine, vbLf}, StringSplitOptions.None)
+        Return _MacroCode.Split({vbCrLf, vbLf}, StringSplitOptions.None)
     End Function
 
     Public Function GetSName() As String Implements IMetaDataParserBase(Of T).GetSName
