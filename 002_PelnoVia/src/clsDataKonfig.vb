@@ -213,6 +213,12 @@ Public Class clsDataKonfig
         _XAML
         <Description("Dictionary")>
         _Dictionary
+        <Description("DateTime")>
+        _DateTime
+        <Description("SimonChart")>
+        _SimonChart
+        <Description("Enumeration")>
+        _Enumeration
     End Enum
 
     ''' <summary>

@@ -32,6 +32,16 @@ Public Class clsActivePunchThrough
         End Get
     End Property
 
+    ''' <summary>
+    ''' The link the viewer uses on this punch-through (UserID and clientID); Nothing while there is
+    ''' no punch client.
+    ''' </summary>
+    ReadOnly Property User As WebSockets.Common.WebSocketBase
+        Get
+            Return _PunchClient?.activeClient
+        End Get
+    End Property
+
     Public Sub New(mPunchThroughInfo As WebSockets.Common.Punchthrough.clsPunchThroughHelper)
         Me.PunchThroughInfo = mPunchThroughInfo
     End Sub

@@ -148,8 +148,10 @@ Public Class clsHostLogin
     End Function
 
     Private Function TryConnect(ByVal socket As IWebsocket) As Boolean
+        Dim notifier = TryCast(socket, INotifyPropertyChanged)
         Try
             AddHandler _TimeoutTimer.Elapsed, AddressOf TimeoutTimerElapsedHandler
+            If notifier IsNot Nothing Then AddHandler notifier.PropertyChanged, AddressOf SocketPropertyChangedHandler
             ' Both handlers are attached before InitConnection, so a state change raised while the
             ' connection is being set up is not missed.
             AddHandler socket.ConnectionStateChanged, AddressOf SocketConnectionStateChangedHandler
@@ -171,6 +173,7 @@ Public Class clsHostLogin
             ' set the shared reset event or flags during a later request on this instance.
             _TimeoutTimer.Stop()
             RemoveHandler socket.ConnectionStateChanged, AddressOf SocketConnectionStateChangedHandler
+            If notifier IsNot Nothing Then RemoveHandler notifier.PropertyChanged, AddressOf SocketPropertyChangedHandler
             RemoveHandler _TimeoutTimer.Elapsed, AddressOf TimeoutTimerElapsedHandler
         End Try
 
@@ -286,11 +289,11 @@ Public Class clsHostLogin
     Public Async Function TryLoginAsync(ByVal profile As clsUserProfile, ByVal password As String, Optional ByVal options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs) Implements IHostLogin.TryLoginAsync
         ' The profile is treated as remote only when ProfileType is remote. Every other type
         ' connects locally.
-        Return Await TryLoginAsync(profile.HostIdentifier, profile.ProfileType = PelnoVia.UserProfileType.remote, profile.LoginName, password, options)
+        Return Await TryLoginAsync(profile.HostIdentifier, profile.ProfileType = PelnoVia.UserProfileType.Online, profile.LoginName, password, options)
     End Function
 
     Public Async Function TryLoginAsync(ByVal profile As clsUserProfile, ByVal password As SecureString, Optional ByVal options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs) Implements IHostLogin.TryLoginAsync
-        Return Await TryLoginAsync(profile.HostIdentifier, profile.ProfileType = PelnoVia.UserProfileType.remote, profile.LoginName, password, options)
+        Return Await TryLoginAsync(profile.HostIdentifier, profile.ProfileType = PelnoVia.UserProfileType.Online, profile.LoginName, password, options)
     End Function
 
     Public Async Function TryLoginAsync(ByVal hostname As String, ByVal isRemote As Boolean, ByVal username As String, ByVal password As SecureString, Optional ByVal options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs) Implements IHostLogin.TryLoginAsync

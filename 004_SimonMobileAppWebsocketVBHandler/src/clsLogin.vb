@@ -57,7 +57,7 @@ Public Class clsLogin
                 _LoginWasSuccessful = True
 
                 SendMessage("Login successful")
-                Return New clsHostLoginResultArgs(_Socket, _StartupSchema, _UserXamlTag)
+                Return New clsHostLoginResultArgs(socket, _StartupSchema, _UserXamlTag)
             End If
 
             ' Both handlers are attached and the timer is started before the request is sent,
@@ -83,7 +83,7 @@ Public Class clsLogin
             RemoveHandler socket.TextReceived, AddressOf WebsocketReceivedHandler
         End Try
 
-        Return EvaluateResults()
+        Return EvaluateResults(socket)
     End Function
 
     Public Function SendAndWaitForLoginRequest(socket As IWebsocket, username As String, password As String) As clsHostLoginResultArgs Implements ILogin.SendAndWaitForLoginRequest
@@ -103,7 +103,7 @@ Public Class clsLogin
                 _LoginWasSuccessful = True
 
                 SendMessage("Login successful")
-                Return New clsHostLoginResultArgs(_Socket, _StartupSchema, _UserXamlTag)
+                Return New clsHostLoginResultArgs(socket, _StartupSchema, _UserXamlTag)
             End If
 
             AddHandler _TimeoutTimer.Elapsed, AddressOf TimeoutTimerElapsedHandler
@@ -122,10 +122,10 @@ Public Class clsLogin
             RemoveHandler socket.TextReceived, AddressOf WebsocketReceivedHandler
         End Try
 
-        Return EvaluateResults()
+        Return EvaluateResults(socket)
     End Function
 
-    Private Function EvaluateResults() As clsHostLoginResultArgs
+    Private Function EvaluateResults(socket As IWebsocket) As clsHostLoginResultArgs
         ' Cancellation is checked before timeout, and timeout before a missing answer. Success
         ' counts only if an answer was recorded.
         If (WasOperationCancelled()) Then
@@ -139,7 +139,7 @@ Public Class clsLogin
             Return New clsHostLoginResultArgs(UnsuccessfulHostRequestReason.CouldNotLogin, UnsuccessfulHostRequestReason.NoPayload)
         ElseIf (_LoginWasSuccessful) Then
             SendMessage("Login successful")
-            Return New clsHostLoginResultArgs(_Socket, _StartupSchema, _UserXamlTag)
+            Return New clsHostLoginResultArgs(socket, _StartupSchema, _UserXamlTag)
         End If
 
         ' This is reached when the server answered "false".

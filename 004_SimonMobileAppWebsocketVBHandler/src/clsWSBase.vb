@@ -139,7 +139,7 @@ Public MustInherit Class clsWSBase
         End Get
         Set(value As Boolean)
             _wasManuallyKilled = value
-            OnPropertyChanged("wasManuallyKilled")
+            OnPropertyChanged("WasManuallyKilled")
         End Set
     End Property
 
@@ -207,7 +207,7 @@ Public MustInherit Class clsWSBase
         End Get
         Set(value As Boolean)
             _connectionUseable = value
-            OnPropertyChanged("connectionUseable")
+            OnPropertyChanged("ConnectionUsable")
             ' Runs on every set, even an unchanged value. CheckIfConnectionUseable filters out
             ' non-changes.
             CheckIfConnectionUseable()
@@ -249,7 +249,7 @@ Public MustInherit Class clsWSBase
         End Get
         Set(value As Double)
             _lastreceivedPing = value
-            OnPropertyChanged("lastreceivedPing")
+            OnPropertyChanged("LastReceivedPing")
         End Set
     End Property
 

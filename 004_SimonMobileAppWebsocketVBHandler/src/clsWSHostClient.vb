@@ -326,6 +326,18 @@ Public Class clsWSHostClient
 
     End Sub
 
+    ''' <summary>
+    ''' Pushes the current value of dk to the viewer on this link as "RealTimeDK" with
+    ''' d = "sName|value|time".
+    ''' </summary>
+    Public Sub DKLastBeforeLastSet(dk As PelnoVia.clsDataKonfig)
+        Try
+            SendWebSocket("RealTimeDK", $"{dk.sName}|{dk.LastValue}|{PelnoVia.modExtensions.ToWebsocketString(dk.lastvalueupdate())}", "", "d")
+        Catch ex As Exception
+            LogError(ex)
+        End Try
+    End Sub
+
     Protected Overrides Sub CloseAllConnections()
         Try
             If MyWSRouterClient IsNot Nothing Then MyWSRouterClient.Dispose()

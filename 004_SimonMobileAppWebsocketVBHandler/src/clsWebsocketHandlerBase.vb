@@ -313,7 +313,7 @@ Public MustInherit Class clsWebsocketHandlerBase
                     If dkCache.TryGetValue(scenario, existingDK) Then
 
                         'Wurde eine Dictionary übertragen?
-                        If existingDK.valuetyp = clsDataKonfig.DataKonfigTyp.DICTIONARY Then
+                        If existingDK.valuetyp = clsDataKonfig.DataKonfigTyp._Dictionary Then
 
                             ' For a DICTIONARY point the payload is "scenario|v1|v2|...|time",
                             ' with the time optional. "s|k1|k2|time" gives valueCount 3-1=2, so
@@ -373,21 +373,21 @@ Public MustInherit Class clsWebsocketHandlerBase
             Else
                 existingDK.valuetyp = dk.valuetyp
                 Select Case existingDK.valuetyp
-                    Case clsDataKonfig.DataKonfigTyp.BOOL
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         ' These Parse calls throw on a non-numeric or Nothing LastValue. That
                         ' aborts the rest of the loop, and the caller's Catch logs it. BOOL values
                         ' are sent as integers.
                         existingDK.lastvaluebool = Integer.Parse(dk.LastValue)
-                    Case clsDataKonfig.DataKonfigTyp.INT
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         existingDK.lastvalueint = Long.Parse(dk.LastValue)
-                    Case clsDataKonfig.DataKonfigTyp.NUMERIC
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         existingDK.lastvaluenumeric = Double.Parse(dk.LastValue)
-                    Case clsDataKonfig.DataKonfigTyp.TEXT
+                    Case clsDataKonfig.DataKonfigTyp._String
                         existingDK.lastvaluetext = dk.LastValue
-                    Case clsDataKonfig.DataKonfigTyp.DICTIONARY 'REMARK: there is evaluated differently
+                    Case clsDataKonfig.DataKonfigTyp._Dictionary 'REMARK: there is evaluated differently
                         existingDK.lastvaluetext = dk.LastValue
                     ' UNDEFINED keeps the existing last value.
-                    Case clsDataKonfig.DataKonfigTyp.UNDEFINED
+                    Case clsDataKonfig.DataKonfigTyp._nix
                 End Select
 
                 existingDK.lastvalueupdate = dk.lastvalueupdate 'HACK: das sollte direkt über updatedatapoint passieren

@@ -56,10 +56,8 @@ Public MustInherit Class clsWebsocketSenderBase
                                         Optional ByVal callbackid As String = "",
                                         Optional ByVal nameforvalue As String = "value",
                                         Optional ByVal paramKeyValues As Dictionary(Of String, String) = Nothing) As String Implements IWebsocketSender.SendWebsocketRequest
-        ' The callback id is passed through unchanged; no id is generated here, so an empty one
-        ' comes back empty.
-        _Socket.SendWebSocket(method, value, callbackid, nameforvalue, paramKeyValues)
-        Return callbackid
+        ' An empty callback id gets a new GUID in SendWebSocket; that id is returned.
+        Return _Socket.SendWebSocket(method, value, callbackid, nameforvalue, paramKeyValues)
     End Function
     ''' <summary>
     ''' Task to Send a login request via websocket. Waits for the answer until timeout
@@ -192,7 +190,7 @@ Public MustInherit Class clsWebsocketSenderBase
                                                           End Function))
             ' Sending happens only after both handlers are attached, so a fast answer cannot be
             ' missed.
-            SendWebsocketRequest(clsCacheBase.WebsocketMessageType.requestManyBinaries, strValue, CallBackID)
+            SendWebsocketRequest(clsCacheBase.WebsocketMessageType.viewerrequestimagebinaries, strValue, CallBackID)
             aTimer.Start()
             ' Wait(token) throws OperationCanceledException if the token is cancelled before the
             ' event is set, so cancellation usually ends in an exception rather than a False
@@ -280,7 +278,7 @@ Public MustInherit Class clsWebsocketSenderBase
             Dim Strzeit As String = datumzeit.ToWebsocketString
             message = $"{message}|{Strzeit}"
         End If
-        SendWebsocketRequest(clsCacheBase.WebsocketMessageType.postDK, message, "", "d")
+        SendWebsocketRequest(clsCacheBase.WebsocketMessageType.viewerpostdk, message, "", "d")
     End Sub
     ''' <summary>
     ''' Special handler for viewer variables
@@ -299,7 +297,7 @@ Public MustInherit Class clsWebsocketSenderBase
         End If
         ' The update time is recorded before LastValue changes, so it is already in place when the
         ' new value is set.
-        dk.set_lastvalueupdate(True, 1, datumzeit)
+        dk.lastvalueupdate(True, 1) = datumzeit
         dk.LastValue = value
     End Sub
     ''' <summary>
