@@ -78,7 +78,7 @@ Public Class BarChart
 
         Dim legendEntry As clsDiagramLegendEntry = New clsDiagramLegendEntry(diagdk) With {
             .EntryTextColorBrush = ColorParser.ParseStringColorToBrush(settings.LegendFontColorString),
-            .X = dk.get_lastvalueupdate(True).ToString(),
+            .X = dk.lastvalueupdate(True).ToString(),
             .Y = dk.LastValue
         }
 
@@ -221,7 +221,7 @@ Public Class BarChart
                     Dim cs As ColumnSeries = CType(serie, ColumnSeries)
                     ' Legend time and value below come from the data config, not from the chart
                     ' data.
-                    Dim lastUpdate As DateTime = dk.get_lastvalueupdate(True, 1)
+                    Dim lastUpdate As DateTime = dk.lastvalueupdate(True, 1)
                     Dim lastValue As Double = 0.0
 
                     Dim optLastValue As Double? = GetDKLastValueAsDouble(dk)

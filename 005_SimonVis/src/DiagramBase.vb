@@ -346,11 +346,11 @@ Public Class DiagramBase
         If dk Is Nothing Then Return Nothing
 
         Select Case dk.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 Return dk.lastvaluebool
-            Case clsDataKonfig.DataKonfigTyp.int
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 Return dk.lastvalueint
-            Case clsDataKonfig.DataKonfigTyp.num
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 Return dk.lastvaluenumeric
         End Select
         Return Nothing

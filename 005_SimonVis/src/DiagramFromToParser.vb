@@ -2,17 +2,17 @@ Imports PelnoVia
 Public Module DiagramFromToParser
     ''' <summary>
     ''' Resolves a chart start or end keyword relative to now. On an unknown dateType or any
-    ''' exception the result is midnight of now's date.
+    ''' exception the result is the start of now's hour.
     ''' </summary>
     Public Function ParseFromToValue(value As String, dateType As DiagramFromTo, now As DateTime) As DateTime
         Dim d = now.Date
-        d.AddHours(now.Hour)
+        d = d.AddHours(now.Hour)
         Dim dtm As DateTime = d
         Try
             Select Case dateType
-                Case DiagramFromTo.FromDate
+                Case DiagramFromTo.From
                     dtm = ParseFromValue(value, now)
-                Case DiagramFromTo.ToDate
+                Case DiagramFromTo.To
                     dtm = ParseToValue(value, now)
                 Case Else
             End Select

@@ -6,4 +6,5 @@ Public Enum DiagramType
     Line
     Bar
     Pie
+    Point
 End Enum

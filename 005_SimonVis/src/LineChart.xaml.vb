@@ -190,7 +190,7 @@ Partial Public Class LineChart
 
         '###################### Highlight Ellipse Definieren ##########################
         Dim myX = New Ellipse With {
-            .HorizontalAlignment = Windows.HorizontalAlignment.Left,
+            .HorizontalAlignment = System.Windows.HorizontalAlignment.Left,
             .VerticalAlignment = VerticalAlignment.Top,
             .Height = 14,
             .Width = 14,

@@ -4,7 +4,7 @@ Imports System.Windows
 ''' <summary>
 ''' Viewer file log plus level-based log entry points.
 ''' </summary>
-Module Logging
+Partial Module Logging
     'Swicht Flag ob logging stattfinden soll bzw. die entsprechenden Level angezeigt werden sollen. Noch ist der eigentliche Ablaufcode noch nicht auf Loglevel geprüft/umgestellt
     Public Property enableLogging As Boolean = False
     Public Property enableLoggingInfo As Boolean = False

@@ -14,7 +14,7 @@ Imports SiMon_CommonControls.WPF.Messages
 Imports CryptoLib
 Imports Simon_MobileAppWebsocketVBHandler
 Imports MahApps.Metro.IconPacks
-Imports Microsoft.Toolkit.Mvvm.Messaging
+Imports CommunityToolkit.Mvvm.Messaging
 Imports System.Globalization
 Imports System.Windows.Markup
 
@@ -463,7 +463,7 @@ Public Class ViewerControl
 		CultureControl = control
 	End Sub
 
-	Private Sub NavigationEventHandler(sender As Object, e As ChangeXamlEventArgs)
+	Private Sub NavigationEventHandler(sender As Object, e As SiMon_CommonControls.WPF.Views.ChangeXamlEventArgs)
 	End Sub
 
 	Private Sub XamlControlWantsToCloseHandler(sender As Object, e As EventArgs)
@@ -634,17 +634,17 @@ Public Class ViewerControl
 				Select Case counterType
 
 					Case 1
-						properties.Add(enumDKProperties.DKProperty_valuetyp)
-						dkTestValues.valuetyp = DataKonfigTyp.DK_Typ_Logical
+						properties.Add(enumDKProperties._valuetyp)
+						dkTestValues.valuetyp = DataKonfigTyp._Bool
 					Case 2
-						properties.Add(enumDKProperties.DKProperty_valuetyp)
-						dkTestValues.valuetyp = DataKonfigTyp.DK_Typ_Numeric
+						properties.Add(enumDKProperties._valuetyp)
+						dkTestValues.valuetyp = DataKonfigTyp._Numeric
 					Case 3
-						properties.Add(enumDKProperties.DKProperty_valuetyp)
-						dkTestValues.valuetyp = DataKonfigTyp.DK_Typ_String
+						properties.Add(enumDKProperties._valuetyp)
+						dkTestValues.valuetyp = DataKonfigTyp._String
 					Case 4
-						properties.Add(enumDKProperties.DKProperty_valuetyp)
-						dkTestValues.valuetyp = DataKonfigTyp.DK_Typ_DateTime
+						properties.Add(enumDKProperties._valuetyp)
+						dkTestValues.valuetyp = DataKonfigTyp._DateTime
 
 				End Select
 

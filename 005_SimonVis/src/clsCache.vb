@@ -9,7 +9,7 @@ Imports SiMon_Unsafe
 Imports System.Text.RegularExpressions
 Imports System.Collections.Concurrent
 
-Public Class clsCache
+Partial Public Class clsCache
     Inherits clsCacheBase
 
     ''' <summary>
@@ -266,7 +266,7 @@ Public Class clsCache
                 Else
                     ' Unknown names get a temporary numeric entry with value "0". It returns
                     ' early, so this new entry keeps ToRefresh = 0.
-                    foundDK = AddTempDataKonfig(sName, sName, "0", clsDataKonfig.DataKonfigTyp.Numeric)
+                    foundDK = AddTempDataKonfig(sName, sName, "0", clsDataKonfig.DataKonfigTyp._Numeric)
 
                     Return foundDK
                 End If
@@ -292,24 +292,24 @@ Public Class clsCache
             ' If valtyp matches none of these cases, the entry is still cached, but without a
             ' stored value or valuetyp.
             Select Case valtyp
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     tempDK.lastvaluebool = Value
-                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp.Bool
-                Case clsDataKonfig.DataKonfigTyp.Int
+                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     tempDK.lastvalueint = Value
-                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp.Int
-                Case clsDataKonfig.DataKonfigTyp.Text
+                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
+                Case clsDataKonfig.DataKonfigTyp._String
                     tempDK.lastvaluetext = Value
-                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp.Text
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     tempDK.LastValueNumeric = Value
-                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp.Numeric
-                Case clsDataKonfig.DataKonfigTyp.SimonChart
+                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
+                Case clsDataKonfig.DataKonfigTyp._SimonChart
                     tempDK.LastValueText = Value
-                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp.SimonChart
-                Case clsDataKonfig.DataKonfigTyp.Enumeration
+                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp._SimonChart
+                Case clsDataKonfig.DataKonfigTyp._Enumeration
                     tempDK.LastValueText = Value
-                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp.Enumeration
+                    tempDK.valuetyp = clsDataKonfig.DataKonfigTyp._Enumeration
             End Select
 
             DKCacheAdd(tempDK)
@@ -345,7 +345,7 @@ Public Class clsCache
                         .sName = "@HostStatus"
                     }
                 xNetDKHostStatus.lastvaluebool = DateTime.Now.Year
-                xNetDKHostStatus.valuetyp = clsDataKonfig.DataKonfigTyp.Bool
+                xNetDKHostStatus.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
 
                 DKCacheAdd(xNetDKHostStatus)
             End If
@@ -362,7 +362,7 @@ Public Class clsCache
                     .sName = "@USERNAME"
                 }
                 xNetDKUserName.lastvaluetext = UserName
-                xNetDKUserName.valuetyp = clsDataKonfig.DataKonfigTyp.Text
+                xNetDKUserName.valuetyp = clsDataKonfig.DataKonfigTyp._String
                 DKCacheAdd(xNetDKUserName)
 
             End If
@@ -379,7 +379,7 @@ Public Class clsCache
                 ' Needs WebsocketHandler to be set. If it is Nothing, the exception jumps to the
                 ' Catch and the logging, push and weather lookups below are skipped.
                 xNetDKWSConnectionInformation.LastValueText = Me.WebsocketHandler.GetConnectionInformation
-                xNetDKWSConnectionInformation.valuetyp = clsDataKonfig.DataKonfigTyp.Text
+                xNetDKWSConnectionInformation.valuetyp = clsDataKonfig.DataKonfigTyp._String
                 DKCacheAdd(xNetDKWSConnectionInformation)
             End If
 

@@ -24,11 +24,11 @@ Public Class clsDiagramDataStorage
     Public Sub New(cache As clsCache, Optional noDiagramDataStorageTimers As Boolean = False)
         _Cache = cache
         _DKDataDictionary = New Dictionary(Of String, clsDKDiagramData)
-        _RefreshTimer = New Windows.Threading.DispatcherTimer
+        _RefreshTimer = New System.Windows.Threading.DispatcherTimer
         _RefreshTimer.Interval = TimeSpan.FromSeconds(1)
         AddHandler _RefreshTimer.Tick, AddressOf RefreshTimerTickHandler
 
-        _CleanUpTimer = New Windows.Threading.DispatcherTimer
+        _CleanUpTimer = New System.Windows.Threading.DispatcherTimer
         _CleanUpTimer.Interval = TimeSpan.FromSeconds(10)
         AddHandler _CleanUpTimer.Tick, AddressOf CleanUpTimerTickHandler
 
@@ -56,8 +56,8 @@ Public Class clsDiagramDataStorage
     ReadOnly _DKDataDictionary As Dictionary(Of String, clsDKDiagramData)
     ReadOnly _DKLock As New Object
     ReadOnly _Cache As clsCache
-    ReadOnly _RefreshTimer As Windows.Threading.DispatcherTimer
-    ReadOnly _CleanUpTimer As Windows.Threading.DispatcherTimer
+    ReadOnly _RefreshTimer As System.Windows.Threading.DispatcherTimer
+    ReadOnly _CleanUpTimer As System.Windows.Threading.DispatcherTimer
     Private Sub RefreshTimerTickHandler(sender As Object, e As EventArgs)
         Dim tickTime As DateTime = DateTime.Now
         Dim diagramList As List(Of simonDiagramm2) = Nothing

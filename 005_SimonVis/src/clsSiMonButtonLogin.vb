@@ -1,5 +1,5 @@
 Imports SiMon_CommonControls.WPF.Interfaces.Services
-Imports Microsoft.Toolkit.Mvvm.Messaging
+Imports CommunityToolkit.Mvvm.Messaging
 
 Public Class clsSiMonButtonLogin
 	Private Shared Function GetExpectedNumpadPassword(loginNameString As String) As String

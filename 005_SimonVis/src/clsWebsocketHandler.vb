@@ -176,17 +176,17 @@ Public Class clsWebsocketHandler
                     oDKViewer.valuetyp = DK.valuetyp
 
                     Select Case oDKViewer.valuetyp
-                        Case clsDataKonfig.DataKonfigTyp.bool
+                        Case clsDataKonfig.DataKonfigTyp._Bool
                             oDKViewer.lastvaluebool(True) = CBool(DK.lastvalue)
-                        Case clsDataKonfig.DataKonfigTyp.int64
+                        Case clsDataKonfig.DataKonfigTyp._Integer
                             oDKViewer.lastvalueint(True) = CLng(DK.lastvalue)
-                        Case clsDataKonfig.DataKonfigTyp.numeric
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
                             oDKViewer.lastvaluenumeric(True) = CType(DK.lastvalue, Double)
-                        Case clsDataKonfig.DataKonfigTyp.text
+                        Case clsDataKonfig.DataKonfigTyp._String
                             oDKViewer.lastvaluetext(True) = DK.lastvalue
-                        Case clsDataKonfig.DataKonfigTyp.longtext
+                        Case clsDataKonfig.DataKonfigTyp._String
                             oDKViewer.lastvaluetext(True) = DK.lastvalue
-                        Case clsDataKonfig.DataKonfigTyp.none
+                        Case clsDataKonfig.DataKonfigTyp._nix
                             'valuetyp ist none - Dann gibt es nichts anzupassen?!
                     End Select
                     ' The update time is copied after the value, so it belongs to the value just
@@ -293,12 +293,12 @@ Public Class clsWebsocketHandler
         Dim xamls = TryReadDataDecompressAndDeserialize(Of ObservableCollection(Of clsSchemaXAML))(data, "value")
 
         If xamls Is Nothing Then Exit Sub 'HOT-FIX
-        For Each xml In xamls
-            Dim x = cache.CachedSchemaXAML.FirstOrDefault(Function(schema) String.Equals(schema.sName, xml.sName))
+        For Each xamlItem In xamls
+            Dim x = cache.CachedSchemaXAML.FirstOrDefault(Function(schema) String.Equals(schema.sName, xamlItem.sName))
             If x IsNot Nothing Then
-                x.bXAML = xml.bXAML
+                x.bXAML = xamlItem.bXAML
             Else
-                cache.CachedSchemaXAML.Add(xml)
+                cache.CachedSchemaXAML.Add(xamlItem)
             End If
         Next
     End Sub

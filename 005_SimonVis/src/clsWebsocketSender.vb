@@ -23,7 +23,7 @@ Public Class clsWebsocketSender
     ''' The init request for this sender is the metadata message type.
     ''' </summary>
     Protected Overrides Function GetInitRequest() As WebsocketMessageType
-        Return WebsocketMessageType.MetaDatas
+        Return WebsocketMessageType.viewerrequestviewerinicomp
     End Function
 
 
@@ -142,7 +142,7 @@ Public Class clsWebsocketSender
             If _DebuggerVersion Then Logging.LogInfo(requestInfo)
 
             'call send function
-            SendWebsocketRequest(WebsocketMessageType.DiagramValues, reqString, myCB.CallBackID, "value", Nothing)
+            SendWebsocketRequest(WebsocketMessageType.viewerrequestdiagrammcomp, reqString, myCB.CallBackID, "value", Nothing)
 
             ' The timer starts only after sending, so the deadline applies from creation time, and
             ' sending time counts against it.
@@ -246,12 +246,12 @@ Public Class clsWebsocketSender
             AddHandler myTimer.Elapsed, elapsedHandler
             AddHandler myCB.PropertyChanged, propertyChanged
 
-            Dim requestString As String = modExtensions.GetEnumDescription(WebsocketMessageType.Export)
+            Dim requestString As String = modExtensions.GetEnumDescription(WebsocketMessageType.viewerrequestexportbyname)
             Dim infoString = String.Format(SiMon_Languages.Resources.sending_request, requestString)
             If _DebuggerVersion Then Logging.LogInfo(infoString)
 
             'call send function
-            SendWebsocketRequest(WebsocketMessageType.Export, exportName, myCB.CallBackID, "value", Nothing)
+            SendWebsocketRequest(WebsocketMessageType.viewerrequestexportbyname, exportName, myCB.CallBackID, "value", Nothing)
 
             myTimer.Start()
             'wait for manual reset event
@@ -341,7 +341,7 @@ Public Class clsWebsocketSender
             AddHandler myTimer.Elapsed, elapsedHandler
             AddHandler myCB.PropertyChanged, propertyChanged
 
-            Dim requestType As WebsocketMessageType = WebsocketMessageType.ExportFile
+            Dim requestType As WebsocketMessageType = WebsocketMessageType.viewerrequestexportcomp
             Dim requestString As String = modExtensions.GetEnumDescription(requestType)
             Dim infoString = String.Format(SiMon_Languages.Resources.sending_request, requestString)
             If _DebuggerVersion Then Logging.LogInfo(infoString)
@@ -438,7 +438,7 @@ Public Class clsWebsocketSender
             AddHandler myTimer.Elapsed, elapsedHandler
             AddHandler myCB.PropertyChanged, propertyChanged
 
-            Dim requestType As WebsocketMessageType = WebsocketMessageType.WertMigList
+            Dim requestType As WebsocketMessageType = WebsocketMessageType.viewerrequestvaluelistcomp
             Dim requestString As String = modExtensions.GetEnumDescription(requestType)
             Dim infoString = String.Format(SiMon_Languages.Resources.sending_request, requestString)
             If _DebuggerVersion Then Logging.LogInfo(infoString)
@@ -537,7 +537,7 @@ Public Class clsWebsocketSender
             AddHandler myTimer.Elapsed, elapsedHandler
             AddHandler myCB.PropertyChanged, propertyChanged
 
-            Dim requestType As WebsocketMessageType = WebsocketMessageType.Login
+            Dim requestType As WebsocketMessageType = WebsocketMessageType.viewerpwchangelogin
             Dim requestString As String = modExtensions.GetEnumDescription(requestType)
             Dim infoString = String.Format(SiMon_Languages.Resources.sending_request, requestString)
             If _DebuggerVersion Then Logging.LogInfo(infoString)
@@ -571,7 +571,7 @@ Public Class clsWebsocketSender
     ''' Fire-and-forget. The empty callback ID means nothing is registered and no answer is awaited.
     ''' </summary>
     Public Sub SendPasswordChange(username As String, password As String) Implements IViewerWebsocketSender.SendPasswordChange
-        Dim requestType As WebsocketMessageType = WebsocketMessageType.ChangePassword
+        Dim requestType As WebsocketMessageType = WebsocketMessageType.viewerpwchange
         Dim requestString As String = modExtensions.GetEnumDescription(requestType)
         Dim infoString = String.Format(SiMon_Languages.Resources.sending_request, requestString)
         If _DebuggerVersion Then Logging.LogInfo(infoString)
@@ -586,7 +586,7 @@ Public Class clsWebsocketSender
     ''' Fire-and-forget. The macro is serialized, then compressed, and sent without a callback ID.
     ''' </summary>
     Public Sub SendViewerMacro(macro As clsMacro) Implements IViewerWebsocketSender.SendViewerMacro
-        Dim requestType As WebsocketMessageType = WebsocketMessageType.Macro
+        Dim requestType As WebsocketMessageType = WebsocketMessageType.viewerschreibemacrocomp
         Dim requestString As String = modExtensions.GetEnumDescription(requestType)
         Dim infoString = String.Format(SiMon_Languages.Resources.sending_request, requestString)
         If _DebuggerVersion Then Logging.LogInfo(infoString)
@@ -601,7 +601,7 @@ Public Class clsWebsocketSender
     ''' here.
     ''' </summary>
     Public Sub RequestXamls() Implements IViewerWebsocketSender.RequestXamls
-        Dim requestType As WebsocketMessageType = WebsocketMessageType.SiMonMobileXamls
+        Dim requestType As WebsocketMessageType = WebsocketMessageType.viewerrequestxamlscomp
         Dim requestString As String = modExtensions.GetEnumDescription(requestType)
         Dim infoString = String.Format(SiMon_Languages.Resources.sending_request, requestString)
         If _DebuggerVersion Then Logging.LogInfo(infoString)
@@ -615,7 +615,7 @@ Public Class clsWebsocketSender
     ''' here.
     ''' </summary>
     Public Sub RequestHostVersion() Implements IViewerWebsocketSender.RequestHostVersion
-        Dim requestType As WebsocketMessageType = WebsocketMessageType.HostVersion
+        Dim requestType As WebsocketMessageType = WebsocketMessageType.viewerrequesthostversion
         Dim requestString As String = modExtensions.GetEnumDescription(requestType)
         Dim infoString = String.Format(SiMon_Languages.Resources.sending_request, requestString)
         If _DebuggerVersion Then Logging.LogInfo(infoString)
@@ -678,7 +678,7 @@ Public Class clsWebsocketSender
             AddHandler myTimer.Elapsed, elapsedHandler
             AddHandler myCB.PropertyChanged, propertyChanged
 
-            Dim requestString As String = modExtensions.GetEnumDescription(WebsocketMessageType.SimonSendConfig)
+            Dim requestString As String = modExtensions.GetEnumDescription(WebsocketMessageType.configrequestinitconfigcomp)
             Dim infoString = String.Format(SiMon_Languages.Resources.sending_request, requestString)
             If _DebuggerVersion Then Logging.LogInfo(infoString)
 

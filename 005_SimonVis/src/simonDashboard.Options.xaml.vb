@@ -1,6 +1,6 @@
 Imports System.Collections.ObjectModel
 Imports System.Windows
-Imports Microsoft.Toolkit.Mvvm.ComponentModel
+Imports CommunityToolkit.Mvvm.ComponentModel
 Imports PelnoVia
 
 #Region "Dashboard"
@@ -111,7 +111,7 @@ Public Class simonDashboardContentOptions : Inherits OptionBase
 
     End Sub
 
-    Private Sub AddSchema_Button_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub AddSchema_Button_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         ' The DataContext can be replaced after construction, so its type is checked before
         ' the cast.
         If DataContext Is Nothing Then Return
@@ -205,7 +205,7 @@ Public Class simonDashboardDev : Inherits OptionBase
         Me.DataContext = dashboard
     End Sub
 
-    Private Sub OpenSchemaCode_Button_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub OpenSchemaCode_Button_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Try
             If sender Is Nothing Then Return
             If Not TypeOf sender Is FrameworkElement Then Return
@@ -224,7 +224,7 @@ Public Class simonDashboardDev : Inherits OptionBase
         End Try
     End Sub
 
-    Private Sub AddSchema_Button_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub AddSchema_Button_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         ' RaiseEvent calls subscribers synchronously, so this Try also catches and logs
         ' exceptions thrown by whoever adds the schema.
         Try

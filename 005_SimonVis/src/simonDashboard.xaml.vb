@@ -396,7 +396,7 @@ Public Class simonDashboard
                     replaceTags = settings.XAMLReplaces.Split("|"c).Select(Function(s) s.Trim()).ToArray()
                 End If
 
-                Return New XamlDisplay(CacheInstance, xamlName, replaceTags, True, False, Nothing, Nothing, False, False)
+                Return New SiMon_CommonControls.WPF.Views.XamlDisplay(CacheInstance, xamlName, replaceTags, True, False, Nothing, Nothing, False, False)
             Case Else
                 ' Other content types produce a tile with no content.
                 Return Nothing
@@ -796,7 +796,7 @@ Public Class simonDashboard
         Dim green = GetRandomRGBValue()
         Dim blue = GetRandomRGBValue()
 
-        Dim color = Color.FromArgb(If(alpha.HasValue, alpha.GetValueOrDefault(), Byte.MaxValue), red, green, blue)
+        Dim color = System.Windows.Media.Color.FromArgb(If(alpha.HasValue, alpha.GetValueOrDefault(), Byte.MaxValue), red, green, blue)
 
         Return New SolidColorBrush(color)
     End Function

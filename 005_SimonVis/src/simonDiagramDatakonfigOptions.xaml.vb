@@ -29,18 +29,18 @@ Public Class simonDiagramDatakonfigOptions
         RefreshTimerModes.Add(RefreshBehaviour.All)
     End Sub
 
-    Private Sub RequestUpdate_Button_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
+    Private Sub RequestUpdate_Button_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         RaiseRequestUpdate()
     End Sub
 
     ''' <summary>
     ''' Show() is modeless, so the panel stays usable while the selector window is open.
     ''' </summary>
-    Private Sub OpenDKSelector_Button_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
+    Private Sub OpenDKSelector_Button_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim dkSearcher As New simonDKSearcher()
 
-        Dim w As New Windows.Window
-        w.SizeToContent = Windows.SizeToContent.WidthAndHeight
+        Dim w As New System.Windows.Window
+        w.SizeToContent = System.Windows.SizeToContent.WidthAndHeight
         w.Content = dkSearcher
         w.Show()
     End Sub

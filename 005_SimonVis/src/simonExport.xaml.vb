@@ -315,7 +315,7 @@ Public Class simonExport
     ''' </summary>
     ''' <param name="exportData">Contains a Base-64 encoded string of the data</param>
     ''' <param name="exportFilePath"></param>
-    Private Sub WriteExportDataToFile(exportData As String, exportFilePath As String)
+    Friend Shared Sub WriteExportDataToFile(exportData As String, exportFilePath As String)
         ' A blank reply or the literal "nothing" means there is no export data. No file is written
         ' and nothing is logged.
         If String.IsNullOrWhiteSpace(exportData) OrElse exportData.Equals("nothing") Then

@@ -171,21 +171,21 @@ Public Class simonLabel
                 Temp = Temp & Environment.NewLine & "Bez: " & CurrentDKDCv.bez
                 ' Labels with resource text follow the UI language. "DataKonfig", "Bez", "Min",
                 ' "Max" and "onlyonchange" stay fixed.
-                Temp = Temp & Environment.NewLine & SiMon_Languages.My.Resources.Resources.date & ": " & CurrentDKDCv.Datum
+                Temp = Temp & Environment.NewLine & SiMon_Languages.Resources.date & ": " & CurrentDKDCv.Datum
 
-                Temp = Temp & Environment.NewLine & SiMon_Languages.My.Resources.Resources.value & ": " & CurrentDKDCv.LastValue
+                Temp = Temp & Environment.NewLine & SiMon_Languages.Resources.value & ": " & CurrentDKDCv.LastValue
 
-                Temp = Temp & Environment.NewLine & SiMon_Languages.My.Resources.Resources.history & ": " & CurrentDKDCv.history
+                Temp = Temp & Environment.NewLine & SiMon_Languages.Resources.history & ": " & CurrentDKDCv.history
 
-                Temp = Temp & Environment.NewLine & SiMon_Languages.My.Resources.Resources.value_type & ": " & CurrentDKDCv.valuetyp.ToString
+                Temp = Temp & Environment.NewLine & SiMon_Languages.Resources.value_type & ": " & CurrentDKDCv.valuetyp.ToString
 
-                Temp = Temp & Environment.NewLine & SiMon_Languages.My.Resources.Resources.course & " " & CurrentDKDCv.course
+                Temp = Temp & Environment.NewLine & SiMon_Languages.Resources.course & " " & CurrentDKDCv.course
 
-                Temp = Temp & Environment.NewLine & SiMon_Languages.My.Resources.Resources.unit & " " & CurrentDKDCv.Einheit
+                Temp = Temp & Environment.NewLine & SiMon_Languages.Resources.unit & " " & CurrentDKDCv.Einheit
                 Temp = Temp & Environment.NewLine & "Min: " & CurrentDKDCv.minValue
                 Temp = Temp & Environment.NewLine & "Max: " & CurrentDKDCv.maxValue
                 Temp = Temp & Environment.NewLine & "onlyonchange: " & CurrentDKDCv.onlyOnChange.ToString
-                Temp = Temp & Environment.NewLine & SiMon_Languages.My.Resources.Resources.time_period & " " & CurrentDKDCv.timePeriod.ToString
+                Temp = Temp & Environment.NewLine & SiMon_Languages.Resources.time_period & " " & CurrentDKDCv.timePeriod.ToString
 
                 ' GetPosition is relative to this control, and PointToScreen turns it into screen
                 ' coordinates so the popup opens at the cursor.

@@ -17,7 +17,7 @@ Public Class simonMacroManager
 #Region "TargetMacro"
 
     Public Shared ReadOnly TargetMacroProperty As DependencyProperty =
-    DependencyProperty.Register("TargetMacro", GetType(String), GetType(simonButton),
+    DependencyProperty.Register("TargetMacro", GetType(String), GetType(simonMacroManager),
     New FrameworkPropertyMetadata("", FrameworkPropertyMetadataOptions.AffectsRender,
     New PropertyChangedCallback(AddressOf TargetMacroChanged)))
 
@@ -63,7 +63,7 @@ Public Class simonMacroManager
                         Dim pc As New ParserContext
                         pc.XmlnsDictionary.Add("", "http://schemas.microsoft.com/winfx/2006/xaml/presentation")
                         pc.XmlnsDictionary.Add("x", "http://schemas.microsoft.com/winfx/2006/xaml")
-                        pc.XmlnsDictionary.Add("SimonVis", "clr-namespace:SimonVis;assembly=SimonVis")
+                        pc.XmlnsDictionary.Add("SimonVis", "clr-namespace:SimonVis;assembly=SiMon_ViewerLibrary")
                         Dim StreamXaml As Stream = New MemoryStream(System.Text.Encoding.UTF8.GetBytes(MacroVorlage.MacroXAML))
 
                         gdMacManMain.Children.Add(System.Windows.Markup.XamlReader.Load(StreamXaml, pc))

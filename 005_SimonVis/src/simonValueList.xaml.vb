@@ -143,7 +143,7 @@ Partial Public Class simonValueList
                 ' name between dollar signs, and the list gets an empty collection.
                 If myCache.NewDKCacheDictionary.TryGetValue(myDataKonfig, myDataKonfigItem) Then
                     lbDK.Content = myDataKonfigItem.bez
-                    Dim myListOfValue = Await Task.Run(Function() mySender.RequestValueListAndWaitForAnswer(myDataKonfig, myLastValue))
+                    Dim myListOfValue = Await Task.Run(Function() mySender.RequestValueListAndWaitForAnswer(myDataKonfig, myLastValue, System.Threading.CancellationToken.None))
                     ' A Nothing answer keeps the empty collection, so ItemsSource is never set to
                     ' Nothing here.
                     If myListOfValue IsNot Nothing Then

@@ -262,18 +262,18 @@ DefaultValue:=0, Flags:=FrameworkPropertyMetadataOptions.AffectsRender, property
                         Integer.TryParse(myDK.ID, aint)
 
                         Select Case valuetyp
-                            Case clsDataKonfig.ValueTypeEnum.Int32Aktor 'Integer 4byte / Int32
+                            Case clsDataKonfig.DataKonfigTyp._Integer 'Integer 4byte / Int32
                                 ' Int32 and Boolean targets both go through this Integer. A
                                 ' fractional NewValue such as "10.5" fails to parse and leaves 0,
                                 ' so Int32 targets need whole-number steps and limits.
                                 Integer.TryParse(NewValue, aboolean)
-                            Case clsDataKonfig.ValueTypeEnum.Boolean
+                            Case clsDataKonfig.DataKonfigTyp._Bool
                                 Integer.TryParse(NewValue, aboolean)
-                            Case clsDataKonfig.ValueTypeEnum.Double 'Double oder float
+                            Case clsDataKonfig.DataKonfigTyp._Numeric 'Double oder float
                                 Double.TryParse(NewValue, adouble)
-                            Case clsDataKonfig.ValueTypeEnum.String
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 astring = NewValue
-                            Case clsDataKonfig.ValueTypeEnum.Text
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 astring = NewValue
                         End Select
 
@@ -291,15 +291,15 @@ DefaultValue:=0, Flags:=FrameworkPropertyMetadataOptions.AffectsRender, property
 
                         ' Any value type not listed here is logged but never posted.
                         Select Case valuetyp
-                            Case clsDataKonfig.ValueTypeEnum.Int32Aktor 'Integer 4byte / Int32
+                            Case clsDataKonfig.DataKonfigTyp._Integer 'Integer 4byte / Int32
                                 theConnection.PostDKToWebsocket(myDK, aboolean, "")
-                            Case clsDataKonfig.ValueTypeEnum.Boolean
+                            Case clsDataKonfig.DataKonfigTyp._Bool
                                 theConnection.PostDKToWebsocket(myDK, aboolean, "")
-                            Case clsDataKonfig.ValueTypeEnum.Double 'Double oder float
+                            Case clsDataKonfig.DataKonfigTyp._Numeric 'Double oder float
                                 theConnection.PostDKToWebsocket(myDK, adouble, "")
-                            Case clsDataKonfig.ValueTypeEnum.String
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 theConnection.PostDKToWebsocket(myDK, astring, "")
-                            Case clsDataKonfig.ValueTypeEnum.Text
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 theConnection.PostDKToWebsocket(myDK, astring, "")
                         End Select
                     Next
@@ -344,15 +344,15 @@ DefaultValue:=0, Flags:=FrameworkPropertyMetadataOptions.AffectsRender, property
                         Integer.TryParse(myDK.ID, aint)
 
                         Select Case valuetyp
-                            Case clsDataKonfig.ValueTypeEnum.Int32Aktor 'Integer 4byte / Int32
+                            Case clsDataKonfig.DataKonfigTyp._Integer 'Integer 4byte / Int32
                                 Integer.TryParse(NewValue, aboolean)
-                            Case clsDataKonfig.ValueTypeEnum.Boolean
+                            Case clsDataKonfig.DataKonfigTyp._Bool
                                 Integer.TryParse(NewValue, aboolean)
-                            Case clsDataKonfig.ValueTypeEnum.Double 'Double oder float
+                            Case clsDataKonfig.DataKonfigTyp._Numeric 'Double oder float
                                 Double.TryParse(NewValue, adouble)
-                            Case clsDataKonfig.ValueTypeEnum.String
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 astring = NewValue
-                            Case clsDataKonfig.ValueTypeEnum.Text
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 astring = NewValue
                         End Select
 
@@ -365,15 +365,15 @@ DefaultValue:=0, Flags:=FrameworkPropertyMetadataOptions.AffectsRender, property
                         Debug.Print(myDK.LastValue & " " & NewValue)
 
                         Select Case valuetyp
-                            Case clsDataKonfig.ValueTypeEnum.Int32Aktor 'Integer 4byte / Int32
+                            Case clsDataKonfig.DataKonfigTyp._Integer 'Integer 4byte / Int32
                                 theConnection.PostDKToWebsocket(myDK, aboolean, "")
-                            Case clsDataKonfig.ValueTypeEnum.Boolean
+                            Case clsDataKonfig.DataKonfigTyp._Bool
                                 theConnection.PostDKToWebsocket(myDK, aboolean, "")
-                            Case clsDataKonfig.ValueTypeEnum.Double 'Double oder float
+                            Case clsDataKonfig.DataKonfigTyp._Numeric 'Double oder float
                                 theConnection.PostDKToWebsocket(myDK, adouble, "")
-                            Case clsDataKonfig.ValueTypeEnum.String
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 theConnection.PostDKToWebsocket(myDK, astring, "")
-                            Case clsDataKonfig.ValueTypeEnum.Text
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 theConnection.PostDKToWebsocket(myDK, astring, "")
                         End Select
                     Next

@@ -54,7 +54,7 @@ Public Class simonComboBox
                                DependencyProperty.Register(
                                NameOf(ValueList),
                                GetType(String),
-                               GetType(simonInclude),
+                               GetType(simonComboBox),
                                New FrameworkPropertyMetadata(String.Empty _
                                                              , FrameworkPropertyMetadataOptions.BindsTwoWayByDefault _
                                                              , New PropertyChangedCallback(AddressOf ValueListChanged) _

@@ -11,7 +11,7 @@ Public Class winEnterPasswordDialog
 
     End Sub
 
-    Private Sub OK_Button_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub OK_Button_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         CheckPasswords()
     End Sub
 
@@ -29,11 +29,11 @@ Public Class winEnterPasswordDialog
             Me.DialogResult = True
             Me.Close()
         Else
-            MessageBox.Show(Resources.password_not_correct, Resources.password_not_correct, MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(SiMon_Languages.Resources.password_not_correct, SiMon_Languages.Resources.password_not_correct, MessageBoxButton.OK, MessageBoxImage.Error)
         End If
     End Sub
 
-    Private Sub Cancel_Button_Clicked(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub Cancel_Button_Clicked(sender As Object, e As System.Windows.RoutedEventArgs)
 
         ' False tells the ShowDialog caller that the entry was cancelled.
         Me.DialogResult = False
@@ -43,7 +43,7 @@ Public Class winEnterPasswordDialog
     Private Sub Window_KeyDown(sender As System.Object, e As System.Windows.Input.KeyEventArgs)
         Try
             Select Case e.Key
-                Case Is = Windows.Input.Key.Enter
+                Case Is = System.Windows.Input.Key.Enter
                     CheckPasswords()
             End Select
         Catch ex As Exception

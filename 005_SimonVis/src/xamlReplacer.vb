@@ -227,7 +227,7 @@ Public Class XamlReplacer
                     foundDK.ID > 0 Then
                     _Cache.DKCacheAdd(foundDK, False)
                 Else
-                    Dim neu = AddTempDataKonfig(sName, sName, "0", clsDataKonfig.DataKonfigTyp.Numeric)
+                    Dim neu = AddTempDataKonfig(sName, sName, "0", clsDataKonfig.DataKonfigTyp._Numeric)
                     Return neu
                 End If
             End If
@@ -247,7 +247,7 @@ Public Class XamlReplacer
     ''' </summary>
     Friend Function AddTempDataKonfig(
         Bez As String, sName As String, Value As String,
-        Optional valtyp As clsDataKonfig.DataKonfigTyp = clsDataKonfig.DataKonfigTyp.Text) _
+        Optional valtyp As clsDataKonfig.DataKonfigTyp = clsDataKonfig.DataKonfigTyp._String) _
     As clsDataKonfig
 
         Dim neu As New clsDataKonfig
@@ -258,24 +258,24 @@ Public Class XamlReplacer
             neu.ToRefresh = 0
             neu.history = 0
             Select Case valtyp
-                Case clsDataKonfig.DataKonfigTyp.Bool
-                    neu.set_lastvaluebool(True, 1, Integer.Parse(Value))
-                    neu.valuetyp = clsDataKonfig.DataKonfigTyp.Bool
-                Case clsDataKonfig.DataKonfigTyp.[Integer]
-                    neu.set_lastvalueint(True, 1, Long.Parse(Value))
-                    neu.valuetyp = clsDataKonfig.DataKonfigTyp.[Integer]
-                Case clsDataKonfig.DataKonfigTyp.Text
-                    neu.set_lastvaluetext(True, 1, Value)
-                    neu.valuetyp = clsDataKonfig.DataKonfigTyp.Text
-                Case clsDataKonfig.DataKonfigTyp.Numeric
-                    neu.set_lastvaluenumeric(True, 1, Double.Parse(Value))
-                    neu.valuetyp = clsDataKonfig.DataKonfigTyp.Numeric
-                Case clsDataKonfig.DataKonfigTyp.DateTimeString
-                    neu.set_lastvaluetext(True, 1, Value)
-                    neu.valuetyp = clsDataKonfig.DataKonfigTyp.DateTimeString
-                Case clsDataKonfig.DataKonfigTyp.String
-                    neu.set_lastvaluetext(True, 1, Value)
-                    neu.valuetyp = clsDataKonfig.DataKonfigTyp.String
+                Case clsDataKonfig.DataKonfigTyp._Bool
+                    neu.lastvaluebool(True, 1) = Integer.Parse(Value)
+                    neu.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
+                Case clsDataKonfig.DataKonfigTyp._Integer
+                    neu.lastvalueint(True, 1) = Long.Parse(Value)
+                    neu.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
+                Case clsDataKonfig.DataKonfigTyp._String
+                    neu.lastvaluetext(True, 1) = Value
+                    neu.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._Numeric
+                    neu.lastvaluenumeric(True, 1) = Double.Parse(Value)
+                    neu.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
+                Case clsDataKonfig.DataKonfigTyp._DateTime
+                    neu.lastvaluetext(True, 1) = Value
+                    neu.valuetyp = clsDataKonfig.DataKonfigTyp._DateTime
+                Case clsDataKonfig.DataKonfigTyp._String
+                    neu.lastvaluetext(True, 1) = Value
+                    neu.valuetyp = clsDataKonfig.DataKonfigTyp._String
             End Select
             _Cache.DKCacheAdd(neu, False)
         Catch ex As Exception
@@ -414,7 +414,7 @@ Public Class XamlReplacer
                                                               Dim compareOp = VersionCompareOperator.GreaterOrEqual '(same as default if tag only contains '1.00' => GreaterOrEqual)
                                                               ' The default also applies when the operator text is
                                                               ' not recognised.
-                                                              Dim optModel = compareOperator.GetVersionCompareOperator()
+                                                              Dim optModel = GetVersionCompareOperator(compareOperator)
                                                               If optModel.HasValue Then
                                                                   compareOp = optModel.Value
                                                               End If
@@ -458,9 +458,9 @@ Public Class XamlReplacer
     Friend Shared Function CheckVersions(v1 As System.Version, v2 As System.Version, op As VersionCompareOperator, significantParts As Integer) As Boolean
 
         Select Case op
-            Case VersionCompareOperator.Equals
+            Case VersionCompareOperator.Equal
                 Return v1.IsEqualTo(v2, significantParts)
-            Case VersionCompareOperator.NotEquals
+            Case VersionCompareOperator.NotEqual
                 Return v1.IsNotEqualTo(v2, significantParts)
             Case VersionCompareOperator.Greater
                 Return v1.IsGreaterThan(v2, significantParts)
