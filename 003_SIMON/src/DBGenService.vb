@@ -24,7 +24,7 @@ Public Class DBGenService
                 db = New SQLDBHandlingFirebird(input, CallBaseInit)
             Case enumDBType.SQLServer
                 db = New SQLDBHandlingSQLServer(input, CallBaseInit)
-            Case enumDBType.MemoryDB
+            Case enumDBType.memory
                 db = New SQLDBHandlingMemory(input, CallBaseInit)
             ' An unknown DBType is only logged and nothing is thrown.
             Case Else

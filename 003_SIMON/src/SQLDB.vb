@@ -8,7 +8,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' Never throws: on error, or when no 'version' row exists, the caller gets a default
     ''' clsXNSystem instead.
     ''' </summary>
-    Public Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.productdb) As clsXNSystem
+    Public Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As clsXNSystem
         Dim reader As SqlDataReader = Nothing
         Dim cmd As New SqlCommand
         Dim xnSys As New clsXNSystem

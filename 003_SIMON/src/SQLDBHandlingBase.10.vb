@@ -29,7 +29,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         ' The whole table is replaced. After the delete, only the rows from this payload
         ' remain.
-        DeleteAllFromTable("TCONFIGAPIMETHOD", DBConnectionType.Standard)
+        DeleteAllFromTable("TCONFIGAPIMETHOD", DBConnectionType.ConfigConnection)
 
         For Each myMeth In myConfigApiMethods
             schreibeConfigApiMethod(myMeth)
@@ -45,7 +45,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         Dim myConfigAPIClass = Deserialize(Of ObservableCollection(Of clsConfigApiClass))(DecompressString(messageArgs.MyData.GetValue("value").ToString))
 
-        DeleteAllFromTable("TCONFIGAPICLASS", DBConnectionType.Standard)
+        DeleteAllFromTable("TCONFIGAPICLASS", DBConnectionType.ConfigConnection)
 
         For Each myApiClass In myConfigAPIClass
             schreibeConfigApiClass(myApiClass)
@@ -59,7 +59,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         Dim myConfigCMICGINet = Deserialize(Of ObservableCollection(Of clsConfigCMICGINET))(DecompressString(messageArgs.MyData.GetValue("value").ToString))
 
-        DeleteAllFromTable("TCONFIGCMICGINET", DBConnectionType.Standard)
+        DeleteAllFromTable("TCONFIGCMICGINET", DBConnectionType.ConfigConnection)
 
         For Each myObj In myConfigCMICGINet
             ' The incoming ID is reset to 0 before writing, so the sender's row IDs are not
@@ -79,7 +79,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         Dim myConfigCMICGINet = Deserialize(Of ObservableCollection(Of clsConfigCMICGINET))(messageArgs.MyData.GetValue("value").ToString)
 
-        DeleteAllFromTable("TCONFIGCMICGINET", DBConnectionType.Standard)
+        DeleteAllFromTable("TCONFIGCMICGINET", DBConnectionType.ConfigConnection)
 
         For Each myObj In myConfigCMICGINet
             myObj.ID = 0
@@ -94,7 +94,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         Dim myConfigCMICGIData = Deserialize(Of ObservableCollection(Of clsConfigCMICGIDATA))(DecompressString(messageArgs.MyData.GetValue("value").ToString))
 
-        DeleteAllFromTable("TCONFIGCMICGIDATA", DBConnectionType.Standard)
+        DeleteAllFromTable("TCONFIGCMICGIDATA", DBConnectionType.ConfigConnection)
 
         For Each myObj In myConfigCMICGIData
             myObj.ID = 0
@@ -112,7 +112,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         Dim myConfigCMICGIData = Deserialize(Of ObservableCollection(Of clsConfigCMICGIDATA))(messageArgs.MyData.GetValue("value").ToString)
 
-        DeleteAllFromTable("TCONFIGCMICGIDATA", DBConnectionType.Standard)
+        DeleteAllFromTable("TCONFIGCMICGIDATA", DBConnectionType.ConfigConnection)
 
         For Each myObj In myConfigCMICGIData
             myObj.ID = 0
@@ -129,10 +129,10 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         ' Read and write UDP lists share clsConfigUDPCMI. The CMIwrite argument selects the
         ' table the entry goes to, matching the one cleared here.
-        DeleteAllFromTable("TCONFIGUDPCMIWRITE", DBConnectionType.Standard)
+        DeleteAllFromTable("TCONFIGUDPCMIWRITE", DBConnectionType.ConfigConnection)
 
         For Each myObj In myCMIUDPWrite
-            schreibeUDPCMI(myObj, clsConfigUDPCMI.CMIReadWrite.CMIwrite)
+            schreibeUDPCMI(myObj, clsConfigUDPCMI.CMIReadWrite.write)
         Next
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -143,10 +143,10 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         Dim myCMIUDPWrite = Deserialize(Of ObservableCollection(Of clsConfigUDPCMI))(messageArgs.MyData.GetValue("value").ToString)
 
-        DeleteAllFromTable("TCONFIGUDPCMIWRITE", DBConnectionType.Standard)
+        DeleteAllFromTable("TCONFIGUDPCMIWRITE", DBConnectionType.ConfigConnection)
 
         For Each myObj In myCMIUDPWrite
-            schreibeUDPCMI(myObj, clsConfigUDPCMI.CMIReadWrite.CMIwrite)
+            schreibeUDPCMI(myObj, clsConfigUDPCMI.CMIReadWrite.write)
         Next
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -159,10 +159,10 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         ' The CMIread argument pairs these entries with TCONFIGUDPCMIREAD, the table cleared
         ' here.
-        DeleteAllFromTable("TCONFIGUDPCMIREAD", DBConnectionType.Standard)
+        DeleteAllFromTable("TCONFIGUDPCMIREAD", DBConnectionType.ConfigConnection)
 
         For Each myObj In myCMIUDPRead
-            schreibeUDPCMI(myObj, clsConfigUDPCMI.CMIReadWrite.CMIread)
+            schreibeUDPCMI(myObj, clsConfigUDPCMI.CMIReadWrite.read)
         Next
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -173,10 +173,10 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         Dim myCMIUDPRead = Deserialize(Of ObservableCollection(Of clsConfigUDPCMI))(messageArgs.MyData.GetValue("value").ToString)
 
-        DeleteAllFromTable("TCONFIGUDPCMIREAD", DBConnectionType.Standard)
+        DeleteAllFromTable("TCONFIGUDPCMIREAD", DBConnectionType.ConfigConnection)
 
         For Each myObj In myCMIUDPRead
-            schreibeUDPCMI(myObj, clsConfigUDPCMI.CMIReadWrite.CMIread)
+            schreibeUDPCMI(myObj, clsConfigUDPCMI.CMIReadWrite.read)
         Next
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -197,7 +197,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             myObj.ID = 0
             ' The export's data configurations are dropped by name before it is written. The
             ' ones sent with it then replace the old ones instead of adding to them.
-            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & Replace(myObj.sName, "'", "''") & "'", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & Replace(myObj.sName, "'", "''") & "'", DBConnectionType.ConfigConnection, Nothing)
             schreibeExport(myObj)
 
             ' The names build a quoted, comma-separated SQL list with single quotes doubled.
@@ -212,13 +212,13 @@ Partial Public MustInherit Class SQLDBHandlingBase
         ' An empty list means the payload held no exports. Both tables are then cleared, since
         ' NOT IN () would not be valid SQL.
         If Not String.IsNullOrEmpty(myWhereCondition) Then
-            DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
 
             ' Lösche Filter, die in der Konfiguration nicht mehr vorhanden sind
-            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
-            DeleteAllFromTable("TEXPORT", DBConnectionType.Standard)
-            DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.Standard)
+            DeleteAllFromTable("TEXPORT", DBConnectionType.ConfigConnection)
+            DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.ConfigConnection)
         End If
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -235,7 +235,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         For Each myObj In myExports
             myObj.ID = 0
-            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & Replace(myObj.sName, "'", "''") & "'", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & Replace(myObj.sName, "'", "''") & "'", DBConnectionType.ConfigConnection, Nothing)
             schreibeExport(myObj)
 
             If String.IsNullOrEmpty(myWhereCondition) Then
@@ -246,13 +246,13 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Next
 
         If Not String.IsNullOrEmpty(myWhereCondition) Then
-            DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
 
             ' Lösche Filter, die in der Konfiguration nicht mehr vorhanden sind
-            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
-            DeleteAllFromTable("TEXPORT", DBConnectionType.Standard)
-            DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.Standard)
+            DeleteAllFromTable("TEXPORT", DBConnectionType.ConfigConnection)
+            DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.ConfigConnection)
         End If
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -280,9 +280,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Next
 
         If Not String.IsNullOrEmpty(myWhereCondition) Then
-            DoExecuteNonQuery("DELETE FROM TMACROS WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TMACROS WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
-            DeleteAllFromTable("TMACROS", DBConnectionType.Standard)
+            DeleteAllFromTable("TMACROS", DBConnectionType.ConfigConnection)
         End If
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -309,9 +309,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Next
 
         If Not String.IsNullOrEmpty(myWhereCondition) Then
-            DoExecuteNonQuery("DELETE FROM TMACROS WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TMACROS WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
-            DeleteAllFromTable("TMACROS", DBConnectionType.Standard)
+            DeleteAllFromTable("TMACROS", DBConnectionType.ConfigConnection)
         End If
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -338,9 +338,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Next
 
         If Not String.IsNullOrEmpty(myWhereCondition) Then
-            DoExecuteNonQuery("DELETE FROM TMACROVORLAGEN WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TMACROVORLAGEN WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
-            DeleteAllFromTable("TMACROVORLAGEN", DBConnectionType.Standard)
+            DeleteAllFromTable("TMACROVORLAGEN", DBConnectionType.ConfigConnection)
         End If
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -364,9 +364,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Next
 
         If Not String.IsNullOrEmpty(myWhereCondition) Then
-            DoExecuteNonQuery("DELETE FROM TMACROVORLAGEN WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TMACROVORLAGEN WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
-            DeleteAllFromTable("TMACROVORLAGEN", DBConnectionType.Standard)
+            DeleteAllFromTable("TMACROVORLAGEN", DBConnectionType.ConfigConnection)
         End If
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -399,9 +399,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Next
 
         If Not String.IsNullOrEmpty(myWhereCondition) Then
-            DoExecuteNonQuery("DELETE FROM TMAILING WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TMAILING WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
-            DeleteAllFromTable("TMAILING", DBConnectionType.Standard)
+            DeleteAllFromTable("TMAILING", DBConnectionType.ConfigConnection)
         End If
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -431,9 +431,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Next
 
         If Not String.IsNullOrEmpty(myWhereCondition) Then
-            DoExecuteNonQuery("DELETE FROM TMAILING WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TMAILING WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
-            DeleteAllFromTable("TMAILING", DBConnectionType.Standard)
+            DeleteAllFromTable("TMAILING", DBConnectionType.ConfigConnection)
         End If
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -469,9 +469,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
         ' Otherwise the else branch clears the table, because NOT IN () would not be valid
         ' SQL.
         If Not String.IsNullOrEmpty(myWhereCondition) Then
-            DoExecuteNonQuery("DELETE FROM TDATAKONFIG WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TDATAKONFIG WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
-            DeleteAllFromTable("TDATAKONFIG", DBConnectionType.Standard)
+            DeleteAllFromTable("TDATAKONFIG", DBConnectionType.ConfigConnection)
         End If
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -500,9 +500,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Next
 
         If Not String.IsNullOrEmpty(myWhereCondition) Then
-            DoExecuteNonQuery("DELETE FROM TDATAKONFIG WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.Standard, Nothing)
+            DoExecuteNonQuery("DELETE FROM TDATAKONFIG WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
-            DeleteAllFromTable("TDATAKONFIG", DBConnectionType.Standard)
+            DeleteAllFromTable("TDATAKONFIG", DBConnectionType.ConfigConnection)
         End If
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -522,7 +522,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         CryptSpecifiedXNSystemValues(myXNSystem)
 
         For Each xnSystem In myXNSystem
-            schreibeXNSystem(xnSystem, DBConnectionType.Standard)
+            schreibeXNSystem(xnSystem, DBConnectionType.ConfigConnection)
         Next
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")
@@ -539,7 +539,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         CryptSpecifiedXNSystemValues(myXNSystem)
 
         For Each xnSystem In myXNSystem
-            schreibeXNSystem(xnSystem, DBConnectionType.Standard)
+            schreibeXNSystem(xnSystem, DBConnectionType.ConfigConnection)
         Next
 
         SendWebsocketToSingle("increaseimportcount", "0", messageArgs.MySocket, "d", "0")

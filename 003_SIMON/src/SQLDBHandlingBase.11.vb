@@ -514,9 +514,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 ' or "" gives no filters at all.
                 Dim MyFilterList() As String = StrValue.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
                 If MyFilterList.Count > 0 Then
-                    ' Keeps a config when the text of its iSType contains any filter, using a
-                    ' case-sensitive match. Configs with directionFilter BOTH are always kept.
-                    tmpconfigs = tmpconfigs.Where(Function(c As clsDataKonfig) (MyFilterList.Any(Function(filter As String) c.iSType.ToString.Contains(filter) OrElse c.directionFilter = DirectionFilterType.BOTH))).ToList
+                    ' Keeps a config when the text of its value type (e.g. "_Numeric") contains any
+                    ' filter, using a case-sensitive match.
+                    tmpconfigs = tmpconfigs.Where(Function(c As clsDataKonfig) (MyFilterList.Any(Function(filter As String) c.valuetyp.ToString.Contains(filter)))).ToList
                 Else
                     ' A "v" value with no usable filter returns an empty list, not the full one.
                     tmpconfigs.Clear()

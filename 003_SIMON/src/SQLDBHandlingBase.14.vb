@@ -4,7 +4,6 @@ Imports System.Linq
 Imports PelnoVia
 Partial Public MustInherit Class SQLDBHandlingBase
 
-    Public MustOverride Function UserLogin(USER As clsUser) As Long
 
     Public Class clsDBUpdate
         Private Sub New()
@@ -69,7 +68,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     Dim BildName = fullplaceholder.Replace("<SimonImg:", "").Replace("/>", "")
                     Dim replacestring As String = ""
                     If Not String.IsNullOrEmpty(BildName) Then
-                        Dim b = allbilder.FirstOrDefault(Function(x) x.sName = BildName)
+                        Dim b = allbilder.FirstOrDefault(Function(x) x.Orgname = BildName)
                         'Base64 ermitteln
                         If Not IsNothing(b) Then
                             Try
@@ -105,7 +104,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     If Not _newDataConfigCache.TryGetValue(dkname, dkObj) Then
                         'Hier kann der Fall sein, dass bei erstmaligem Start die Datenkonfigs noch nicht vollständig erstellt sind. Daher temporäre noch hinzufügen.
                         'Eigentliche Erstellung erfolgt in Form von neu einlesen nach Hinzufügen einer neuen Datenkonfig.
-                        dkObj = AddTempDataKonfig(dkname, dkname, "0", 0, 0, 0, 0, clsDataKonfig.DataKonfigTyp.real, "")
+                        dkObj = AddTempDataKonfig(dkname, dkname, "0", 0, 0, 0, 0, clsDataKonfig.DataKonfigTyp._Numeric, "")
                     End If
                     'Wenn kein Datenkonfig vorhanden dann ignorieren
                     If Not IsNothing(dkObj) Then
@@ -115,15 +114,15 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         If DKTokens.Count >= 3 Then dkTime = DKTokens(2)
 
                         Select Case dkObj.valuetyp
-                            Case clsDataKonfig.DataKonfigTyp.integer
+                            Case clsDataKonfig.DataKonfigTyp._Bool
                                 schreibeDataWert2DB_byDataKonfig(dkObj, dkObj.valuetyp, Date.Parse(dkTime), 0, Integer.Parse(dkvalue), 0.0, "", True, False)
-                            Case clsDataKonfig.DataKonfigTyp.bigint
+                            Case clsDataKonfig.DataKonfigTyp._Integer
                                 schreibeDataWert2DB_byDataKonfig(dkObj, dkObj.valuetyp, Date.Parse(dkTime), Integer.Parse(dkvalue), 0, 0.0, "", True, False)
-                            Case clsDataKonfig.DataKonfigTyp.real
+                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                 schreibeDataWert2DB_byDataKonfig(dkObj, dkObj.valuetyp, Date.Parse(dkTime), 0, 0, Double.Parse(dkvalue), "", True, False)
-                            Case clsDataKonfig.DataKonfigTyp.text
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 schreibeDataWert2DB_byDataKonfig(dkObj, dkObj.valuetyp, Date.Parse(dkTime), 0, 0, 0.0, dkvalue, True, False)
-                            Case clsDataKonfig.DataKonfigTyp.textera
+                            Case clsDataKonfig.DataKonfigTyp._XAML
                                 schreibeDataWert2DB_byDataKonfig(dkObj, dkObj.valuetyp, Date.Parse(dkTime), 0, 0, 0.0, dkvalue, True, False)
                         End Select
                     End If
@@ -146,15 +145,15 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Dim dk As clsDataKonfig = Nothing
         If Not IsNothing(_newDataConfigCache) AndAlso _newDataConfigCache.TryGetValue(dkname, dk) Then
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.integer
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     schreibeDataWert2DB_byDataKonfig(dk, dk.valuetyp, Date.Parse(dkTime), 0, Integer.Parse(dkvalue), 0, "", False, False)
-                Case clsDataKonfig.DataKonfigTyp.bigint
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     schreibeDataWert2DB_byDataKonfig(dk, dk.valuetyp, Date.Parse(dkTime), Integer.Parse(dkvalue), 0, 0, "", False, False)
-                Case clsDataKonfig.DataKonfigTyp.real
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     schreibeDataWert2DB_byDataKonfig(dk, dk.valuetyp, Date.Parse(dkTime), 0, 0, Double.Parse(dkvalue), "", False, False)
-                Case clsDataKonfig.DataKonfigTyp.text
+                Case clsDataKonfig.DataKonfigTyp._String
                     schreibeDataWert2DB_byDataKonfig(dk, dk.valuetyp, Date.Parse(dkTime), 0, 0, 0, dkvalue, False, False)
-                Case clsDataKonfig.DataKonfigTyp.textera
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     schreibeDataWert2DB_byDataKonfig(dk, dk.valuetyp, Date.Parse(dkTime), 0, 0, 0, dkvalue, False, False)
             End Select
             dk = Nothing
@@ -223,7 +222,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Dim tmpstr As String = messageArgs.MyData.GetValue("value").ToString
         Dim WebMessageTokens() As String = tmpstr.Split(New String() {"|simonsplit|"}, StringSplitOptions.RemoveEmptyEntries)
 
-        Dim u = LoadUser(False).FirstOrDefault(Function(x) x.sBenutzername = WebMessageTokens(0))
+        Dim u = LoadUser(False).FirstOrDefault(Function(x) x.Benutzername = WebMessageTokens(0))
         If Not IsNothing(u) Then
             u.SetPassword(WebMessageTokens(1))
             schreibeUserByUsername(u)
@@ -421,8 +420,8 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Dim tname As String = "xnsystem"
         Try
             Select Case ConnType
-                Case DBConnectionType.Default : tname = "xnsystemconfig"
-                Case DBConnectionType.History : tname = "xnsystemhistory"
+                Case DBConnectionType.ConfigConnection : tname = "xnsystemconfig"
+                Case DBConnectionType.HistoryConnection : tname = "xnsystemhistory"
             End Select
 
         Catch ex As Exception

@@ -182,10 +182,10 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Try
 
             '1. Read the DBVersion of both DBs
-            Dim HistoryDBVersion As String = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.HistoryDB)
+            Dim HistoryDBVersion As String = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.HistoryConnection)
             ' Both databases must report the same version text; a mismatch returns before any step
             ' runs.
-            Dim AktualDBversion As String = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.ConfigDB)
+            Dim AktualDBversion As String = ReadTableXNSystemVarTXT("version", "0", DBConnectionType.ConfigConnection)
             If AktualDBversion = HistoryDBVersion Then
                 Me.DBVersion = AktualDBversion
             Else
@@ -222,7 +222,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     tempUpdate.targetFunction.Invoke(DBUpdateResult)
                     If DBUpdateResult = 0 Then
                         'sucessfull
-                        DBUpdateResult = setDBVersion(tempUpdate.targetVersion, DBConnectionType.ConfigDB) + setDBVersion(tempUpdate.targetVersion, DBConnectionType.HistoryDB)
+                        DBUpdateResult = setDBVersion(tempUpdate.targetVersion, DBConnectionType.ConfigConnection) + setDBVersion(tempUpdate.targetVersion, DBConnectionType.HistoryConnection)
 
                         ' A nonzero sum ends the chain, and DBVersion stays at the step's starting
                         ' version.
@@ -264,7 +264,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         Try
             'History DB anlegen falls nicht vorhanden
-            Select Case GibtsTabelleNew(getXNSystemNameByConnType(DBConnectionType.HistoryDB), DBConnectionType.HistoryDB)
+            Select Case GibtsTabelleNew(getXNSystemNameByConnType(DBConnectionType.HistoryConnection), DBConnectionType.HistoryConnection)
                 Case -99
                     resulthistroydb = -99
                 Case -1
@@ -276,7 +276,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             End Select
 
             'Configuration DB anlegen falls nicht vorhanden
-            Select Case GibtsTabelleNew(getXNSystemNameByConnType(DBConnectionType.ConfigDB), DBConnectionType.ConfigDB)
+            Select Case GibtsTabelleNew(getXNSystemNameByConnType(DBConnectionType.ConfigConnection), DBConnectionType.ConfigConnection)
                 Case -99
                     resultconfigdb = -99
                 Case -1
@@ -344,32 +344,32 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 If Not IsNothing(tempCon.m_IgnoreValuesList) Then
                     'Zu beginn prüfen ob unser Wert Ignoriert wird, dann direkt beenden!
                     Select Case tempCon.valuetyp
-                        Case clsDataKonfig.DataKonfigTyp.bool
+                        Case clsDataKonfig.DataKonfigTyp._Bool
                             For Each myString As String In tempCon.m_IgnoreValuesList
                                 Dim myIgnoreValue As Integer
                                 If Integer.TryParse(myString, myIgnoreValue) Then
                                     If _WertBool = myIgnoreValue Then Return 0
                                 End If
                             Next
-                        Case clsDataKonfig.DataKonfigTyp.zaehler
+                        Case clsDataKonfig.DataKonfigTyp._Integer
                             For Each myString As String In tempCon.m_IgnoreValuesList
                                 Dim myIgnoreValue As Integer
                                 If Integer.TryParse(myString, myIgnoreValue) Then
                                     If _WertInt = myIgnoreValue Then Return 0
                                 End If
                             Next
-                        Case clsDataKonfig.DataKonfigTyp.nummeric
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
                             For Each myString As String In tempCon.m_IgnoreValuesList
                                 Dim myIgnoreValue As Double
                                 If Double.TryParse(myString, myIgnoreValue) Then
                                     If _WertNumeric = myIgnoreValue Then Return 0
                                 End If
                             Next
-                        Case clsDataKonfig.DataKonfigTyp.text
+                        Case clsDataKonfig.DataKonfigTyp._String
                             For Each myString As String In tempCon.m_IgnoreValuesList
                                 If _WertText = myString Then Return 0
                             Next
-                        Case clsDataKonfig.DataKonfigTyp.longtext
+                        Case clsDataKonfig.DataKonfigTyp._XAML
                             For Each myString As String In tempCon.m_IgnoreValuesList
                                 If _WertText = myString Then Return 0
                             Next
@@ -384,12 +384,12 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     ' are kept. Longtext is never range-checked.
                     Select Case tempCon.valuetyp
 
-                        Case clsDataKonfig.DataKonfigTyp.text 'bei text keine Prüfung!
-                        Case clsDataKonfig.DataKonfigTyp.bool
+                        Case clsDataKonfig.DataKonfigTyp._String 'bei text keine Prüfung!
+                        Case clsDataKonfig.DataKonfigTyp._Bool
                             If _WertBool > tempCon.maxValue OrElse _WertBool < tempCon.minValue Then Return 0
-                        Case clsDataKonfig.DataKonfigTyp.zaehler
+                        Case clsDataKonfig.DataKonfigTyp._Integer
                             If _WertInt > tempCon.maxValue OrElse _WertInt < tempCon.minValue Then Return 0
-                        Case clsDataKonfig.DataKonfigTyp.nummeric
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
                             If _WertNumeric > tempCon.maxValue OrElse _WertNumeric < tempCon.minValue Then Return 0
                     End Select
                 End If
@@ -405,9 +405,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     If _Datum <= tempCon.lastvalueupdate.AddSeconds(tempCon.valueChangeTimeRange) Then
                         Dim WertdifferenceCheck As Double = -1 'temporärer Wert um zu checken ob überhaupt eine differenz vorliegt.
                         Select Case tempCon.valuetyp
-                            Case clsDataKonfig.DataKonfigTyp.zaehler
+                            Case clsDataKonfig.DataKonfigTyp._Integer
                                 WertdifferenceCheck = Math.Abs(tempCon.lastvalueint - _WertInt)
-                            Case clsDataKonfig.DataKonfigTyp.nummeric
+                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                 WertdifferenceCheck = Math.Abs(tempCon.lastvaluenumeric - _WertNumeric)
 
                         End Select

@@ -20,7 +20,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     tempCon = tempCon
                 Else
                     Select Case tempCon.valuetyp
-                        Case clsDataKonfig.DataKonfigTyp.Bool
+                        Case clsDataKonfig.DataKonfigTyp._Bool
                             Dim Input As clsWriteAction_Input = New clsWriteAction_Input(_WertBool, _Datum, isUDPReceive, dontTriggerNotify, True)
 
                             ' The chain is built lazily on the first write, inside the lock. After
@@ -35,7 +35,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                                 If myDelegate(tempCon, Input) = False Then Exit For
                             Next
                             Exit Select
-                        Case clsDataKonfig.DataKonfigTyp.Numeric
+                        Case clsDataKonfig.DataKonfigTyp._Numeric
                             Dim Input As clsWriteAction_Input = New clsWriteAction_Input(_WertNumeric, _Datum, isUDPReceive, dontTriggerNotify, True)
 
                             If tempCon.WriteCheckList_Numeric Is Nothing Then WriteActions_GenerateWriteActionsForDK(tempCon)
@@ -44,7 +44,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                                 If myDelegate(tempCon, Input) = False Then Exit For
                             Next
                             Exit Select
-                        Case clsDataKonfig.DataKonfigTyp.Int
+                        Case clsDataKonfig.DataKonfigTyp._Integer
                             Dim Input As clsWriteAction_Input = New clsWriteAction_Input(_WertInt, _Datum, isUDPReceive, dontTriggerNotify, True)
 
                             If tempCon.WriteCheckList_Integer Is Nothing Then WriteActions_GenerateWriteActionsForDK(tempCon)
@@ -53,7 +53,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                                 If myDelegate(tempCon, Input) = False Then Exit For
                             Next
                             Exit Select
-                        Case clsDataKonfig.DataKonfigTyp.String
+                        Case clsDataKonfig.DataKonfigTyp._String
                             Dim Input As clsWriteAction_Input = New clsWriteAction_Input(_WertText, _Datum, isUDPReceive, dontTriggerNotify, True)
 
                             If tempCon.WriteCheckList_String Is Nothing Then WriteActions_GenerateWriteActionsForDK(tempCon)
@@ -62,7 +62,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                                 If myDelegate(tempCon, Input) = False Then Exit For
                             Next
                             Exit Select
-                        Case clsDataKonfig.DataKonfigTyp.Blob
+                        Case clsDataKonfig.DataKonfigTyp._XAML
                             Dim Input As clsWriteAction_Input = New clsWriteAction_Input(_WertText, _Datum, isUDPReceive, dontTriggerNotify, True)
 
                             If tempCon.WriteCheckList_Blob Is Nothing Then WriteActions_GenerateWriteActionsForDK(tempCon)
@@ -103,7 +103,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     Public Sub WriteActions_GenerateWriteActionsForDK(ByRef input As clsDataKonfig)
         Try
             Select Case input.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     input.WriteCheckList_Bool = New List(Of clsDataKonfig.DelegateCheckNoType)
                     ' The incoming date and the configuration's stored date are both cut with the
                     ' same timePeriod. This keeps the later date comparisons on the same time
@@ -135,7 +135,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_SetInCacheWithoutTrigger)
                     input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_TriggerIfNeeded)
                     Exit Select
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     input.WriteCheckList_Numeric = New List(Of clsDataKonfig.DelegateCheckNoType)
                     If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_IgnoreValues)
                     ' The range check is added only when at least one bound is nonzero. With both
@@ -166,7 +166,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_SetInCacheWithoutTrigger)
                     input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_TriggerIfNeeded)
                     Exit Select
-                Case clsDataKonfig.DataKonfigTyp.Int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     input.WriteCheckList_Integer = New List(Of clsDataKonfig.DelegateCheckNoType)
                     If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_IgnoreValues)
                     If input.maxValue <> 0 OrElse input.minValue <> 0 Then input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_MinMaxValues)
@@ -192,7 +192,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_SetInCacheWithoutTrigger)
                     input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_TriggerIfNeeded)
                     Exit Select
-                Case clsDataKonfig.DataKonfigTyp.String
+                Case clsDataKonfig.DataKonfigTyp._String
                     input.WriteCheckList_String = New List(Of clsDataKonfig.DelegateCheckNoType)
                     If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_String.Add(AddressOf WriteAction_String_IgnoreValues)
                     If input.timePeriod <> 0 Then
@@ -216,7 +216,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     input.WriteCheckList_String.Add(AddressOf WriteAction_String_SetInCacheWithoutTrigger)
                     input.WriteCheckList_String.Add(AddressOf WriteAction_String_TriggerIfNeeded)
                     Exit Select
-                Case clsDataKonfig.DataKonfigTyp.Blob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     input.WriteCheckList_Blob = New List(Of clsDataKonfig.DelegateCheckNoType)
                     If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_IgnoreValues)
                     If input.timePeriod <> 0 Then

@@ -270,9 +270,8 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Try
             For Each restrictvalue As String In myDK.m_IgnoreValuesList
                 Dim intrestrict As Integer
-                ' Entries that do not parse are skipped. The parsed number ends up in an Integer
-                ' before it is compared with the whole-number input.
-                If Double.TryParse(restrictvalue, intrestrict) Then
+                ' Entries that do not parse as a whole number are skipped.
+                If Integer.TryParse(restrictvalue, intrestrict) Then
                     If Input.InputValueIntBool = intrestrict Then
                         Return False
                     End If

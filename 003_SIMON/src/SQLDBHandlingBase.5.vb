@@ -12,7 +12,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' </summary>
     Public Sub DeleteAllFromTableHistory(ByVal tablename As String)
         Try
-            DeleteAllFromTable(tablename, DBConnectionType.History_Connection)
+            DeleteAllFromTable(tablename, DBConnectionType.HistoryConnection)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -23,7 +23,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' </summary>
     Public Function DoExecuteReaderHistory(ByVal _statement As String, ByRef commandobj As DbCommand) As DbDataReader
         Try
-            Return DoExecuteReader(_statement, commandobj, DBConnectionType.History_Connection)
+            Return DoExecuteReader(_statement, commandobj, DBConnectionType.HistoryConnection)
         Catch ex As Exception
             LogError(ex, True, False)
             Return Nothing
@@ -35,7 +35,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' </summary>
     Public Function DoExecuteNonQueryHistory(ByVal _statement As String) As Integer
         Try
-            Return DoExecuteNonQuery(_statement, DBConnectionType.History_Connection, Nothing)
+            Return DoExecuteNonQuery(_statement, DBConnectionType.HistoryConnection, Nothing)
         Catch ex As Exception
             LogError(ex, True, False)
             Return 0
@@ -47,7 +47,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' </summary>
     Public Function DoExecuteNonQueryHistory(ByRef commandobj As DbCommand) As Integer
         Try
-            Return DoExecuteNonQuery(commandobj, DBConnectionType.History_Connection)
+            Return DoExecuteNonQuery(commandobj, DBConnectionType.HistoryConnection)
         Catch ex As Exception
             LogError(ex, True, False)
             Return 0
@@ -59,7 +59,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' </summary>
     Public Function DoExecuteScalarHistory(ByVal _statement As String) As Integer
         Try
-            Return DoExecuteScalar(_statement, DBConnectionType.History_Connection, Nothing)
+            Return DoExecuteScalar(_statement, DBConnectionType.HistoryConnection, Nothing)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -71,7 +71,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' </summary>
     Public Function DoExecuteScalarHistory(ByRef commandobj As DbCommand) As Integer
         Try
-            Return DoExecuteScalar(commandobj, DBConnectionType.History_Connection)
+            Return DoExecuteScalar(commandobj, DBConnectionType.HistoryConnection)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -148,7 +148,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     Public Function WriteAction_String_TriggerIfNeeded(ByRef myDK As clsDataKonfig, ByRef Input As clsWriteAction_Input) As Boolean
         'UDP Update or same date and a later value should already transmitted.
         Try
-            myDK.Uebertragung = DataTransmissionType.Transmitted
+            myDK.Uebertragung = 1
             If Input.DontTrigger = False Then
                 myDK.lastvaluetext = Nothing
             End If
@@ -428,7 +428,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     Public Function WriteAction_Blob_TriggerIfNeeded(ByRef myDK As clsDataKonfig, ByRef Input As clsWriteAction_Input) As Boolean
         'UDP Update or same date and a later value should already transmitted.
         Try
-            myDK.Uebertragung = DataTransmissionType.Transmitted
+            myDK.Uebertragung = 1
             If Input.DontTrigger = False Then
                 myDK.lastvaluetext = Nothing
             End If

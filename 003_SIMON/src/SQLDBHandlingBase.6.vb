@@ -234,26 +234,26 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
                     ' Each value list is matched back to its settings through the ID carried on
                     ' its first value.
-                    Dim tmpDK = allDKDatas.FirstOrDefault(Function(x) x.ID = onealldata(0).ID)
+                    Dim tmpDK = allDKDatas.FirstOrDefault(Function(x) x.ID = onealldata(0).refID)
                     If Not IsNothing(tmpDK) Then
 
                         _ret = _ret & "["
                         _ret = _ret & tmpDK.sName & ""
                         ' Types other than these four produce only "[name]".
                         Select Case tmpDK.valuetyp
-                            Case clsDataKonfig.DataKonfigTyp.CTBool
+                            Case clsDataKonfig.DataKonfigTyp._Bool
                                 For Each tmpVAlue In onealldata
                                     _ret = _ret & "|" & tmpVAlue.WertBool & ";" & tmpVAlue.Datum
                                 Next
-                            Case clsDataKonfig.DataKonfigTyp.CTText
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 For Each tmpVAlue In onealldata
                                     _ret = _ret & "|" & tmpVAlue.WertText & ";" & tmpVAlue.Datum
                                 Next
-                            Case clsDataKonfig.DataKonfigTyp.CTNumeric
+                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                 For Each tmpVAlue In onealldata
                                     _ret = _ret & "|" & tmpVAlue.WertNumeric & ";" & tmpVAlue.Datum
                                 Next
-                            Case clsDataKonfig.DataKonfigTyp.CTInt
+                            Case clsDataKonfig.DataKonfigTyp._Integer
                                 For Each tmpVAlue In onealldata
                                     _ret = _ret & "|" & tmpVAlue.WertInt & ";" & tmpVAlue.Datum
                                 Next
@@ -368,18 +368,18 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     ' sofort Daten setzen
                     Try
                         Select Case _item.valuetyp
-                            Case clsDataKonfig.DataKonfigTyp.CTBool
+                            Case clsDataKonfig.DataKonfigTyp._Bool
                                 ' Convert.ToInt32 rounds half to even, so 2.5 gives 2 and 3.5
                                 ' gives 4. An out-of-range value throws and is swallowed, leaving
                                 ' the last value unchanged.
                                 _item.lastvaluebool(True, 1) = Convert.ToInt32(_item.InitWert)
-                            Case clsDataKonfig.DataKonfigTyp.CTInt
+                            Case clsDataKonfig.DataKonfigTyp._Integer
                                 _item.lastvalueint(True, 1) = Convert.ToInt32(_item.InitWert)
-                            Case clsDataKonfig.DataKonfigTyp.CTNumeric
+                            Case clsDataKonfig.DataKonfigTyp._Numeric
                                 _item.lastvaluenumeric(True, 1) = _item.InitWert
-                            Case clsDataKonfig.DataKonfigTyp.CTText
+                            Case clsDataKonfig.DataKonfigTyp._String
                                 _item.lastvaluetext(True, 1) = _item.InitWert.ToString
-                            Case clsDataKonfig.DataKonfigTyp.CTMDBType
+                            Case clsDataKonfig.DataKonfigTyp._XAML
                                 _item.lastvaluetext(True, 1) = _item.InitWert.ToString
                         End Select
                     Catch ex As Exception

@@ -135,7 +135,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         U.EnableBroadcast = True
                         If String.IsNullOrEmpty(OnlyIP) Then
                             Select Case _InstTyp
-                                Case clsSiMonInstanz.InstanzTyp.DBServer
+                                Case clsSiMonInstanz.InstanzTyp._Host
                                     If _feld1.StartsWith("@") Then
                                         If _feld1 = "@hello" Then
                                             'ask for new Host-Nothing SiMon listen
@@ -164,7 +164,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                                             If IsNothing(SiMonUDPList) Then Exit Sub
 
 
-                                            For Each ipadr In From x In SiMonUDPList Where x.InstType = clsSiMonInstanz.InstanzTyp.RemoteViewer And x.online
+                                            For Each ipadr In From x In SiMonUDPList Where x.InstType = clsSiMonInstanz.InstanzTyp._Viewer And x.online
                                                 U.Send(Enc.GetBytes(sendestring), sendestring.Length, New System.Net.IPEndPoint(System.Net.IPAddress.Parse(ipadr.IPAdresse), SiMon_UDP_Port_Send_ForViewer))
                                             Next
 
@@ -188,7 +188,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                                         If IsNothing(SiMonUDPList) Then Exit Sub
 
 
-                                        For Each ipadr In From x In SiMonUDPList Where x.InstType = clsSiMonInstanz.InstanzTyp.RemoteViewer And x.online
+                                        For Each ipadr In From x In SiMonUDPList Where x.InstType = clsSiMonInstanz.InstanzTyp._Viewer And x.online
                                             ' A viewer only receives names listed in
                                             ' _ViewerDKList, whatever their FilterOUT value.
                                             If _ViewerDKList.Contains(_feld1) Then
@@ -197,7 +197,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                                         Next
 
                                     End If
-                                Case clsSiMonInstanz.InstanzTyp.RemoteViewer
+                                Case clsSiMonInstanz.InstanzTyp._Viewer
                                     If IsNothing(CachedIPs) Then Exit Sub
 
                                     ' A RemoteViewer sends everything to the host port. Each
@@ -222,7 +222,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                             End Select
                         Else
                             Select Case _InstTyp
-                                Case clsSiMonInstanz.InstanzTyp.DBServer
+                                Case clsSiMonInstanz.InstanzTyp._Host
 
                                     ' With OnlyIP set, a DBServer sends only "@" messages.
                                     ' Ordinary data names are not sent at all on this path.
@@ -246,7 +246,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                                             End If
                                         End If
                                     End If
-                                Case clsSiMonInstanz.InstanzTyp.RemoteViewer
+                                Case clsSiMonInstanz.InstanzTyp._Viewer
                                     For Each ipadr In OnlyIP.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
                                         Try
                                             If _feld1.StartsWith("@") Then
@@ -290,19 +290,19 @@ Partial Public MustInherit Class SQLDBHandlingBase
     Public Function GetDKDBFieldNameByType(mytype As clsDataKonfig.DataKonfigTyp) As String
         Try
             Select Case mytype
-                Case clsDataKonfig.DataKonfigTyp.None
+                Case clsDataKonfig.DataKonfigTyp._nix
                     ' An empty string means "no column". Callers must check for it before building
                     ' SQL.
                     Return ""
-                Case clsDataKonfig.DataKonfigTyp.Integer
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     Return "lastvalueint"
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     Return "lastvaluebool"
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     Return "lastvaluenumeric"
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     Return "lastvaluetext"
-                Case clsDataKonfig.DataKonfigTyp.Blob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     ' Blob values are kept in the same text column as Text values.
                     Return "lastvaluetext"
                 Case Else
@@ -316,17 +316,17 @@ Partial Public MustInherit Class SQLDBHandlingBase
     Public Function GetHistroyDBNameByType(myType As clsDataKonfig.DataKonfigTyp) As String
         Try
             Select Case myType
-                Case clsDataKonfig.DataKonfigTyp.None
+                Case clsDataKonfig.DataKonfigTyp._nix
                     Return ""
-                Case clsDataKonfig.DataKonfigTyp.Integer
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     Return "TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     Return "TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     Return "TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     Return "TDataWerteText"
-                Case clsDataKonfig.DataKonfigTyp.Blob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     ' Blob has its own history table here, but it shares the lastvaluetext column
                     ' in GetDKDBFieldNameByType.
                     Return "TDataWerteBlob"
@@ -391,16 +391,16 @@ Partial Public MustInherit Class SQLDBHandlingBase
             ' Types without a case, such as None, leave valDate unchanged. A failed conversion is
             ' logged and also leaves the field unset.
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     ' A boolean is stored as an integer, so True becomes 1 and False becomes 0.
                     valDate.WertBool = Convert.ToInt32(Convert.ToBoolean(value))
-                Case clsDataKonfig.DataKonfigTyp.Integer
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     valDate.WertInt = Convert.ToInt32(value)
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     valDate.WertNumeric = Convert.ToDouble(value)
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     valDate.WertText = Convert.ToString(value)
-                Case clsDataKonfig.DataKonfigTyp.Blob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     ' Blob content is written as text, matching the lastvaluetext column.
                     valDate.WertText = Convert.ToString(value)
             End Select
@@ -414,13 +414,13 @@ Partial Public MustInherit Class SQLDBHandlingBase
             ' This mapping has no Blob case, so a Blob item yields "" here, while
             ' GetHistroyDBNameByType returns "TDataWerteBlob".
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     valueTable = "TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.Integer
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     valueTable = "TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.Numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     valueTable = "TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.Text
+                Case clsDataKonfig.DataKonfigTyp._String
                     valueTable = "TDataWerteText"
             End Select
         Catch ex As Exception

@@ -26,7 +26,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' can't parse, such as 1.5, makes the function return Nothing.
     ''' </summary>
     Public Function AddTempDataKonfig(ByVal Bez As String, ByVal sName As String, ByVal Value As String, ByVal maxValue As Int64, ByVal minValue As Int64, ByVal valueChangeRange As Int64,
-                                  ByVal valueChangeTimeRange As Int64, Optional ByVal valtyp As clsDataKonfig.DataKonfigTyp = clsDataKonfig.DataKonfigTyp.text, Optional einheit As String = "") As clsDataKonfig
+                                  ByVal valueChangeTimeRange As Int64, Optional ByVal valtyp As clsDataKonfig.DataKonfigTyp = clsDataKonfig.DataKonfigTyp._String, Optional einheit As String = "") As clsDataKonfig
         Dim ret As New clsDataKonfig
         Try
             ret.bez = Bez
@@ -41,30 +41,30 @@ Partial Public MustInherit Class SQLDBHandlingBase
             ret.valueChangeTimeRange = valueChangeTimeRange
             ret.Einheit = einheit
             Select Case valtyp
-                Case clsDataKonfig.DataKonfigTyp.digital
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     If Value = "" Then Value = "0"
                     ret.lastvaluebool = Convert.ToInt32(Value)
-                    ret.valuetyp = clsDataKonfig.DataKonfigTyp.digital
-                Case clsDataKonfig.DataKonfigTyp.mehrfachauswahl
+                    ret.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     If Value = "" Then Value = "0"
                     ret.lastvalueint = Convert.ToInt32(Value)
-                    ret.valuetyp = clsDataKonfig.DataKonfigTyp.mehrfachauswahl
+                    ret.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
                 ' The text type is stored as string, and an empty Value becomes "0". The
                 ' string and password types keep an empty Value as it is.
-                Case clsDataKonfig.DataKonfigTyp.text
+                Case clsDataKonfig.DataKonfigTyp._String
                     If Value = "" Then Value = "0"
                     ret.lastvaluetext = Value
-                    ret.valuetyp = clsDataKonfig.DataKonfigTyp.string
-                Case clsDataKonfig.DataKonfigTyp.number
+                    ret.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     If Value = "" Then Value = "0"
                     ret.lastvaluenumeric = Convert.ToInt32(Value)
-                    ret.valuetyp = clsDataKonfig.DataKonfigTyp.number
-                Case clsDataKonfig.DataKonfigTyp.string
+                    ret.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
+                Case clsDataKonfig.DataKonfigTyp._String
                     ret.lastvaluetext = Value
-                    ret.valuetyp = clsDataKonfig.DataKonfigTyp.string
-                Case clsDataKonfig.DataKonfigTyp.password
+                    ret.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._String
                     ret.lastvaluetext = Value
-                    ret.valuetyp = clsDataKonfig.DataKonfigTyp.password
+                    ret.valuetyp = clsDataKonfig.DataKonfigTyp._String
             End Select
             DKCacheAdd(ret)
         Catch ex As Exception
@@ -333,7 +333,6 @@ Partial Public MustInherit Class SQLDBHandlingBase
         End Try
     End Sub
 
-    Public Delegate Sub WebsocketMessageHandler(args As WebsocketMessageArgs)
 
     Public Function CalcWebsocketMessage(ByVal data As Newtonsoft.Json.Linq.JObject, Optional mySocket As WebSocketBase = Nothing, Optional wasRouter As Boolean = False) As JObject
         Dim myAnswer As JObject = Nothing
@@ -466,7 +465,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 Next
                 For Each activeClient As clsActivePunchThrough In ActivePunchThroughs
                     Try
-                        If activeClient.PunchClient.connectionUseable Then activeClient.PunchClient.SendWebSocket(_meth, _value, _callbackid, _valuename)
+                        If activeClient.PunchClient.ConnectionUsable Then activeClient.PunchClient.SendWebSocket(_meth, _value, _callbackid, _valuename)
                     Catch ex As Exception
 
                     End Try
@@ -522,7 +521,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 Dim clientID As String = ""
                 Dim dkname As String = ""
                 Dim dkvalue As Newtonsoft.Json.Linq.JToken
-                Dim _myDK As DataKonfig = Nothing
+                Dim _myDK As clsDataKonfig = Nothing
                 Dim lastvalueChanged As Nullable(Of Boolean) = Nothing
                 Dim callbackid As String = ""
                 Dim wasRouter As Boolean = False
@@ -554,7 +553,8 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     End Try
 
                 Else
-                    dkvalue = _feld3
+                    dkname = _feld1
+                    dkvalue = _feld2
                 End If
                 Dim myPHostAnswer As JObject = Nothing
                 If wasReceived Then
@@ -562,7 +562,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                     Dim myNumID_C As Long = Convert.ToInt64(_feld1)
                     sendbody = GetCompleteDataKonfig(wasReceived:=wasReceived, NumID_C:=myNumID_C, sendbody:=sendbody, myPHostAnswer:=myPHostAnswer)
                 Else
-                    If dkname.StartsWith("@") AndAlso dkvalue < -1000000 Then
+                    If dkname.StartsWith("@") AndAlso CDbl(dkvalue) < -1000000 Then
                         Dim parts = dkname.Split(";")
                         If parts.Length > 1 Then
                             Dim who As Integer = 0
@@ -572,7 +572,8 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         End If
                         lastvalueChanged = False
                         _myDK = Nothing
-                        _ExtendedVirtualDataKonfigs.TryRemove($"{clientID};{dkname}", _myDK)
+                        Dim virtualDKs As Collections.Concurrent.ConcurrentDictionary(Of String, clsDataKonfig) = Nothing
+                        If _ExtendedVirtualDataKonfigs.TryGetValue($"{userid};{clientID}", virtualDKs) Then virtualDKs.TryRemove(dkname, _myDK)
                     Else
                         lastvalueChanged = SetValue(name:=dkname, Newvalue:=dkvalue, mydeltaT:=1, myDK:=_myDK, IOBroker:=0, ts:=Date.Now, ignoreFilterout:=False)
                     End If
@@ -598,7 +599,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                             ' connections of that user and client get the DK.
                             If String.IsNullOrWhiteSpace(userid) OrElse (Not String.IsNullOrWhiteSpace(userid) AndAlso _client.UserID = userid) Then
                                 If String.IsNullOrWhiteSpace(clientID) OrElse (Not String.IsNullOrWhiteSpace(clientID) AndAlso _client.clientID = clientID) Then
-                                    WebsocketSendFunction(_client, wasReceived, dkname, myPHostAnswer, Nothing)
+                                    WebsocketSendFunction(_client, wasReceived, dkname, myPHostAnswer, JObject.Parse(sendbody))
                                 End If
                             End If
                         Catch ex As Exception
@@ -609,7 +610,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                             ' Virtual DKs are looked up for each punch-through client by
                             ' "UserID;clientID", and then by DK name.
                             Dim mykey As String = $"{activeClient.User.UserID};{activeClient.User.clientID}"
-                            If activeClient.PunchClient.connectionUseable Then
+                            If activeClient.PunchClient.ConnectionUsable Then
                                 If _ExtendedVirtualDataKonfigs.ContainsKey(mykey) AndAlso _ExtendedVirtualDataKonfigs(mykey).ContainsKey(dkname) Then
                                     activeClient.PunchClient.DKLastBeforeLastSet(_ExtendedVirtualDataKonfigs(mykey)(dkname))
                                 End If
@@ -660,6 +661,73 @@ Partial Public MustInherit Class SQLDBHandlingBase
             End If
         Catch ex As Exception
 
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Hands back in myDK the cached data config called name (Nothing when there is none) and
+    ''' returns True when Newvalue differs from its stored last value. The value itself is stored
+    ''' by the write chain that called SendDK2WebsocketAsync (SetInCacheWithoutTrigger and the DB
+    ''' stack); setting it here as well would race with that chain, which compares the cached date
+    ''' to decide how the value goes to the database. ts, mydeltaT, IOBroker and ignoreFilterout
+    ''' are taken in the caller's form and not used here.
+    ''' </summary>
+    Private Function SetValue(name As String, Newvalue As JToken, mydeltaT As Integer, ByRef myDK As clsDataKonfig, IOBroker As Integer, ts As DateTime, ignoreFilterout As Boolean) As Boolean
+        Dim changed As Boolean = False
+        Try
+            myDK = Nothing
+            If _newDataConfigCache.TryGetValue(name, myDK) Then changed = myDK.SerialisationLastValue <> Newvalue.ToString
+        Catch ex As Exception
+            LogError(ex)
+        End Try
+        Return changed
+    End Function
+
+    ''' <summary>
+    ''' Builds the message that tells clients the value of one data config and returns it as text;
+    ''' myPHostAnswer gets the form for the redundancy hosts, which also carries the time of the
+    ''' value, or stays empty. A config received from elsewhere (wasReceived) is passed on as it came
+    ''' in sendbody, and the hosts get nothing, since the host that changed it has stored it already.
+    ''' NumID_C is the config's ID; virtual configs of a client carry -ID - 1000000000, -1 is none.
+    ''' The hosts get nothing either when _lastValueChanged is False.
+    ''' </summary>
+    Private Function GetCompleteDataKonfig(Optional wasReceived As Boolean = False, Optional NumID_C As Long = -1, Optional sendbody As String = "", Optional ByRef myPHostAnswer As JObject = Nothing, Optional _lastValueChanged As Boolean? = Nothing) As String
+        myPHostAnswer = New JObject
+        Try
+            If wasReceived Then Return sendbody
+            Dim dk As clsDataKonfig = Nothing
+            If NumID_C >= 0 Then
+                dk = _newDataConfigCache.Values.FirstOrDefault(Function(x) x.ID = NumID_C)
+            ElseIf NumID_C < -1 Then
+                Dim virtualID As Long = -(NumID_C + 1000000000)
+                dk = _ExtendedVirtualDataKonfigs.Values.SelectMany(Function(x) x.Values).FirstOrDefault(Function(x) x.ID = virtualID)
+            End If
+            If IsNothing(dk) Then Return ""
+            Dim clientAnswer As New JObject
+            clientAnswer.Add("m", "RealTimeDK")
+            clientAnswer.Add("d", dk.sName & "|" & dk.LastValue)
+            If _lastValueChanged.GetValueOrDefault(True) Then
+                myPHostAnswer.Add("m", "RealTimeDK")
+                myPHostAnswer.Add("d", dk.sName & "|" & dk.LastValue & "|" & dk.lastvalueupdate.ToString)
+            End If
+            Return clientAnswer.ToString
+        Catch ex As Exception
+            LogError(ex)
+        End Try
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' Sends the message on to the router, unless it came from the router or was received from
+    ''' elsewhere.
+    ''' </summary>
+    Private Sub SendGardenaMessageToRouter(sendbody As String, wasRouter As Boolean, wasReceived As Boolean)
+        Try
+            If Not wasRouter AndAlso Not wasReceived AndAlso Not String.IsNullOrWhiteSpace(sendbody) Then
+                SendMessageToRouter(sendbody, False, False)
+            End If
+        Catch ex As Exception
+            LogError(ex)
         End Try
     End Sub
 

@@ -4,7 +4,7 @@ Imports System.Collections.Concurrent
 Imports System.Data.Common
 Imports System.Data.SqlClient
 Imports FirebirdSql.Data.FirebirdClient
-Imports SIMON.PelnoVia
+Imports PelnoVia
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Converters
 Imports Newtonsoft.Json.Linq
@@ -20,12 +20,11 @@ Imports WebSockets.Events
 Imports System.Net.Sockets
 Imports WebSockets.Encoders
 Imports SIMON.SiMon_Logging.modLogWrapperDLL
-Imports SIMON.Simon_MobileAppWebsocketVBHandler
+Imports Simon_MobileAppWebsocketVBHandler
 Imports System.Collections.Specialized.BitVector32
 
 Partial Public MustInherit Class SQLDBHandlingBase
 
-    Public MustOverride Function SchreibeMacro(Macro As clsMacro) As Integer
 
     Public Sub SendDK2Websocket(_feld1 As String, _feld2 As String, _feld3 As String, Optional ByRef _refDK As clsDataKonfig = Nothing, Optional wasReceived As Boolean = False)
 
@@ -56,7 +55,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 End If
 
                 For Each pTh As clsActivePunchThrough In ActivePunchThroughs
-                    If pTh.PunchClient.connectionUseable AndAlso pTh.PunchClient.activeClient.ReceiveDKs Then
+                    If pTh.PunchClient.ConnectionUsable AndAlso pTh.PunchClient.activeClient.ReceiveDKs Then
                         WebsocketSendFunction(pTh.PunchClient.activeClient, wasReceived, _feld1, jsonToSendToOtherNetworkByWebsocket, jsonToSendByWebsocket)
                     End If
                 Next
@@ -243,7 +242,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Dim parts As String() = value.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
         Dim result As String = ""
         If parts.Count > 1 Then
-            Dim lastgang As clsLastgang = LastgangCollection.FirstOrDefault(Function(x) x.Name = parts(0))
+            Dim lastgang As clsLastgang = LastgangCollection.FirstOrDefault(Function(x) x.SName = parts(0))
             Dim count As Integer = CInt(parts(1))
             Dim values As ObservableCollection(Of clsValueDate) = lastgang.LastgangToValueTimeCollection(count)
             result = Me.Serialize(Of ObservableCollection(Of clsValueDate))(values)

@@ -237,24 +237,24 @@ Partial Public MustInherit Class SQLDBHandlingBase
 #Region "DB operations"
     ' Muss von der abgeleiteten Klasse implementiert werden
 
-    Public MustOverride Sub DeleteAllFromTable(ByVal tablename As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.FULL)
+    Public MustOverride Sub DeleteAllFromTable(ByVal tablename As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigConnection)
 
     ''' <summary>
     ''' commandobj is ByRef so the command behind the returned reader reaches the caller, which can
     ''' hand it to the DbCommand overload of ReleaseDBObject when done.
     ''' </summary>
-    Public MustOverride Function DoExecuteReader(ByVal _statement As String, ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.FULL) As DbDataReader
+    Public MustOverride Function DoExecuteReader(ByVal _statement As String, ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As DbDataReader
     ''' <summary>
     ''' Leaving SQLParameters out passes Nothing, not an empty list.
     ''' </summary>
-    Public MustOverride Function DoExecuteNonQuery(ByVal _statement As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.FULL, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer 'int
-    Public MustOverride Function DoExecuteNonQuery(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.FULL) As Integer 'int
+    Public MustOverride Function DoExecuteNonQuery(ByVal _statement As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigConnection, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer 'int
+    Public MustOverride Function DoExecuteNonQuery(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer 'int
     ''' <summary>
     ''' The result is typed Integer, so a scalar outside -2,147,483,648 to 2,147,483,647 cannot come
     ''' back as is.
     ''' </summary>
-    Public MustOverride Function DoExecuteScalar(ByVal _statement As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.FULL, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer 'int
-    Public MustOverride Function DoExecuteScalar(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.FULL) As Integer 'int
+    Public MustOverride Function DoExecuteScalar(ByVal _statement As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigConnection, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer 'int
+    Public MustOverride Function DoExecuteScalar(ByRef commandobj As DbCommand, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer 'int
 
     ' HistoryValues
     Public MustOverride Function HandleFormattedHistoryValueQuery(ByVal ID As Long, query As String, mode As clsLastgang.CalculationMode) As List(Of LastgangHistoryValue)
@@ -545,16 +545,180 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
 #Region "clsXNSystem"
     ''' <summary>
-    ''' Omitting ConnType uses DBConnectionType.FULL, as in the DB operations above.
+    ''' Omitting ConnType uses DBConnectionType.ConfigConnection, as in the DB operations above.
     ''' </summary>
-    Public MustOverride Function schreibeXNSystem(ByVal xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.FULL) As Integer
-    Public MustOverride Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.FULL) As ObservableCollection(Of clsXNSystem)
-    Public MustOverride Function ReadTableXNSystemVarTXT(ByVal _bez As String, Optional ByVal _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.FULL) As String
-    Public MustOverride Function ReadFromXNSystem(ByVal _bez As String, Optional ByVal _defautlValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.FULL) As String
-    Public MustOverride Sub updatexnsystem(ByVal _name As String, ByVal _value As String, Optional ConnType As DBConnectionType = DBConnectionType.FULL)
+    Public MustOverride Function schreibeXNSystem(ByVal xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
+    Public MustOverride Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As ObservableCollection(Of clsXNSystem)
+    Public MustOverride Function ReadTableXNSystemVarTXT(ByVal _bez As String, Optional ByVal _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As String
+    Public MustOverride Function ReadFromXNSystem(ByVal _bez As String, Optional ByVal _defautlValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As String
+    Public MustOverride Sub updatexnsystem(ByVal _name As String, ByVal _value As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection)
 
-    Public MustOverride Function setDBVersion(ByVal _newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.FULL) As Integer
-    Public MustOverride Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.FULL) As clsXNSystem
+    Public MustOverride Function setDBVersion(ByVal _newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
+    Public MustOverride Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As clsXNSystem
+#End Region
+
+#Region "Init"
+    ''' <summary>
+    ''' Keeps initInfo as FullInitInfo, creates the caches and queues, lets the derived database set
+    ''' its own values (CustomInitBeforeBaseInit) and, when CallBaseInit is set, creates or upgrades
+    ''' both databases, reads the DB version and the cached settings, fills the caches and starts the
+    ''' DB stack consumer.
+    ''' </summary>
+    Public Sub New(initInfo As clsIniOutput, CallBaseInit As Boolean)
+        Try
+            _FullInitInfo = initInfo
+            _StartUpTime = DateTime.Now
+            DKChangedList = New ConcurrentDictionary(Of String, String)
+            LastgangCollection = New BlockingCollection(Of clsLastgang)
+            SiMonUDPList = New BlockingCollection(Of clsSiMonInstanz)
+            ActivePunchThroughLock = New Object
+            ActivePunchThroughs = New ObservableCollection(Of clsActivePunchThrough)
+            CountOfDBStackLockObj = New Object
+            ' The xnsystem entries DBUpdate104_105 encrypts.
+            XNSystemToCrypt = New List(Of String) From {"email_pass", "sms_pwd"}
+            __newDataConfigCache = New ConcurrentDictionary(Of String, clsDataKonfig)
+            __myDBStackNew = New ConcurrentQueue(Of DBStackStructNew)
+            __myDBStackNewAsBlockingCollection = New BlockingCollection(Of DBStackStructNew)(__myDBStackNew)
+            _ExtendedVirtualDataKonfigs = New ConcurrentDictionary(Of String, ConcurrentDictionary(Of String, clsDataKonfig))
+            _DelegateDictionary = New Dictionary(Of String, WebsocketMessageHandler)
+
+            CustomInitBeforeBaseInit()
+
+            If CallBaseInit Then
+                ' Creates missing tables in both databases and runs the version updates;
+                ' checkDBVersionNew sets DBVersion.
+                alleTabellenInDBanlegenNew()
+                __InstName = ReadFromXNSystem("iname")
+                _CachedIPs = ReadFromXNSystem("tudp")
+                __newDataConfigCache = LoadDataKonfig()
+                ' The memory database hands back Nothing here; the empty collection then stays.
+                LastgangCollection = If(LoadAllLastgaenge(), LastgangCollection)
+                StartDBStackConsumer()
+            End If
+        Catch ex As Exception
+            LogError(ex, True, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Runs in the base constructor before the base initialisation, so a derived database can set
+    ''' values (SQL type names and the like) that the table creation already needs.
+    ''' </summary>
+    Public Overridable Sub CustomInitBeforeBaseInit()
+    End Sub
+
+    ''' <summary>
+    ''' The database settings this handler was built with; the connection strings and the crypt
+    ''' password come from here.
+    ''' </summary>
+    Public ReadOnly Property FullInitInfo As clsIniOutput
+        Get
+            Return _FullInitInfo
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The data configs by sName.
+    ''' </summary>
+    Public Property _newDataConfigCache As ConcurrentDictionary(Of String, clsDataKonfig)
+        Get
+            Return __newDataConfigCache
+        End Get
+        Set(value As ConcurrentDictionary(Of String, clsDataKonfig))
+            __newDataConfigCache = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The instance name (xnsystem "iname").
+    ''' </summary>
+    Public ReadOnly Property _InstName As String
+        Get
+            Return __InstName
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The version both databases report; set by checkDBVersionNew and setDBVersion.
+    ''' </summary>
+    Public Property DBVersion As String
+        Get
+            Return _DBVersion
+        End Get
+        Set(value As String)
+            _DBVersion = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' When this handler was built.
+    ''' </summary>
+    Public ReadOnly Property StartUpTime As DateTime
+        Get
+            Return _StartUpTime
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The UDP targets, separated by "|" (xnsystem "tudp").
+    ''' </summary>
+    Public ReadOnly Property CachedIPs As String
+        Get
+            Return _CachedIPs
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The network name this host is known by at the router.
+    ''' </summary>
+    Public ReadOnly Property TNetwork As String
+        Get
+            Return m_TNetwork
+        End Get
+    End Property
+
+    Private ReadOnly Property _myDBStackNewAsBlockingCollection As BlockingCollection(Of DBStackStructNew)
+        Get
+            Return __myDBStackNewAsBlockingCollection
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Virtual data configs of the punch-through clients: keyed by "UserID;clientID", then by DK name.
+    ''' </summary>
+    Private _ExtendedVirtualDataKonfigs As ConcurrentDictionary(Of String, ConcurrentDictionary(Of String, clsDataKonfig))
+
+    ''' <summary>
+    ''' The one consumer of the DB stack: a background thread takes the queued items in order and
+    ''' hands each to ExecuteDBStackItem with a config and a history connection, which stay open from
+    ''' item to item. A connection that is missing or no longer open is opened anew first.
+    ''' </summary>
+    Private Sub StartDBStackConsumer()
+        Dim consumer As New Threading.Thread(
+            Sub()
+                Dim connConfig As DbConnection = Nothing
+                Dim connHistory As DbConnection = Nothing
+                Dim generateExOutput As Boolean = True
+                For Each item As DBStackStructNew In _myDBStackNewAsBlockingCollection.GetConsumingEnumerable()
+                    Try
+                        If connConfig Is Nothing OrElse connConfig.State <> ConnectionState.Open Then
+                            ReleaseDBObject(connConfig)
+                            connConfig = GetNewConnection(DBConnectionType.ConfigConnection)
+                        End If
+                        If connHistory Is Nothing OrElse connHistory.State <> ConnectionState.Open Then
+                            ReleaseDBObject(connHistory)
+                            connHistory = GetNewConnection(DBConnectionType.HistoryConnection)
+                        End If
+                        ExecuteDBStackItem(item, connConfig, connHistory, generateExOutput)
+                    Catch ex As Exception
+                        LogError(ex, True, False)
+                    Finally
+                        DBStackSubstractOneOfCount()
+                    End Try
+                Next
+            End Sub) With {.IsBackground = True, .Name = "DBStack"}
+        consumer.Start()
+    End Sub
 #End Region
 
 End Class

@@ -16,7 +16,7 @@ Partial Public Class SQLDBHandlingFirebird
         ' if opening failed.
         Dim con As FirebirdSql.Data.FirebirdClient.FbConnection = Nothing
         Try
-            con = GetNewFBConnection(DBConnectionType.readWrite)
+            con = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' The inner call logs its own errors, so this Catch mostly sees errors from
             ' opening the connection.
             schreibeDataKonfigBySNameWithoutReloadWithLastValue = schreibeDataKonfigBySNameWithoutReloadWithLastValueWithExistingConnection(con, DK)
@@ -35,7 +35,7 @@ Partial Public Class SQLDBHandlingFirebird
         ' update gives 0 here.
         Dim result As New Dictionary(Of clsDataKonfig, Int64)
         Try
-            con = GetNewFBConnection(DBConnectionType.readWrite)
+            con = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' An empty list opens and releases a connection and returns an empty dictionary.
             For Each DK In DKs
                 ' A failure for one item is logged inside the call and gives 0, and the loop
@@ -135,7 +135,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim objCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
             Dim sName As String = dk.sName
-            Dim LastValueUpdate As Date = dk.get_lastvalueupdate(True, 1)
+            Dim LastValueUpdate As Date = dk.lastvalueupdate(True, 1)
             objCommand.Connection = conn
             ' @Date and @sName are shared by every branch; each branch then adds only its own
             ' @Value.
@@ -145,18 +145,18 @@ Partial Public Class SQLDBHandlingFirebird
             ' Only the column for the current type is written; the other last-value columns
             ' keep what they held.
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.typeBoolean
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     objCommand.CommandText = "UPDATE TDataKonfig SET lastvaluebool=@Value, lastvalueupdate=@Date where sName=@sName"
-                    objCommand.Parameters.AddWithValue("@Value", dk.get_lastvaluebool(True, 1))
-                Case clsDataKonfig.DataKonfigTyp.typeNumeric_Integer
+                    objCommand.Parameters.AddWithValue("@Value", dk.lastvaluebool(True, 1))
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     objCommand.CommandText = "UPDATE TDataKonfig SET lastvalueint=@Value, lastvalueupdate=@Date where sName=@sName"
-                    objCommand.Parameters.AddWithValue("@Value", dk.get_lastvalueint(True, 1))
-                Case clsDataKonfig.DataKonfigTyp.typeNumeric_Double
+                    objCommand.Parameters.AddWithValue("@Value", dk.lastvalueint(True, 1))
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     objCommand.CommandText = "UPDATE TDataKonfig SET lastvaluenumeric=@Value, lastvalueupdate=@Date where sName=@sName"
-                    objCommand.Parameters.AddWithValue("@Value", dk.get_lastvaluenumeric(True, 1))
-                Case clsDataKonfig.DataKonfigTyp.typeText
+                    objCommand.Parameters.AddWithValue("@Value", dk.lastvaluenumeric(True, 1))
+                Case clsDataKonfig.DataKonfigTyp._String
                     objCommand.CommandText = "UPDATE TDataKonfig SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
-                    Dim text As String = dk.get_lastvaluetext(True, 1)
+                    Dim text As String = dk.lastvaluetext(True, 1)
                     ' Text longer than 4000 characters is cut to its first 4000. A
                     ' 4500-character value is stored as characters 1 to 4000.
                     If text.Length > 4000 Then
@@ -164,12 +164,12 @@ Partial Public Class SQLDBHandlingFirebird
                     End If
                     objCommand.Parameters.AddWithValue("@Value", text)
 
-                Case clsDataKonfig.DataKonfigTyp.typeBlob_String
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     ' Blob strings go through a separate writer and return here, so the shared
                     ' ExecuteNonQuery below is not reached.
-                    schreibeDataKonfigBlobLastValueBySNameWithExistingConnection(conn, sName, dk.get_lastvaluetext(True, 1), LastValueUpdate)
+                    schreibeDataKonfigBlobLastValueBySNameWithExistingConnection(conn, sName, dk.lastvaluetext(True, 1), LastValueUpdate)
                     Exit Sub
-                Case clsDataKonfig.DataKonfigTyp.typeUnknown
+                Case clsDataKonfig.DataKonfigTyp._nix
                     ' With an unknown type nothing is written, not even the timestamp.
                     Exit Sub
             End Select
@@ -191,7 +191,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             ' The connection is opened straight onto the command and released together with it
             ' in the Finally block.
-            objCommand.Connection = GetNewFBConnection(DBConnectionType.readWrite)
+            objCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             objCommand.CommandText = "UPDATE TDataKonfig SET bez=@bez,Dezimalen=@Dezimalen,Einheit=@Einheit,valuetyp=@valuetyp,timePeriod=@timePeriod,history=@history,MaxHistoryCount=@MaxHistoryCount,FilterOUT=@FilterOUT,onlyOnChange=@onlyOnChange,time2change=@time2change,onlyOnChangeLevel=@onlyOnChangeLevel,minValue=@minValue,maxValue=@maxValue,valueChangeRange=@valueChangeRange,valueChangeTimeRange=@valueChangeTimeRange,IgnoreValues=@IgnoreValues,RouterTargetNetwork=@RouterTargetNetwork,Revisionssicher=@Revisionssicher,TimeperiodHistory=@TimeperiodHistory,VIEWERVARIABLE=@VIEWERVARIABLE WHERE sName=@sName"
             objCommand.Parameters.Clear()
             objCommand.Parameters.AddWithValue("@bez", DK.bez)
@@ -232,11 +232,11 @@ Partial Public Class SQLDBHandlingFirebird
                 objCommand.Parameters.AddWithValue("@onlyOnChange", DK.onlyOnChange)
                 objCommand.Parameters.AddWithValue("@time2change", DK.time2change)
                 objCommand.Parameters.AddWithValue("@onlyOnChangeLevel", DK.onlyOnChangeLevel)
-                objCommand.Parameters.AddWithValue("@lastvaluebool", DK.get_lastvaluebool(True, 1))
-                objCommand.Parameters.AddWithValue("@lastvalueint", DK.get_lastvalueint(True, 1))
-                objCommand.Parameters.AddWithValue("@lastvaluenumeric", DK.get_lastvaluenumeric(True, 1))
-                objCommand.Parameters.AddWithValue("@lastvaluetext", DK.get_lastvaluetext(True, 1))
-                objCommand.Parameters.AddWithValue("@lastvalueupdate", DK.get_lastvalueupdate(True, 1))
+                objCommand.Parameters.AddWithValue("@lastvaluebool", DK.lastvaluebool(True, 1))
+                objCommand.Parameters.AddWithValue("@lastvalueint", DK.lastvalueint(True, 1))
+                objCommand.Parameters.AddWithValue("@lastvaluenumeric", DK.lastvaluenumeric(True, 1))
+                objCommand.Parameters.AddWithValue("@lastvaluetext", DK.lastvaluetext(True, 1))
+                objCommand.Parameters.AddWithValue("@lastvalueupdate", DK.lastvalueupdate(True, 1))
                 objCommand.Parameters.AddWithValue("@minValue", DK.minValue)
                 objCommand.Parameters.AddWithValue("@maxValue", DK.maxValue)
                 objCommand.Parameters.AddWithValue("@valueChangeRange", DK.valueChangeRange)
@@ -264,7 +264,7 @@ Partial Public Class SQLDBHandlingFirebird
         schreibeDataKonfigBySNameWithoutReload = 0
         Dim objCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            objCommand.Connection = GetNewFBConnection(DBConnectionType.readWrite)
+            objCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' Same column set as the update in the last-value-on-insert save; the last-value
             ' columns are not named, so they keep their contents.
             objCommand.CommandText = "UPDATE TDataKonfig SET bez=@bez,Dezimalen=@Dezimalen,Einheit=@Einheit,valuetyp=@valuetyp,timePeriod=@timePeriod,history=@history,MaxHistoryCount=@MaxHistoryCount,FilterOUT=@FilterOUT,onlyOnChange=@onlyOnChange,time2change=@time2change,onlyOnChangeLevel=@onlyOnChangeLevel,minValue=@minValue,maxValue=@maxValue,valueChangeRange=@valueChangeRange,valueChangeTimeRange=@valueChangeTimeRange,IgnoreValues=@IgnoreValues,RouterTargetNetwork=@RouterTargetNetwork,Revisionssicher=@Revisionssicher,TimeperiodHistory=@TimeperiodHistory,VIEWERVARIABLE=@VIEWERVARIABLE WHERE sName=@sName"
@@ -330,7 +330,7 @@ Partial Public Class SQLDBHandlingFirebird
         schreibeDataKonfigBySNameWithoutReloadForWeatherDataK = 0
         Dim objCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            objCommand.Connection = GetNewFBConnection(DBConnectionType.readWrite)
+            objCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' The WHERE clause names only sName, so every record with that sName is updated.
             objCommand.CommandText = "UPDATE TDataKonfig SET bez=@bez,Dezimalen=@Dezimalen,Einheit=@Einheit,valuetyp=@valuetyp WHERE sName=@sName"
             objCommand.Parameters.Clear()
@@ -367,7 +367,7 @@ Partial Public Class SQLDBHandlingFirebird
         getIDbySName = -1
         Dim objCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            objCommand.Connection = GetNewFBConnection(DBConnectionType.readWrite)
+            objCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             objCommand.CommandText = "SELECT ID FROM TDataKonfig WHERE sName=@sName"
             objCommand.Parameters.Clear()
             objCommand.Parameters.AddWithValue("@sName", sName)

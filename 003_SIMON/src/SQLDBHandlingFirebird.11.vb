@@ -17,7 +17,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function DeleteDataKonfig(sName As String) As Boolean
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "DELETE FROM TDATAKONFIG WHERE sName=@sName"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
@@ -43,7 +43,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
         Dim DataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "Select * FROM TDataKonfig WHERE ID=@ID ORDER BY bez"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ID", ID)
@@ -80,7 +80,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim DataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
 
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "Select * FROM TDataKonfig"
             cmd.Parameters.Clear()
             ' With WCFWithDate, the last element may be a date, which turns into a lower bound on
@@ -176,7 +176,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
         Dim DataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "SELECT * FROM TDataKonfig WHERE sName=@sName ORDER BY bez"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
@@ -208,7 +208,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
         Dim DataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "Select * FROM TDataKonfig ORDER BY Bez"
             cmd.Parameters.Clear()
             DataReader = cmd.ExecuteReader
@@ -247,7 +247,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Sub schreibeDataKonfigBlobLastValueBySName(sName As String, wert As String, datum As Date)
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             ' The parameters are added once and shared by both statements below. Each statement
             ' uses only the names it mentions.
@@ -306,7 +306,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
         Dim DataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "Select * FROM TDataKonfigBlob"
             cmd.Parameters.Clear()
             DataReader = cmd.ExecuteReader
@@ -362,7 +362,7 @@ Partial Public Class SQLDBHandlingFirebird
                         collparam.Add(GetDBParameter("@sname", dkobj.sName))
                         ' The row is matched by SNAME, not by ID. An sName with no row updates
                         ' nothing, and the method still returns True.
-                        DoExecuteNonQuery(String.Format("UPDATE TDATAKONFIG SET {0}=@v1 WHERE SNAME=@SNAME", tempattdkproptype._SQLName), DBConnectionType.DEFAULT, collparam)
+                        DoExecuteNonQuery(String.Format("UPDATE TDATAKONFIG SET {0}=@v1 WHERE SNAME=@SNAME", tempattdkproptype._SQLName), DBConnectionType.ConfigConnection, collparam)
                     End If
                 End If
                 propinfovalue.SetValue(dkobj, ChangeValue)
@@ -385,7 +385,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeExport(Export As clsExport) As Integer
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "UPDATE TExport SET bis=@bis, filename=@filename, pfad=@pfad, singleFile=@singleFile, von=@von, dateityp=@dateityp, vorlage=@vorlage, exporttyp=@exporttyp where sName=@sName"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@bis", Export.bis)
@@ -420,7 +420,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeExportDataKonfig(Export As clsExportDataKonfigs) As Integer
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "UPDATE TExportDataKonfigs SET sName=@sName, refExport=@refExport where ID=@ID"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", Export.sName)
@@ -452,7 +452,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' The links reference the export by its name (refExport = sName). They are removed
             ' first, over their own connection, before the export row.
             LoescheExportDataKonfigs(sName)
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
             cmd.CommandText = "DELETE FROM TExport WHERE sName=@sName"
@@ -466,7 +466,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Sub LoescheExportDataKonfigs(sName As String)
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
             cmd.CommandText = "DELETE FROM TExportDataKonfigs WHERE refExport=@sName"
@@ -480,7 +480,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Sub LoescheExportDataKonfigsByID(ID As Long)
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ID", ID)
             cmd.CommandText = "DELETE FROM TExportDataKonfigs WHERE ID=@ID"
@@ -496,7 +496,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
             cmd.CommandText = "SELECT * FROM TExport"
-            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.DEFAULT)
+            cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             Dim DataReader As FirebirdSql.Data.FirebirdClient.FbDataReader
             DataReader = cmd.ExecuteReader()
             While DataReader.Read()

@@ -20,7 +20,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim reader As FbDataReader = Nothing
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "SELECT * FROM TExportDataKonfigs WHERE refExport=@refExport"
             cmd.Parameters.AddWithValue("@refExport", CObj(refExport))
             reader = cmd.ExecuteReader
@@ -71,7 +71,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmd.Parameters.Clear()
             cmd.CommandText = "SELECT * FROM TFilterIN"
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             reader = cmd.ExecuteReader
 
@@ -108,7 +108,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "DELETE FROM TFilterIN WHERE ID=@ID"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ID", CObj(ID))
@@ -130,7 +130,7 @@ Partial Public Class SQLDBHandlingFirebird
 
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             cmd.CommandText = "UPDATE TFilterIN SET zielSName=@zielSName,sourceSimon=@sourceSimon,sourceSName=@sourceSName where ID=@ID"
             cmd.Parameters.Clear()
@@ -172,7 +172,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             cmd.CommandText = "SELECT * FROM TFormel ORDER BY bez"
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
 
             reader = cmd.ExecuteReader
@@ -216,7 +216,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", CObj(sName))
             cmd.CommandText = "DELETE FROM TFormel WHERE sName=@sName"
@@ -243,7 +243,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "UPDATE TFormel Set bez=@bez, formel=@formel,IstAktiv=@IstAktiv where sName=@sName"
             cmd.Parameters.Clear()
 
@@ -276,7 +276,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             If Formel.ID <= 0 Then
                 ' A leading "!" first creates a numeric data config with the same name. The prefix
@@ -285,7 +285,7 @@ Partial Public Class SQLDBHandlingFirebird
                 ' function returns 0.
                 If Formel.sName.StartsWith("!") Then
                     Formel.sName = Formel.sName.Remove(0, 1)
-                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig With {.sName = Formel.sName, .bez = Formel.bez, .valuetyp = clsDataKonfig.DataKonfigTyp.num})
+                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig With {.sName = Formel.sName, .bez = Formel.bez, .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric})
                 End If
                 cmd.CommandText = "INSERT INTO TFormel (sName,bez,formel,IstAktiv) VALUES (@sName,@bez,@formel,@IstAktiv) returning ID"
             Else
@@ -336,7 +336,7 @@ Partial Public Class SQLDBHandlingFirebird
             End If
             cmd.Parameters.Clear()
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             reader = cmd.ExecuteReader
 
@@ -394,7 +394,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmd.CommandText = "SELECT * FROM TConfigKNXr"
             cmd.Parameters.Clear()
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             reader = cmd.ExecuteReader
 
@@ -447,7 +447,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmd.CommandText = "SELECT * FROM TConfigKNXw"
             cmd.Parameters.Clear()
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             reader = cmd.ExecuteReader
 
@@ -500,7 +500,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand()
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.direct)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             cmd.Parameters.Clear()
             ' sName is bound in both branches: the insert stores it and the update uses it as the

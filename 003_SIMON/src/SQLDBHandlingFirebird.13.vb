@@ -18,7 +18,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim FbR As FbDataReader = Nothing
 
         Try
-            FbC.Connection = GetNewFBConnection
+            FbC.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             FbC.CommandText = "SELECT * FROM TLastgang ORDER BY sName"
             FbC.Parameters.Clear()
 
@@ -72,7 +72,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim FbR As FbDataReader = Nothing
 
         Try
-            FbC.Connection = GetNewFBConnection
+            FbC.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             FbC.CommandText = "SELECT * FROM TLastgang WHERE sName=@sName ORDER BY sName"
             FbC.Parameters.Clear()
             FbC.Parameters.AddWithValue("@sName", sname)
@@ -123,7 +123,7 @@ Partial Public Class SQLDBHandlingFirebird
             FbC.CommandText = "Select * FROM TMacroVorlagen ORDER BY sName"
             FbC.Parameters.Clear()
 
-            FbC.Connection = GetNewFBConnection
+            FbC.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             FbR = FbC.ExecuteReader()
 

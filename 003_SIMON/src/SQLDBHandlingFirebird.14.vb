@@ -29,7 +29,7 @@ Partial Public Class SQLDBHandlingFirebird
             myCMD.Parameters.Clear()
             ' Each call opens its own connection. The Finally block hands it back to
             ' ReleaseFBObjects together with the command and reader.
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.cSIMONDB)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             rmyReader = myCMD.ExecuteReader()
 
             While rmyReader.Read
@@ -252,7 +252,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As New FbCommand
 
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.cSIMONDB)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myCMD.Parameters.Clear()
             myCMD.Parameters.AddWithValue("@sName", sName)
             myCMD.CommandText = "DELETE FROM TMacroVorlagen WHERE sName=@sName"
@@ -276,7 +276,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As New FbCommand
 
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.cSIMONDB)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myCMD.Parameters.Clear()
             myCMD.Parameters.AddWithValue("@sName", sName)
             myCMD.CommandText = "DELETE FROM TMacros WHERE sName=@sName"
@@ -300,7 +300,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As New FbCommand
 
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.cSIMONDB)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             ' The update runs first. Its row count decides whether the template already exists
             ' under this name.
@@ -361,7 +361,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As New FbCommand
 
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.cSIMONDB)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             If MacroVorlage.ID <= 0 Then
                 myCMD.CommandText = "INSERT INTO TMacroVorlagen (sName,MacroText,MacroXAML,paramName01,paramName02,paramName03,paramName04,paramName05,paramName06,paramName07,paramName08,paramName09,paramName10) " &

@@ -14,7 +14,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim _FBCommand As New FbCommand
 
         Try
-            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             ' An ID of zero or less means the macro has no row yet. The INSERT then returns the
             ' new key through "returning ID".
@@ -130,7 +130,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeMacroForImport(Macro As clsMacro) As Integer
         Dim _FBCommand As New FbCommand
         Try
-            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             _FBCommand.CommandText = "UPDATE TMacros Set refMacroVorlage=@refMacroVorlage,istAktiv=@istAktiv,MacroText=@MacroText,paramName01=@paramName01,paramName02=@paramName02,paramName03=@paramName03,paramName04=@paramName04,paramName05=@paramName05,paramName06=@paramName06,paramName07=@paramName07,paramName08=@paramName08,paramName09=@paramName09,paramName10=@paramName10," &
                     "StringParam01=@StringParam01,StringParam02=@StringParam02,StringParam03=@StringParam03,StringParam04=@StringParam04,StringParam05=@StringParam05,StringParam06=@StringParam06,StringParam07=@StringParam07,StringParam08=@StringParam08,StringParam09=@StringParam09,StringParam10=@StringParam10,StringParam11=@StringParam11,StringParam12=@StringParam12,StringParam13=@StringParam13,StringParam14=@StringParam14,StringParam15=@StringParam15,StringParam16=@StringParam16,StringParam17=@StringParam17,StringParam18=@StringParam18,StringParam19=@StringParam19,StringParam20=@StringParam20,StringParam21=@StringParam21,StringParam22=@StringParam22,StringParam23=@StringParam23,StringParam24=@StringParam24,StringParam25=@StringParam25," &
                     "NumericParam01=@NumericParam01,NumericParam02=@NumericParam02,NumericParam03=@NumericParam03,NumericParam04=@NumericParam04,NumericParam05=@NumericParam05,NumericParam06=@NumericParam06,NumericParam07=@NumericParam07,NumericParam08=@NumericParam08,NumericParam09=@NumericParam09,NumericParam10=@NumericParam10," &
@@ -232,7 +232,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim _FBCommand = New FbCommand
 
         Try
-            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             _FBCommand.Parameters.Clear()
             ' Parameters are bound by name, so binding them before CommandText is set still
             ' matches @sName.
@@ -255,7 +255,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim _FBCommand As New FbCommand
 
         Try
-            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             ' A Nothing sName throws at StartsWith. That exception is logged and the method
             ' returns 0 without writing anything.
@@ -270,9 +270,9 @@ Partial Public Class SQLDBHandlingFirebird
                     ' These entries are written before the mail INSERT runs and are not undone
                     ' here if that INSERT fails. Mail.sName on the caller's object is already
                     ' changed at that point, even when the method later returns 0.
-                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Sender", .bez = Mail.sName.Replace("!", "") & "Sender", .valuetyp = clsDataKonfig.DataKonfigTyp.eString, .history = 1})
-                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Betreff", .bez = Mail.sName.Replace("!", "") & "Betreff", .valuetyp = clsDataKonfig.DataKonfigTyp.eString, .history = 1})
-                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Text", .bez = Mail.sName.Replace("!", "") & "Text", .valuetyp = clsDataKonfig.DataKonfigTyp.eString, .history = 1})
+                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Sender", .bez = Mail.sName.Replace("!", "") & "Sender", .valuetyp = clsDataKonfig.DataKonfigTyp._String, .history = 1})
+                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Betreff", .bez = Mail.sName.Replace("!", "") & "Betreff", .valuetyp = clsDataKonfig.DataKonfigTyp._String, .history = 1})
+                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig With {.sName = Mail.sName.Replace("!", "") & "Text", .bez = Mail.sName.Replace("!", "") & "Text", .valuetyp = clsDataKonfig.DataKonfigTyp._String, .history = 1})
                 End If
                 _FBCommand.CommandText = "INSERT INTO TMailing (sName,Server,Username,Passwort,SSL,Port) VALUES (@sName,@Server,@Username,@Passwort,@SSL,@Port) returning ID"
             Else
@@ -314,7 +314,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim _FBCommand As New FbCommand
 
         Try
-            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             _FBCommand.CommandText = "UPDATE TMailing Set Server=@Server,Username=@Username,Passwort=@Passwort,SSL=@SSL,Port=@Port where sName=@sName"
             _FBCommand.Parameters.Clear()
             _FBCommand.Parameters.AddWithValue("@sName", Mail.sName)
@@ -351,7 +351,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            _FBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' Columns are read by name below, so the order of columns from "SELECT *" does not
             ' matter. Each name used must still exist in TMailing.
             _FBCommand.CommandText = "SELECT * FROM TMailing"

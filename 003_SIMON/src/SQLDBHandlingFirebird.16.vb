@@ -18,7 +18,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "UPDATE TMeldung SET Typ=@Typ, Ziel=@Ziel, Text1=@Text1, Text2=@Text2, " &
                                         "Text3=@Text3, Text4=@Text4, Text5=@Text5 where sName=@sName"
             cmd.Parameters.Clear()
@@ -68,7 +68,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             cmd.CommandText = "Select * FROM TMeldung ORDER BY sName"
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             MyReader = cmd.ExecuteReader
             Dim AMeldung As clsMeldung
             Do While MyReader.Read
@@ -106,7 +106,7 @@ Partial Public Class SQLDBHandlingFirebird
 
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
             cmd.CommandText = "DELETE FROM TMeldung WHERE sName=@sName"
@@ -131,7 +131,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' SName is both the key and a set value, so it cannot be renamed here.
             cmd.CommandText = "UPDATE TConfigNModBusSlave SET sname=@sname, bez=@bez, port=@port, active=@active, " &
                                             "defregdataformat=@defregdataformat, defcrossregdataformat=@defcrossregdataformat, " &
@@ -201,7 +201,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "UPDATE TConfigNModBusMaster SET bez=@bez, ip=@ip, port=@port, active=@active, " &
                                             "defregdataformat=@defregdataformat, defcrossregdataformat=@defcrossregdataformat, " &
                                             "defslaveid=@defslaveid, interval=@interval where sname=@sname"

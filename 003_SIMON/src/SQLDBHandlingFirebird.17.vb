@@ -27,7 +27,7 @@ Partial Public Class SQLDBHandlingFirebird
                 comm.CommandText = "SELECT * FROM TConfigNModBusMaster"
             End If
             comm.Parameters.Clear()
-            comm.Connection = Me.GetNewFBConnection()
+            comm.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             myReader = comm.ExecuteReader
             While myReader.Read
@@ -68,7 +68,7 @@ Partial Public Class SQLDBHandlingFirebird
                 commRead.Parameters.AddWithValue("@sname", newObj.SName)
                 ' Each master gets a new connection for its read addresses, and the write query
                 ' below runs on that same connection.
-                commRead.Connection = Me.GetNewFBConnection()
+                commRead.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
                 myReaderAddr = commRead.ExecuteReader()
                 While myReaderAddr.Read
                     Dim addrItem As New clsConfigNModBusReadAddr()
@@ -180,7 +180,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim comm As New FbCommand
 
         Try
-            comm.Connection = Me.GetNewFBConnection()
+            comm.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             comm.CommandText = "SELECT * FROM TConfigNModBusSlave ORDER BY id"
             myReader = comm.ExecuteReader
             While myReader.Read()
@@ -236,7 +236,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCol As New ObservableCollection(Of clsConfigNModbusDKAddr)
 
         Try
-            comm.Connection = Me.GetNewFBConnection()
+            comm.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             comm.CommandText = "SELECT * FROM TConfigNModBusSlaveDKAddr WHERE refsname = @sname"
             comm.Parameters.AddWithValue("@sname", refObj.SName)
             myReader = comm.ExecuteReader
@@ -260,14 +260,14 @@ Partial Public Class SQLDBHandlingFirebird
                 ' This check also runs when the column is NULL, so the row then keeps whatever
                 ' RegDataFormat the new object starts with, or the slave default if that start
                 ' value is UNDEFINED.
-                If newObj.RegDataFormat = ModbusDataFormat.UNDEFINED Then
+                If newObj.RegDataFormat = ModbusDataFormat.ConfigDefault Then
                     newObj.RegDataFormat = refObj.RegDataFormat
                 End If
                 If Not IsDBNull(myReader("crossregdataformat")) Then
                     newObj.CrossRegDataFormat = myReader("crossregdataformat")
                 End If
                 ' Same fallback for the cross-register format, taken from the slave's default.
-                If newObj.CrossRegDataFormat = ModbusDataFormat.UNDEFINED Then
+                If newObj.CrossRegDataFormat = ModbusDataFormat.ConfigDefault Then
                     newObj.CrossRegDataFormat = refObj.CrossRegDataFormat
                 End If
                 If Not IsDBNull(myReader("datatype")) Then
@@ -307,7 +307,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myReader As FbDataReader = Nothing
 
         Try
-            comm.Connection = Me.GetNewFBConnection()
+            comm.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
             comm.CommandText = "SELECT * FROM TNeuralNetworkBase ORDER BY id"
             comm.Parameters.Clear()
             myReader = comm.ExecuteReader

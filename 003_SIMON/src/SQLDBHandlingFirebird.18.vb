@@ -13,7 +13,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             'prüfen ob INSERT oder UPDATE
             If NeuralNet.ID <= 0 Then
@@ -69,7 +69,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             cmd.CommandText = "UPDATE TNeuralNetworkBase SET trainlastdate=@trainlastdate where sname=@sname"
             cmd.Parameters.Clear()
@@ -98,7 +98,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             cmd.CommandText = "UPDATE TNeuralNetworkBase SET weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct=@stddistinct where sname=@sname"
             cmd.Parameters.Clear()
@@ -128,7 +128,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             cmd.CommandText = "SELECT * FROM TConfigOPCClient ORDER BY id"
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
 
             dr = cmd.ExecuteReader
@@ -179,7 +179,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             cmd.CommandText = "SELECT * FROM TConfigOPCClientReadAdd WHERE refsname = @sname"
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", refsname)
 
@@ -226,7 +226,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             cmd.CommandText = "SELECT * FROM TConfigOPCClientWriteAdd WHERE refsname = @sname"
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", refsname)
 
@@ -282,7 +282,7 @@ Partial Public Class SQLDBHandlingFirebird
                 cmd.Parameters.AddWithValue("@refsName", refsName)
             End If
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             dr = cmd.ExecuteReader()
 
             While dr.Read()
@@ -331,7 +331,7 @@ Partial Public Class SQLDBHandlingFirebird
                 cmd.Parameters.AddWithValue("@refsName", refsName)
             End If
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             dr = cmd.ExecuteReader()
 
             While dr.Read()
@@ -370,7 +370,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmd.CommandText = "SELECT * FROM TRegel ORDER BY sName"
             cmd.Parameters.Clear()
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             dr = cmd.ExecuteReader()
 
             While dr.Read()
@@ -414,7 +414,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim cmd As New FbCommand
 
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             cmd.CommandText = "DELETE FROM TREGELDETAIL WHERE ID=@ID"
             cmd.Parameters.Clear()

@@ -16,7 +16,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Sub LoescheRegelErg(ByVal ID As Long)
         Dim comm As New FbCommand
         Try
-            comm.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             comm.CommandText = "DELETE FROM TREGELERG WHERE ID=@ID"
             comm.Parameters.Clear()
@@ -35,7 +35,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Sub LoescheRegelDetail(ByVal sName As String)
         Dim comm As New FbCommand
         Try
-            comm.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             comm.CommandText = "DELETE FROM TREGELDETAIL WHERE refsName=@sName"
             comm.Parameters.Clear()
@@ -57,7 +57,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Sub LoescheRegelErg(ByVal sName As String)
         Dim comm As New FbCommand
         Try
-            comm.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             comm.CommandText = "DELETE FROM TREGELERG WHERE refsName=@sName"
             comm.Parameters.Clear()
@@ -77,7 +77,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim LastInsertId As Long = 0
         Dim comm As New FbCommand
         Try
-            comm.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             If Regel.ID <= 0 Then
                 comm.CommandText = "INSERT INTO TRegelDetail (refsName,Operator,refdatakonfig,ctyp,cvalue) VALUES (@refsName,@Operator,@refdatakonfig,@ctyp,@cvalue) returning ID"
@@ -117,7 +117,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim LastInsertId As Long = 0
         Dim comm As New FbCommand
         Try
-            comm.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             If Regel.ID <= 0 Then
                 comm.CommandText = "INSERT INTO TRegelErg (refsName,ErgTyp,ErgValue,RegTyp,TargetDataKonfig,Pos) VALUES (@refsName,@ErgTyp,@ErgValue,@RegTyp,@TargetDataKonfig,@Pos) returning ID"
@@ -157,7 +157,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim LastInsertId As Long = 0
         Dim comm As New FbCommand
         Try
-            comm.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
 
             comm.CommandText = "UPDATE TRegelErg Set refsName=@refsName,ErgTyp=@ErgTyp,ErgValue=@ErgValue,RegTyp=@RegTyp,TargetDataKonfig=@TargetDataKonfig,Pos=@Pos where ID=@ID"
@@ -193,7 +193,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim LastInsertId As Long = 0
         Dim comm As New FbCommand
         Try
-            comm.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             comm.CommandText = "UPDATE TRegelDetail Set refsName=@refsName,Operator=@Operator,refdatakonfig=@refdatakonfig,ctyp=@ctyp,cvalue=@cvalue where ID=@ID"
 
@@ -233,7 +233,7 @@ Partial Public Class SQLDBHandlingFirebird
             LoescheRegelDetail(sName)
             LoescheRegelErg(sName)
 
-            comm.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             comm.Parameters.Clear()
             comm.Parameters.AddWithValue("@sName", sName)
@@ -253,7 +253,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeRegelBySName(ByVal Regel As clsRegel) As Integer
         Dim comm As New FbCommand
         Try
-            comm.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             comm.CommandText = "UPDATE TRegel SET BOperator=@BOperator,TTargetDataKonfig=@TTargetDataKonfig,TTyp=@TTyp,TValue=@TValue,FTargetDataKonfig=@FTargetDataKonfig,FTyp=@FTyp,FValue=@FValue,IstAktiv=@IstAktiv,TriggerAlways=@TriggerAlways where sName=@sName"
             comm.Parameters.Clear()
@@ -296,7 +296,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeRegel(ByVal Regel As clsRegel) As Integer
         Dim comm As New FbCommand
         Try
-            comm.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             If Regel.ID <= 0 Then
                 ' A leading "!" asks for a Bool output variable to be created under the rule name.
@@ -310,7 +310,7 @@ Partial Public Class SQLDBHandlingFirebird
                     ' Removing the first "!" leaves any later ones in sName, but the display name
                     ' has all of them removed.
                     a_dataKon.bez = Regel.sName.Replace("!", "")
-                    a_dataKon.valuetyp = clsDataKonfig.DataKonfigTyp.Bool
+                    a_dataKon.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
                     a_dataKon.history = 1
                     schreibeDataKonfigBySNameWithoutReload(a_dataKon)
                 End If
@@ -423,7 +423,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             comm.CommandText = "SELECT * FROM TS7Base"
 
-            comm.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             reader = comm.ExecuteReader
             While reader.Read

@@ -21,7 +21,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             myDBCommand.CommandText = "SELECT * FROM TS7WriteConfigs where refsname=@refsname"
             myDBCommand.Parameters.AddWithValue("@refsname", refsname)
-            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.DBConn)
+            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myReader = myDBCommand.ExecuteReader()
 
             While myReader.Read
@@ -88,7 +88,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             myDBCommand.CommandText = "SELECT * FROM TS7ReadBase where refsname=@refsname"
             myDBCommand.Parameters.AddWithValue("@refsname", refsname)
-            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.DBConn)
+            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myReader = myDBCommand.ExecuteReader()
 
             While myReader.Read
@@ -142,7 +142,7 @@ Partial Public Class SQLDBHandlingFirebird
             myDBCommand.CommandText = "SELECT * FROM TS7ReadConfigs where refsname=@refsname AND refdbnumber=@refdbnumber"
             myDBCommand.Parameters.AddWithValue("@refsname", refsname)
             myDBCommand.Parameters.AddWithValue("@refdbnumber", refdbnumber)
-            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.DBConn)
+            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myReader = myDBCommand.ExecuteReader()
 
             While myReader.Read
@@ -202,7 +202,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeS7BySName(S7Main As clsConfigS7Base) As Integer
         Dim myDBCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.DBConn)
+            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myDBCommand.CommandText = "UPDATE TS7Base SET ip=@ip,rack=@rack,slot=@slot,readinterval=@readinterval,istaktiv=@istaktiv where sName=@sName"
 
             ' Clearing keeps a second call on this command from adding the same parameter names
@@ -227,15 +227,15 @@ Partial Public Class SQLDBHandlingFirebird
             ' schreibeS7WriteConfig inserts each item. An item only updates instead when an
             ' earlier item in the same collection has the same refsName and refDK, and then the
             ' later one overwrites that row.
-            DoExecuteNonQuery("DELETE FROM TS7WriteConfigs where refsName=@refsName", DBConnectionType.DBConn, New List(Of System.Data.Common.DbParameter) From {New FirebirdSql.Data.FirebirdClient.FbParameter("@refsName", S7Main.sName)})
+            DoExecuteNonQuery("DELETE FROM TS7WriteConfigs where refsName=@refsName", DBConnectionType.ConfigConnection, New List(Of System.Data.Common.DbParameter) From {New FirebirdSql.Data.FirebirdClient.FbParameter("@refsName", S7Main.sName)})
             schreibeS7WriteConfig(S7Main.WriteConfigs)
             ' Each delete and each write below runs as its own command. If a later step throws,
             ' the rows deleted so far stay deleted, the error is logged and 0 is returned.
-            DoExecuteNonQuery("DELETE FROM TS7ReadBase where refsName=@refsName", DBConnectionType.DBConn, New List(Of System.Data.Common.DbParameter) From {New FirebirdSql.Data.FirebirdClient.FbParameter("@refsName", S7Main.sName)})
+            DoExecuteNonQuery("DELETE FROM TS7ReadBase where refsName=@refsName", DBConnectionType.ConfigConnection, New List(Of System.Data.Common.DbParameter) From {New FirebirdSql.Data.FirebirdClient.FbParameter("@refsName", S7Main.sName)})
             ' Both read tables must be emptied before schreibeS7ReadBase runs, because it writes
             ' the sub configs of each main config in the same pass. Rows left over from the last
             ' save would be updated instead of replaced.
-            DoExecuteNonQuery("DELETE FROM TS7ReadConfigs where refsName=@refsName", DBConnectionType.DBConn, New List(Of System.Data.Common.DbParameter) From {New FirebirdSql.Data.FirebirdClient.FbParameter("@refsName", S7Main.sName)})
+            DoExecuteNonQuery("DELETE FROM TS7ReadConfigs where refsName=@refsName", DBConnectionType.ConfigConnection, New List(Of System.Data.Common.DbParameter) From {New FirebirdSql.Data.FirebirdClient.FbParameter("@refsName", S7Main.sName)})
             schreibeS7ReadBase(S7Main.ReadConfigs)
 
 
@@ -256,7 +256,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeS7WriteConfig(WriteConfigs As ObservableCollection(Of clsConfigS7WriteConfig)) As Integer
         Dim myDBCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.DBConn)
+            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             Dim myUpdateCommandText = "UPDATE TS7WriteConfigs SET dbnumber=@dbnumber,mposition=@mposition,bitposition=@bitposition,typ=@typ,istaktiv=@istaktiv where refsName=@refsName and refDK=@refDK"
             Dim myInsertCommandText = "INSERT INTO TS7WriteConfigs (refsName,refDK,dbnumber,mposition,bitposition,typ,istaktiv) VALUES (@refsName,@refDK,@dbnumber,@mposition,@bitposition,@typ,@istaktiv)"
 
@@ -301,7 +301,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeS7ReadBase(ReadBase As ObservableCollection(Of clsConfigS7ReadMainConfig)) As Integer
         Dim myDBCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.DBConn)
+            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' This UPDATE matches on refsName alone, so it touches every main config row of that
             ' controller, whatever its dbnumber.
             Dim myUpdateCommandText = "UPDATE TS7ReadBase SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName"
@@ -344,7 +344,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeS7ReadSub(ReadBase As ObservableCollection(Of clsConfigS7ReadSubConfig)) As Integer
         Dim myDBCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
-            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.DBConn)
+            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             Dim myUpdateCommandText = "UPDATE TS7ReadConfigs SET mposition=@mposition,bitposition=@bitposition,typ=@typ,istaktiv=@istaktiv where refsName=@refsName and refdbnumber=@refdbnumber and refdk=@refdk"
             Dim myInsertCommandText = "INSERT INTO TS7ReadConfigs (refsName,refdbnumber,mposition,bitposition,typ,refdk,istaktiv) VALUES (@refsName,@refdbnumber,@mposition,@bitposition,@typ,@refdk,@istaktiv)"
 
@@ -391,7 +391,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
 
         Try
-            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.DBConn)
+            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myDBCommand.CommandText = "SELECT * FROM TSchema WHERE ID=@ID"
             myDBCommand.Parameters.Clear()
             myDBCommand.Parameters.AddWithValue("@ID", menuRef)
@@ -441,7 +441,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.DBConn)
+            myDBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' ID 0 marks a schema that has never been saved.
             If Schema.ID = 0 Then
                 myDBCommand.CommandText = "INSERT INTO TSchema (Bez,sName,bXAML,Typ,Vergangenheit,Zukunft,refBild,timerInterval,backup) VALUES (@Bez,@sName,@bXAML,@Typ,@Vergangenheit,@Zukunft,@refBild,@timerInterval,@backup) RETURNING id"

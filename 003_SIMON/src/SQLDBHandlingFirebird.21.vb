@@ -22,7 +22,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbCommand As New FbCommand
 
         Try
-            fbCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            fbCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             If Schema.ID = 0 Then
                 fbCommand.CommandText = "INSERT INTO TSchema (Bez,sName,bXAML,Typ,Vergangenheit,Zukunft,refBild,timerInterval,backup) VALUES (@Bez,@sName,@bXAML,@Typ,@Vergangenheit,@Zukunft,@refBild,@timerInterval,@backup) RETURNING id"
@@ -71,7 +71,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
 
         Try
-            fbCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            fbCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             fbCommand.CommandText = "DELETE FROM TSchema WHERE ID=@ID"
             fbCommand.Parameters.Clear()
             fbCommand.Parameters.AddWithValue("@ID", ID)
@@ -91,7 +91,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function DeleteSchemaBySName(ByVal sName As String) As Boolean
         Dim dbCommand As New FbCommand
         Try
-            dbCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            dbCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             dbCommand.CommandText = "DELETE FROM TSchema WHERE sName=@sName"
             dbCommand.Parameters.Clear()
             dbCommand.Parameters.AddWithValue("@sName", sName)
@@ -115,7 +115,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbReader As FbDataReader = Nothing
 
         Try
-            fbCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            fbCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             fbCommand.CommandText = "Select * FROM TSchema where ID=@ID"
             fbCommand.Parameters.Clear()
             fbCommand.Parameters.AddWithValue("@ID", Schema.ID)
@@ -145,7 +145,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbReader As FbDataReader = Nothing
 
         Try
-            fbCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            fbCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             fbCommand.CommandText = "Select * FROM TSchema"
             fbCommand.CommandText += " ORDER BY Bez"
             fbCommand.Parameters.Clear()
@@ -192,7 +192,7 @@ Partial Public Class SQLDBHandlingFirebird
             fbCommand.CommandText = "Select * FROM TSchema"
             fbCommand.CommandText += " ORDER BY Bez"
             fbCommand.Parameters.Clear()
-            fbCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            fbCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             fbReader = fbCommand.ExecuteReader()
             Do While fbReader.Read
                 Dim schema As New clsSchemaXAML
@@ -227,7 +227,7 @@ Partial Public Class SQLDBHandlingFirebird
             fbCommand.Parameters.AddWithValue("@bez", SchemaXAML.bez)
             fbCommand.Parameters.AddWithValue("@bXAML", SchemaXAML.bXAML)
             fbCommand.Parameters.AddWithValue("@sName", SchemaXAML.sName)
-            fbCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            fbCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             If fbCommand.ExecuteNonQuery() = 0 Then
                 fbCommand.CommandText = "INSERT INTO TSchema (bez,bXAML,sName) VALUES (@bez,@bXAML,@sName)"
                 fbCommand.ExecuteNonQuery()
@@ -250,7 +250,7 @@ Partial Public Class SQLDBHandlingFirebird
             fbCommand.CommandText = "SELECT bXAML,bez FROM TSchema WHERE sname=@sName"
             fbCommand.Parameters.Clear()
             fbCommand.Parameters.AddWithValue("@sName", sName)
-            fbCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            fbCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             fbReader = fbCommand.ExecuteReader()
 
             ' Only the first row with this sName is used. If bXAML is NULL the result is an empty
@@ -344,7 +344,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbReader As FbDataReader = Nothing
 
         Try
-            fbCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            fbCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             fbCommand.CommandText = "SELECT bXAML,bez FROM TSchema WHERE sname=@sName"
             fbCommand.Parameters.Clear()
             fbCommand.Parameters.AddWithValue("@sName", sName)
@@ -456,7 +456,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim fbReader As FbDataReader = Nothing
 
         Try
-            fbCommand.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            fbCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             fbCommand.CommandText = "SELECT sName, bXAML, bez FROM TSchema order by sName"
             ' No transaction is attached, so the reader runs outside any explicit transaction.
             fbCommand.Transaction = Nothing

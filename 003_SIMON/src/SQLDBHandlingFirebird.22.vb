@@ -31,7 +31,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             'Request data from TConfigSNMP
             FBcmdreadConfigSNMP.CommandText = "SELECT * FROM TConfigSNMP ORDER BY id"
-            FBcmdreadConfigSNMP.Connection = GetNewFBConnection(DBConnectionType.CONFIG)
+            FBcmdreadConfigSNMP.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             FBcmdreadConfigSNMP.Parameters.Clear()
             readerConfigSNMP = FBcmdreadConfigSNMP.ExecuteReader()
 
@@ -95,7 +95,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             'Request data from TConfigSNMPReadAddr
             FBcmdreadConfigSNMPRead.CommandText = "SELECT * FROM TConfigSNMPReadAddr WHERE refsname = @sname"
-            FBcmdreadConfigSNMPRead.Connection = GetNewFBConnection(DBConnectionType.CONFIG)
+            FBcmdreadConfigSNMPRead.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             FBcmdreadConfigSNMPRead.Parameters.Clear()
             ' Only rows whose refsname equals the device's sname belong to it. There is no
             ' ORDER BY, so the item order is whatever the database returns.
@@ -149,7 +149,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             'Request data from TConfigSNMPWriteAddr
             FBcmdreadConfigSNMPWrite.CommandText = "SELECT * FROM TConfigSNMPWriteAddr WHERE refsname = @sname"
-            FBcmdreadConfigSNMPWrite.Connection = GetNewFBConnection(DBConnectionType.CONFIG)
+            FBcmdreadConfigSNMPWrite.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             FBcmdreadConfigSNMPWrite.Parameters.Clear()
             FBcmdreadConfigSNMPWrite.Parameters.AddWithValue("@sname", refsname)
             readerConfigSNMPWrite = FBcmdreadConfigSNMPWrite.ExecuteReader()
@@ -192,7 +192,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim userID As Long = 0
         Dim FBcmdreadUser As New FbCommand
         Try
-            FBcmdreadUser.Connection = GetNewFBConnection(DBConnectionType.CONFIG)
+            FBcmdreadUser.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             FBcmdreadUser.CommandText = "SELECT ID FROM TUser WHERE Benutzername=@Benutzername AND PasswortHash=@PasswortHash"
             FBcmdreadUser.Parameters.Clear()
             FBcmdreadUser.Parameters.AddWithValue("@Benutzername", USER.Benutzername)
@@ -205,7 +205,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(FBcmdreadUser.Connection, FBcmdreadUser)
+            ReleaseFBObjects(FBcmdreadUser.Connection, FBcmdreadUser, Nothing)
         End Try
         Return userID
     End Function
@@ -215,7 +215,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim FBcmdreadUser As New FbCommand
         Dim FBreaderUser As FbDataReader = Nothing
         Try
-            FBcmdreadUser.Connection = GetNewFBConnection(DBConnectionType.CONFIG)
+            FBcmdreadUser.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             FBcmdreadUser.CommandText = "SELECT * FROM TUser WHERE Benutzername=@Benutzername"
             FBcmdreadUser.Parameters.Clear()
@@ -297,7 +297,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeUser(User As clsUser) As Integer
         Dim FBcmdWriteUser As FbCommand = New FbCommand
         Try
-            FBcmdWriteUser.Connection = GetNewFBConnection(DBConnectionType.CONFIG)
+            FBcmdWriteUser.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' ID 0 marks a new account. The ID the database assigns is not passed back; use
             ' schreibeUserIDRet when the caller needs it.
             If User.ID = 0 Then
@@ -341,7 +341,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(FBcmdWriteUser.Connection, FBcmdWriteUser)
+            ReleaseFBObjects(FBcmdWriteUser.Connection, FBcmdWriteUser, Nothing)
         End Try
         Return 0
     End Function
@@ -350,7 +350,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim FBcmdWriteUser As FbCommand = New FbCommand
 
         Try
-            FBcmdWriteUser.Connection = GetNewFBConnection(DBConnectionType.CONFIG)
+            FBcmdWriteUser.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' The user name is the key here, so this method cannot rename an account. When no
             ' row carries the name, the same values are inserted as a new account.
             FBcmdWriteUser.CommandText = "UPDATE TUser SET startupSchema=@startupSchema, " & _
@@ -380,7 +380,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(FBcmdWriteUser.Connection, FBcmdWriteUser)
+            ReleaseFBObjects(FBcmdWriteUser.Connection, FBcmdWriteUser, Nothing)
         End Try
         Return 0
     End Function
@@ -389,7 +389,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim FBcmdWriteUser As FbCommand = New FbCommand
 
         Try
-            FBcmdWriteUser.Connection = GetNewFBConnection(DBConnectionType.CONFIG)
+            FBcmdWriteUser.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             If User.ID = 0 Then
                 ' The rights columns are not written. An update leaves them as stored, and an
                 ' insert leaves them to whatever the table gives them.
@@ -416,7 +416,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(FBcmdWriteUser.Connection, FBcmdWriteUser)
+            ReleaseFBObjects(FBcmdWriteUser.Connection, FBcmdWriteUser, Nothing)
         End Try
         Return 0L
     End Function
@@ -432,7 +432,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function DeleteUserByID(ID As Long) As Boolean
         Dim cmdDeleteUser As FbCommand = New FbCommand
         Try
-            cmdDeleteUser.Connection = GetNewFBConnection(DBConnectionType.CONFIG)
+            cmdDeleteUser.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmdDeleteUser.CommandText = "DELETE FROM TUser WHERE ID=@ID"
             cmdDeleteUser.Parameters.Clear()
             cmdDeleteUser.Parameters.AddWithValue("@ID", ID)
@@ -443,7 +443,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(cmdDeleteUser.Connection, cmdDeleteUser)
+            ReleaseFBObjects(cmdDeleteUser.Connection, cmdDeleteUser, Nothing)
         End Try
         Return False
     End Function

@@ -20,7 +20,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmd.CommandText = "SELECT * FROM TUser"
             cmd.CommandText &= " ORDER BY benutzername"
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewFBConnection(DBConnectionType.simon)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             dtrReader = cmd.ExecuteReader
             Dim neueRecord As New clsUser
             While dtrReader.Read
@@ -71,7 +71,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             LogError(ex)
         Finally
-            ReleaseFBObjects(cmd.Connection, cmd)
+            ReleaseFBObjects(cmd.Connection, cmd, Nothing)
         End Try
         Return MyCollection
     End Function
@@ -85,7 +85,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.simon)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "DELETE FROM TWWWSchema WHERE sName=@sName"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
@@ -97,7 +97,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             LogError(ex)
         Finally
-            ReleaseFBObjects(cmd.Connection, cmd)
+            ReleaseFBObjects(cmd.Connection, cmd, Nothing)
         End Try
         Return False
     End Function
@@ -109,7 +109,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.simon)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "Select * FROM TWWWSchema where sName=@sName"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
@@ -151,7 +151,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmd.CommandText = "Select * FROM TWWWSchema"
             cmd.CommandText &= " ORDER BY Bez"
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewFBConnection(DBConnectionType.simon)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             dtrReader = cmd.ExecuteReader
             Dim NewWWWSchema As New clsWWWSchema
             While dtrReader.Read
@@ -182,7 +182,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Dim cmd As New FbCommand
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.simon)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "UPDATE TWWWSchema SET bez=@bez, bHTML=@bHTML  where sName=@sName"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@bez", Schema.bez)
@@ -200,7 +200,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             LogError(ex)
         Finally
-            ReleaseFBObjects(cmd.Connection, cmd)
+            ReleaseFBObjects(cmd.Connection, cmd, Nothing)
         End Try
         Return 0
     End Function
@@ -208,7 +208,7 @@ Partial Public Class SQLDBHandlingFirebird
 #End Region
 
 #Region "XNSYSTEM"
-    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.simon) As Integer
+    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Dim cmd As New FbCommand
         Try
 
@@ -233,13 +233,13 @@ Partial Public Class SQLDBHandlingFirebird
 
             LogError(ex)
         Finally
-            ReleaseFBObjects(cmd.Connection, cmd)
+            ReleaseFBObjects(cmd.Connection, cmd, Nothing)
         End Try
         Return 0
     End Function
 
 
-    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.simon) As ObjectModel.ObservableCollection(Of clsXNSystem)
+    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As ObjectModel.ObservableCollection(Of clsXNSystem)
         Dim MyCollection = New ObjectModel.ObservableCollection(Of clsXNSystem)
         Dim cmd As New FbCommand
         Dim dtrReader As FbDataReader = Nothing
@@ -279,7 +279,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' <summary>
     ''' Returns wertText for _bez. A Nothing key is looked up as an empty string.
     ''' </summary>
-    Public Overrides Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.simon) As String
+    Public Overrides Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As String
         Dim cmd As New FbCommand
         Dim dtrReader As FbDataReader = Nothing
         Dim retVal As String = ""
@@ -333,7 +333,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' <summary>
     ''' Read-only counterpart of ReadTableXNSystemVarTXT: a missing key is never created here.
     ''' </summary>
-    Public Overrides Function ReadFromXNSystem(_bez As String, Optional _defautlValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.simon) As String
+    Public Overrides Function ReadFromXNSystem(_bez As String, Optional _defautlValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As String
         Dim cmd As New FbCommand
         Dim dtrReader As FbDataReader = Nothing
         Dim retVal As String = _defautlValue
@@ -365,7 +365,7 @@ Partial Public Class SQLDBHandlingFirebird
         Return retVal
     End Function
 
-    Public Overrides Sub updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.simon)
+    Public Overrides Sub updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection)
         Try
             Dim erg As Integer
             Dim myCMD As String = String.Format("UPDATE {0} SET wertText=@value WHERE bez=@name", getXNSystemNameByConnType(ConnType))
@@ -384,7 +384,7 @@ Partial Public Class SQLDBHandlingFirebird
     End Sub
 
 
-    Public Overrides Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.simon) As Integer
+    Public Overrides Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         'Return Integer <0 = Error. 0= no entry, >0 = entry
 
         Dim ret As Integer = 1
@@ -408,7 +408,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' <summary>
     ''' Without a 'version' row, or on error, an empty clsXNSystem is returned rather than Nothing.
     ''' </summary>
-    Public Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.simon) As clsXNSystem
+    Public Overrides Function getDBVersion(Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As clsXNSystem
         Dim cmd As New FbCommand
         Dim dtrReader As FbDataReader = Nothing
         Dim retVal As New clsXNSystem

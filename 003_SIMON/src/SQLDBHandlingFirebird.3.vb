@@ -12,27 +12,27 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
     Public Overrides Sub alleTabellenInHistoryDBanlegenNew()
         Try
             Dim cmd As New FbCommand
-            cmd.Connection = GetNewFBConnection(DBConnectionType.HISTORY)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             ' There is one value table per value type, each with REFID, WERT and DATUM columns.
             ' ExecuteDBStackItem picks the table by DKType.
-            CreateTable(cmd, "TDATAWERTEBOOL", "REFID int not null, WERT smallint, DATUM timestamp", "", DBConnectionType.HISTORY)
-            CreateTable(cmd, "TDATAWERTEINT", "REFID int not null, WERT int, DATUM timestamp", "", DBConnectionType.HISTORY)
+            CreateTable(cmd, "TDATAWERTEBOOL", "REFID int not null, WERT smallint, DATUM timestamp", "", DBConnectionType.HistoryConnection)
+            CreateTable(cmd, "TDATAWERTEINT", "REFID int not null, WERT int, DATUM timestamp", "", DBConnectionType.HistoryConnection)
             ' The column type comes from numeric18_6Function and must hold a valid Firebird type
             ' clause by the time this runs, or the CREATE fails.
-            CreateTable(cmd, "TDATAWERTENUMERIC", $"REFID int not null, WERT {numeric18_6Function}, DATUM timestamp", "", DBConnectionType.HISTORY)
+            CreateTable(cmd, "TDATAWERTENUMERIC", $"REFID int not null, WERT {numeric18_6Function}, DATUM timestamp", "", DBConnectionType.HistoryConnection)
             ' The column type comes from varcharMaxFunction, under the same rule as the numeric
             ' table.
-            CreateTable(cmd, "TDATAWERTETEXT", $"REFID int not null, WERT {varcharMaxFunction}, DATUM timestamp", "", DBConnectionType.HISTORY)
+            CreateTable(cmd, "TDATAWERTETEXT", $"REFID int not null, WERT {varcharMaxFunction}, DATUM timestamp", "", DBConnectionType.HistoryConnection)
             ' Passing "id" makes CreateTable add the generator gen_<table>_id and a before-insert
             ' trigger that fills ID.
-            CreateTable(cmd, getXNSystemNameByConnType(DBConnectionType.HISTORY), $"ID int not null, BEZ {varchar255Function}, WERTNR int, WERTTEXT BLOB SUB_TYPE TEXT", "id", DBConnectionType.HISTORY)
+            CreateTable(cmd, getXNSystemNameByConnType(DBConnectionType.HistoryConnection), $"ID int not null, BEZ {varchar255Function}, WERTNR int, WERTTEXT BLOB SUB_TYPE TEXT", "id", DBConnectionType.HistoryConnection)
 
             ' The version row is written only after the XN system table exists.
-            schreibeXNSystem(New clsXNSystem() With {.BEZ = "version", .WERTTEXT = "10.5"}, DBConnectionType.HISTORY)
+            schreibeXNSystem(New clsXNSystem() With {.BEZ = "version", .WERTTEXT = "10.5"}, DBConnectionType.HistoryConnection)
 
             ' CreateTable releases cmd.Connection in its Finally, so the index statements need a
             ' fresh connection.
-            cmd.Connection = GetNewFBConnection(DBConnectionType.HISTORY)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
 
             ' These (REFID, DATUM) indexes serve the MATCHING (refID,Datum) upserts and the
             ' Count(*) lookups in ExecuteDBStackItem. Any failure here skips the remaining indexes
@@ -90,7 +90,7 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
     ''' Drops and recreates the table. The drop is in its own Try, so a missing table does not stop
     ''' the CREATE. The caller's connection is released in the Finally on every path.
     ''' </summary>
-    Public Sub CreateTable(ByRef cmd As FbCommand, ByVal tableName As String, ByVal data As String, Optional autoincrementField As String = "", Optional ConnType As DBConnectionType = DBConnectionType.REGULAR)
+    Public Sub CreateTable(ByRef cmd As FbCommand, ByVal tableName As String, ByVal data As String, Optional autoincrementField As String = "", Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection)
         Try
             If IsNothing(cmd.Connection) Then
                 cmd.Connection = GetNewFBConnection(ConnType)
@@ -194,8 +194,8 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
                 Case DBStackStructType.pwritewerte
                     ' A BLOB value gets no history row. Only the config timestamp and the
                     ' TDataKonfigBlob row keyed by sname are written.
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.BLOB Then
-                        Dim conn As FbConnection = GetNewFBConnection(DBConnectionType.REGULAR)
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
+                        Dim conn As FbConnection = GetNewFBConnection(DBConnectionType.ConfigConnection)
                         Try
                             cmd.Connection = conn
                             cmd.CommandText = "UPDATE TDataKonfig set lastvalueupdate=@Datum WHERE sname=@refsname"
@@ -218,8 +218,8 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
                             ReleaseFBObjects(conn, cmd, Nothing)
                         End Try
                     Else
-                        Dim connHistory As FbConnection = GetNewFBConnection(DBConnectionType.HISTORY)
-                        Dim connConfig As FbConnection = GetNewFBConnection(DBConnectionType.REGULAR)
+                        Dim connHistory As FbConnection = GetNewFBConnection(DBConnectionType.HistoryConnection)
+                        Dim connConfig As FbConnection = GetNewFBConnection(DBConnectionType.ConfigConnection)
                         Try
                             cmd.Connection = connConfig
                             ' The target column depends on DKType, and the row is found by ID, not
@@ -251,13 +251,13 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
                 ' This type does not touch TDataKonfig. It writes either the blob row or the
                 ' history row.
                 Case DBStackStructType.pwritewerteWOL
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.BLOB Then
-                        cmd.Connection = GetNewFBConnection(DBConnectionType.REGULAR)
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
+                        cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
                         cmd.CommandText = "UPDATE OR INSERT INTO TDataKonfigBlob (sname, lastvalue) VALUES (@refsname, @Wert) MATCHING (sname)"
                         cmd.Parameters.AddWithValue("@refsname", myItem.sName)
                         cmd.Parameters.AddWithValue("@Wert", myItem.Wert)
                     Else
-                        cmd.Connection = GetNewFBConnection(DBConnectionType.HISTORY)
+                        cmd.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
                         cmd.CommandText = String.Format("UPDATE OR INSERT INTO {0} (refID,Wert,Datum) VALUES (@refID,@Wert,@Datum) MATCHING (refID,Datum)", GetHistroyDBNameByType(myItem.DKType))
                         cmd.Parameters.AddWithValue("@refID", myItem.ID)
                         cmd.Parameters.AddWithValue("@Wert", myItem.Wert)
@@ -265,8 +265,8 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
                     End If
                     cmd.ExecuteNonQuery()
                 Case DBStackStructType.revisionsave
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.BLOB Then
-                        Dim conn As FbConnection = GetNewFBConnection(DBConnectionType.REGULAR)
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
+                        Dim conn As FbConnection = GetNewFBConnection(DBConnectionType.ConfigConnection)
                         Try
                             cmd.Connection = conn
                             ' The lastvalueupdate<=@Datum condition stops an older item from
@@ -289,8 +289,8 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
                             ReleaseFBObjects(conn, cmd, Nothing)
                         End Try
                     Else
-                        Dim connConfig As FbConnection = GetNewFBConnection(DBConnectionType.REGULAR)
-                        Dim connHistory As FbConnection = GetNewFBConnection(DBConnectionType.HISTORY)
+                        Dim connConfig As FbConnection = GetNewFBConnection(DBConnectionType.ConfigConnection)
+                        Dim connHistory As FbConnection = GetNewFBConnection(DBConnectionType.HistoryConnection)
                         Try
                             cmd.Connection = connConfig
                             ' An older item leaves the config row unchanged, but the history
@@ -351,7 +351,7 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
                 Case DBStackStructType.doLastValue
                     schreibeDataKonfigLastValueBySName(myItem.sName, myItem.Wert, myItem.Datum, connConfig, GenerateExOutput)
                 Case DBStackStructType.pwritewerte
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.BLOB Then
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
                         ' The DbConnection arguments are narrowed to FbConnection here. Any other
                         ' provider's connection throws, and the outer catch turns that into -99.
                         Dim conn As FbConnection = connConfig
@@ -409,7 +409,7 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
                         End Try
                     End If
                 Case DBStackStructType.pwritewerteWOL
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.BLOB Then
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
                         cmd.Connection = connConfig
                         cmd.CommandText = "UPDATE OR INSERT INTO TDataKonfigBlob (sname, lastvalue) VALUES (@refsname, @Wert) MATCHING (sname)"
                         cmd.Parameters.AddWithValue("@refsname", myItem.sName)
@@ -425,7 +425,7 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
                     End If
                     cmd.ExecuteNonQuery()
                 Case DBStackStructType.revisionsave
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.BLOB Then
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
                         Dim conn As FbConnection = connConfig
                         Try
                             cmd.Connection = conn

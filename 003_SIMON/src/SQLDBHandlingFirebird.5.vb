@@ -17,7 +17,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' Any failure is logged and returns 0, so callers cannot tell an error from a real result of
     ''' 0. No row also gives 0, and a NULL scalar reaches the catch and gives 0.
     ''' </summary>
-    Public Overrides Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.normal, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+    Public Overrides Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
         Dim InRecCnt As Integer
         Dim objFBCommand As FbCommand
         Dim objFBConnection As FbConnection = Nothing
@@ -46,7 +46,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' Passes the command on by reference. The Firebird version also casts it to FbCommand when
     ''' releasing it.
     ''' </summary>
-    Public Overrides Function DoExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.normal) As Integer
+    Public Overrides Function DoExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Return DoFBExecuteScalar(commandobj, ConnType)
     End Function
 
@@ -55,7 +55,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' A connection is opened only when the command has none. A caller-supplied connection leaves
     ''' objFBConnection as Nothing, so only a connection opened here is handed to ReleaseFBObjects.
     ''' </summary>
-    Public Function DoFBExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.normal) As Integer
+    Public Function DoFBExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Dim InRecCnt As Integer
         Dim objFBConnection As FbConnection = Nothing
 
@@ -85,7 +85,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim objFBreader As FbDataReader = Nothing
 
         Try
-            objFBCommand.Connection = GetNewFBConnection(DBConnectionType.separate)
+            objFBCommand.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             ' Appending to a new command's empty text leaves exactly the given query.
             objFBCommand.CommandText += query
 
@@ -104,7 +104,7 @@ Partial Public Class SQLDBHandlingFirebird
                 If Not IsDBNull(objFBreader.Item("Stunde")) Then
                     tmp.Hour = Convert.ToInt32(objFBreader.Item("Stunde"))
                 End If
-                If mode = clsLastgang.CalculationMode.perDay AndAlso Not IsDBNull(objFBreader.Item("Wochentag")) Then
+                If mode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek AndAlso Not IsDBNull(objFBreader.Item("Wochentag")) Then
                     tmp.Weekday = Convert.ToInt32(objFBreader.Item("Wochentag"))
                 End If
                 ret.Add(tmp)
@@ -129,7 +129,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim objFBreader As FbDataReader = Nothing
 
         Try
-            objFBCommand.Connection = GetNewFBConnection(DBConnectionType.separate)
+            objFBCommand.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             objFBCommand.CommandText = "SELECT"
             If TOP > 0 Then
                 ' Firebird expects FIRST right after SELECT and before the column list, so it must
@@ -137,13 +137,13 @@ Partial Public Class SQLDBHandlingFirebird
                 objFBCommand.CommandText += " FIRST @TOPN"
             End If
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     objFBCommand.CommandText += " * FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     objFBCommand.CommandText += " * FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     objFBCommand.CommandText += " * FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.txt
+                Case clsDataKonfig.DataKonfigTyp._String
                     objFBCommand.CommandText += " * FROM TDataWerteText"
             End Select
             objFBCommand.CommandText += " WHERE refID=@ID"
@@ -168,14 +168,14 @@ Partial Public Class SQLDBHandlingFirebird
                 ' field below keeps its default.
                 tmp.WertAsString = Convert.ToString(objFBreader.Item("Wert"))
                 Select Case getValueTypDataKonfigFromID(ID)
-                    Case clsDataKonfig.DataKonfigTyp.int
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         If Not IsDBNull(objFBreader.Item("Wert")) Then tmp.WertInt = Convert.ToInt32(objFBreader.Item("Wert"))
-                    Case clsDataKonfig.DataKonfigTyp.bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         ' Bool values are read as integers, so the stored column is numeric.
                         If Not IsDBNull(objFBreader.Item("Wert")) Then tmp.WertBool = Convert.ToInt32(objFBreader.Item("Wert"))
-                    Case clsDataKonfig.DataKonfigTyp.numeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         If Not IsDBNull(objFBreader.Item("Wert")) Then tmp.WertNumeric = Convert.ToDouble(objFBreader.Item("Wert"))
-                    Case clsDataKonfig.DataKonfigTyp.txt
+                    Case clsDataKonfig.DataKonfigTyp._String
                         If Not IsDBNull(objFBreader.Item("Wert")) Then tmp.WertText = Convert.ToString(objFBreader.Item("Wert"))
                 End Select
                 dtAll.Add(tmp)
@@ -211,15 +211,15 @@ Partial Public Class SQLDBHandlingFirebird
             Dim ls As String = "refID,Datum"
 
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' Integer values are stored scaled, and dividing by 10^getDez(ID) restores the
                     ' decimal. With Wert 12345 and getDez 2, Wert2 is 123.450000.
                     objFBCommand.CommandText += " " & ls & ",CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     objFBCommand.CommandText += " " & ls & ",CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     objFBCommand.CommandText += " " & ls & ",Wert as Wert2 FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.txt
+                Case clsDataKonfig.DataKonfigTyp._String
                     objFBCommand.CommandText += " " & ls & ",Wert as Wert2 FROM TDataWerteText"
                 Case Else
                     ' An unknown type returns the empty list before any query runs.
@@ -233,7 +233,7 @@ Partial Public Class SQLDBHandlingFirebird
             objFBCommand.Parameters.Clear()
             objFBCommand.Parameters.AddWithValue("@ID", ID)
 
-            objFBreader = DoFBExecuteReader(objFBCommand.CommandText, objFBCommand, DBConnectionType.separate)
+            objFBreader = DoFBExecuteReader(objFBCommand.CommandText, objFBCommand, DBConnectionType.HistoryConnection)
             Dim kTyp As clsDataKonfig.DataKonfigTyp = getValueTypDataKonfigFromID(ID)
             Dim tmp As New clsValueDate
             While objFBreader.Read()
@@ -241,11 +241,11 @@ Partial Public Class SQLDBHandlingFirebird
                 If Not IsDBNull(objFBreader.Item("refID")) Then tmp.refID = Convert.ToInt32(objFBreader.Item("refID"))
                 If Not IsDBNull(objFBreader.Item("Datum")) Then tmp.Datum = Convert.ToDateTime(objFBreader.Item("Datum"))
                 Select Case kTyp
-                    Case clsDataKonfig.DataKonfigTyp.int
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         If Not IsDBNull(objFBreader.Item("Wert2")) Then tmp.WertNumeric = Convert.ToDouble(objFBreader.Item("Wert2"))
-                    Case clsDataKonfig.DataKonfigTyp.bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         If Not IsDBNull(objFBreader.Item("Wert2")) Then tmp.WertNumeric = Convert.ToDouble(objFBreader.Item("Wert2"))
-                    Case clsDataKonfig.DataKonfigTyp.numeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         If Not IsDBNull(objFBreader.Item("Wert2")) Then tmp.WertNumeric = Convert.ToDouble(objFBreader.Item("Wert2"))
                 End Select
                 dtAll.Add(tmp)
@@ -275,15 +275,15 @@ Partial Public Class SQLDBHandlingFirebird
             ' gives a NULL Txt and is skipped by the IsDBNull check below.
             Dim lppre As String = "refID||';'||DATUM||';'||"
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' The decimal point becomes a comma in the text output. With Wert 12345 and
                     ' getDez 2, the line ends in "123,450000".
                     objFBcommand.CommandText += " " & lppre & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',') AS Wert) as Txt FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     objFBcommand.CommandText += " " & lppre & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',') AS Wert) as Txt  FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     objFBcommand.CommandText += " " & lppre & "REPLACE(Wert,'.',',') as Txt  FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.txt
+                Case clsDataKonfig.DataKonfigTyp._String
                     objFBcommand.CommandText += " " & lppre & "Wert as Txt FROM TDataWerteText"
             End Select
             objFBcommand.CommandText += " WHERE refID=@ID"
@@ -296,7 +296,7 @@ Partial Public Class SQLDBHandlingFirebird
             ret = "refID;Datum;Wert"
 
 
-            objFBreader = DoFBExecuteReader(objFBcommand.CommandText, objFBcommand, DBConnectionType.separate)
+            objFBreader = DoFBExecuteReader(objFBcommand.CommandText, objFBcommand, DBConnectionType.HistoryConnection)
 
             While objFBreader.Read()
                 If Not IsDBNull(objFBreader.Item("Txt")) Then
@@ -328,19 +328,19 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             Dim kTyp As clsDataKonfig.DataKonfigTyp = getValueTypDataKonfigFromID(ID)
-            objFBCommand.Connection = GetNewFBConnection(DBConnectionType.separate)
+            objFBCommand.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             objFBCommand.CommandText = "SELECT"
             If TOP > 0 Then
                 objFBCommand.CommandText += " FIRST @TOPN"
             End If
             Select Case kTyp
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     objFBCommand.CommandText += " * FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     objFBCommand.CommandText += " * FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     objFBCommand.CommandText += " * FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.txt
+                Case clsDataKonfig.DataKonfigTyp._String
                     objFBCommand.CommandText += " * FROM TDataWerteText"
             End Select
             objFBCommand.CommandText += " WHERE refID=@ID"
@@ -360,13 +360,13 @@ Partial Public Class SQLDBHandlingFirebird
 
                 If Not IsDBNull(objFBreader.Item("Datum")) Then tmp.Datum = Convert.ToDateTime(objFBreader.Item("Datum"))
                 Select Case kTyp
-                    Case clsDataKonfig.DataKonfigTyp.int
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         If Not IsDBNull(objFBreader.Item("Wert")) Then tmp.Wert = Convert.ToInt32(objFBreader.Item("Wert"))
-                    Case clsDataKonfig.DataKonfigTyp.bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         If Not IsDBNull(objFBreader.Item("Wert")) Then tmp.Wert = Convert.ToInt32(objFBreader.Item("Wert"))
-                    Case clsDataKonfig.DataKonfigTyp.numeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         If Not IsDBNull(objFBreader.Item("Wert")) Then tmp.Wert = Convert.ToDouble(objFBreader.Item("Wert"))
-                    Case clsDataKonfig.DataKonfigTyp.txt
+                    Case clsDataKonfig.DataKonfigTyp._String
                         If Not IsDBNull(objFBreader.Item("Wert")) Then tmp.Wert = Convert.ToString(objFBreader.Item("Wert"))
                 End Select
                 dtAll.Add(tmp)
@@ -391,7 +391,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim objFBreader As FbDataReader = Nothing
 
         Try
-            objFBcommand.Connection = GetNewFBConnection(DBConnectionType.separate)
+            objFBcommand.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             objFBcommand.CommandText = ""
 
             Dim lppre As String = "SELECT "
@@ -424,13 +424,13 @@ Partial Public Class SQLDBHandlingFirebird
                 Dim lptable As String = ""
 
                 Select Case getValueTypDataKonfigFromID(id)
-                    Case clsDataKonfig.DataKonfigTyp.int
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         lptable = "TDATAWERTEINT"
-                    Case clsDataKonfig.DataKonfigTyp.bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         lptable = "TDATAWERTEBOOL"
-                    Case clsDataKonfig.DataKonfigTyp.numeric
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         lptable = "TDATAWERTENUMERIC"
-                    Case clsDataKonfig.DataKonfigTyp.txt
+                    Case clsDataKonfig.DataKonfigTyp._String
                         lptable = "TDATAWERTETEXT"
                 End Select
 
@@ -443,14 +443,14 @@ Partial Public Class SQLDBHandlingFirebird
                     lpfcte &= ", T" & j & ".Datum as Datum" & j & ", T" & j & ".Wert as Wert" & j & ""
                     lpfctefrom &= " FULL OUTER JOIN (SELECT * FROM " & lptable & " WHERE refID=" & id & " AND (Datum BETWEEN '" & Von.ToString() & "' AND '" & Bis.ToString() & "') ORDER BY Datum asc) T" & j & ""
                     lpfctewhere &= " ON T0.Datum=T" & j & ".Datum"
-                    ' First throws when no cached entry has this cID. The error is caught and
+                    ' First throws when no cached entry has this ID. The error is caught and
                     ' logged, and the header built so far is returned without data.
-                    ret &= ";" & _newDataConfigCache.Values.First(Function(x) x.cID = id).sName
+                    ret &= ";" & _newDataConfigCache.Values.First(Function(x) x.ID = id).sName
                 Else
                     lppre &= lsConvDatum & "||';'||REPLACE(COALESCE(Wert" & j & ",' '),'.',',')"
                     lpfcte &= "T" & j & ".Datum as Datum" & j & ", T" & j & ".Wert as Wert" & j & ""
                     lpfctefrom &= "(SELECT * FROM " & lptable & " WHERE refID=" & id & " AND (Datum BETWEEN '" & Von.ToString() & "' AND '" & Bis.ToString() & "') ORDER BY Datum asc) T" & j
-                    ret = "Datum;" & _newDataConfigCache.Values.First(Function(x) x.cID = id).sName
+                    ret = "Datum;" & _newDataConfigCache.Values.First(Function(x) x.ID = id).sName
                 End If
 
             Next

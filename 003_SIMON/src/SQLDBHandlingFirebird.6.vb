@@ -27,7 +27,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             'Daten laden
-            If getValueTypDataKonfigFromID(ID) <> clsDataKonfig.DataKonfigTyp.Numeric Then
+            If getValueTypDataKonfigFromID(ID) <> clsDataKonfig.DataKonfigTyp._Numeric Then
                 Return werte
             End If
 
@@ -36,7 +36,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Firebird's EXTRACT(WEEKDAY) yields 0 for Sunday through 6 for Saturday. This mode
             ' returns one summed row per weekday and hour, at most 7 × 24 = 168 rows, with
             ' Wochentag as Firebird numbers it.
-            If Modus = clsLastgang.CalculationMode.Doppelstunden Then    'Doppelstunden = "Samstag, Sonntag, Werktag"
+            If Modus = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then    'Doppelstunden = "Samstag, Sonntag, Werktag"
                 strabfrage &= "SELECT SUM(Wert) as Wertsumme, EXTRACT(HOUR FROM Datum) AS Stunde, EXTRACT(WEEKDAY FROM Datum) AS Wochentag "
                 strabfrage &= "FROM TDataWerteNumeric "
                 strabfrage &= "WHERE refID=@ID "
@@ -48,7 +48,7 @@ Partial Public Class SQLDBHandlingFirebird
 
                 werte = HandleFormattedHistoryValueQuery(ID, strabfrage, Modus)
 
-            ElseIf Modus = clsLastgang.CalculationMode.Dreierstunden Then 'Dreierstunden = "Sonntag/Feiertage", "Samstag", Werktag"
+            ElseIf Modus = clsLastgang.CalculationMode.ThreeDays24HoursPerWeek Then 'Dreierstunden = "Sonntag/Feiertage", "Samstag", Werktag"
 
                 ' This mode builds three groups in fixed order, each relabelled after its query:
                 ' Sunday (0) becomes Weekday 0, Monday to Friday becomes Weekday 1, and Saturday
@@ -116,7 +116,7 @@ Partial Public Class SQLDBHandlingFirebird
                     werte.Add(tmpValue)
                 Next
 
-            ElseIf Modus = clsLastgang.CalculationMode.Stunden Then
+            ElseIf Modus = clsLastgang.CalculationMode.OneDay24HoursPerWeek Then
                 Dim tmpWerte As New List(Of LastgangHistoryValue)
 
                 ' This mode sums across every day in the range, giving at most 24 rows, each
@@ -151,7 +151,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim Connection As FbCommand = New FbCommand
 
         Try
-            Connection.Connection = GetNewFBConnection(DBConnectionType.DBCleaner)
+            Connection.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             ' A table name cannot be passed as a parameter, so it is concatenated into the
             ' statement. It must first match a plain identifier pattern: a letter or underscore,
             ' then letters, digits, underscores or $.
@@ -199,9 +199,9 @@ Partial Public Class SQLDBHandlingFirebird
             ' Only whole-number and numeric configurations are included. Enumerating a
             ' BlockingCollection with LINQ does not take items out, so the same objects are
             ' updated below and returned.
-            _DataKonfig = New BlockingCollection(Of clsDataKonfig)(New ConcurrentQueue(Of clsDataKonfig)(tmp.Where(Function(x) x.valuetyp = clsDataKonfig.DataKonfigTyp.GanzeZahl Or x.valuetyp = clsDataKonfig.DataKonfigTyp.Numeric)))
+            _DataKonfig = New BlockingCollection(Of clsDataKonfig)(New ConcurrentQueue(Of clsDataKonfig)(tmp.Where(Function(x) x.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Or x.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric)))
 
-            comm.Connection = GetNewFBConnection(DBConnectionType.DBCleaner)
+            comm.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             ' Datum is matched exactly, so only values stamped at precisely _datum are applied.
             ' Configurations without such a value keep their loaded last value.
             comm.CommandText = "SELECT * FROM TDATAWERTENUMERIC WHERE Datum=@Datum AND refid in @IDS"
@@ -264,7 +264,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim Connection As FbCommand = New FbCommand
 
         Try
-            Connection.Connection = GetNewFBConnection(DBConnectionType.DRIVER)
+            Connection.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' UPDATE OR INSERT ... MATCHING (id) overwrites the row with this id or creates it.
             ' Parameters bind by name, so their order does not matter.
             Connection.CommandText = "UPDATE Or INSERT INTO TCONFIGAPICLASS (id, sname, class_body) VALUES (@id,@sname,@class_body) MATCHING (id)"
@@ -288,7 +288,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim Connection As FbCommand = New FbCommand
 
         Try
-            Connection.Connection = GetNewFBConnection(DBConnectionType.DRIVER)
+            Connection.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' The row is upserted on id like the class script above, and returns 1 or 0 the same
             ' way.
             Connection.CommandText = "UPDATE Or INSERT INTO TCONFIGAPIMETHOD (id, sname, method_body, returnvaluetype, is_active, minversion, maxversion) VALUES (@id, @sname, @method_body, @returnvaluetype, @is_active, @minversion, @maxversion) MATCHING (id)"
@@ -320,7 +320,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             comm.CommandText = "SELECT * FROM TConfigApiClass"
             comm.Parameters.Clear()
-            comm.Connection = GetNewFBConnection(DBConnectionType.DRIVER)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ReadFBDB = comm.ExecuteReader()
             Dim tmpConvert As clsConfigApiClass
 
@@ -357,7 +357,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             comm.CommandText = "SELECT * FROM TConfigApiMethod"
             comm.Parameters.Clear()
-            comm.Connection = GetNewFBConnection(DBConnectionType.DRIVER)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ReadFBDB = comm.ExecuteReader()
             Dim tmpConvert As clsConfigApiMethod
 
@@ -399,7 +399,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             comm.CommandText = "SELECT * FROM TConfigBACnetProp"
             comm.Parameters.Clear()
-            comm.Connection = GetNewFBConnection(DBConnectionType.DRIVER)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ReadFBDB = comm.ExecuteReader()
             Dim tmpConvert As clsBACnetProperty
 
@@ -448,7 +448,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Ordered by BACnetKey so the server points come back in key order.
             comm.CommandText = "SELECT * FROM TConfigBACnetServerProp order by BACnetKey"
             comm.Parameters.Clear()
-            comm.Connection = GetNewFBConnection(DBConnectionType.DRIVER)
+            comm.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ReadFBDB = comm.ExecuteReader()
             Dim tmpConvert As clsBACnetServerProperty
 

@@ -26,7 +26,7 @@ Partial Public Class SQLDBHandlingFirebird
             myCMD.Parameters.Clear()
 
             '3. Connection
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             'open the reader
             myreader = myCMD.ExecuteReader
@@ -66,7 +66,7 @@ Partial Public Class SQLDBHandlingFirebird
             myCMD.Parameters.Clear()
 
             '3. Connection
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
 
             'open the reader
@@ -92,7 +92,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
 
             '3. Connection
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             myCMD.CommandText = "DELETE FROM TUDPReceive WHERE sName=@sName"
             myCMD.Parameters.Clear()
@@ -102,7 +102,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(myCMD.Connection, myCMD)
+            ReleaseFBObjects(myCMD.Connection, myCMD, Nothing)
         End Try
         Return False
     End Function
@@ -121,7 +121,7 @@ Partial Public Class SQLDBHandlingFirebird
             myCMD.Parameters.Clear()
 
             '3. Connection
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             'open the reader
             myreader = myCMD.ExecuteReader
@@ -161,7 +161,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             '3. Connection
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             myCMD.CommandText = "UPDATE TUDPReceive SET port=@port,ip=@ip,refsname=@refsname,crypt=@crypt,aktiv=@aktiv where sName=@sName"
             myCMD.Parameters.Clear()
@@ -184,7 +184,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(myCMD.Connection, myCMD)
+            ReleaseFBObjects(myCMD.Connection, myCMD, Nothing)
 
         End Try
         Return 0
@@ -210,7 +210,7 @@ Partial Public Class SQLDBHandlingFirebird
             myCMD.Parameters.Clear()
 
             '3. Connection
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             'open the reader
             myreader = myCMD.ExecuteReader
@@ -247,7 +247,7 @@ Partial Public Class SQLDBHandlingFirebird
                     If Not IsDBNull(myreader.Item("ofs")) Then myTempBlock.Offset = myreader.Item("ofs").ToString
                     If Not IsDBNull(myreader.Item("refdk")) Then myTempBlock.RefDK = myreader.Item("refdk").ToString
                     If Not IsDBNull(myreader.Item("btype")) Then myTempBlock.BType = myreader.Item("btype").ToString
-                    If Not IsDBNull(myreader.Item("bdevice")) Then Integer.TryParse(CType(myreader.Item("bdevice"), String), myTempBlock.BeckhoffDevice)
+                    If Not IsDBNull(myreader.Item("bdevice")) Then [Enum].TryParse(CType(myreader.Item("bdevice"), String), myTempBlock.BeckhoffDevice)
                     myTemp.ReadBlock.Add(myTempBlock)
                 Loop
                 ' Closing the reader here frees the command for the write-block query on the same
@@ -265,7 +265,7 @@ Partial Public Class SQLDBHandlingFirebird
                     If Not IsDBNull(myreader.Item("ofs")) Then myTempBlock.Offset = myreader.Item("ofs").ToString
                     If Not IsDBNull(myreader.Item("refdk")) Then myTempBlock.RefDK = myreader.Item("refdk").ToString
                     If Not IsDBNull(myreader.Item("btype")) Then myTempBlock.BType = myreader.Item("btype").ToString
-                    If Not IsDBNull(myreader.Item("bdevice")) Then Integer.TryParse(CType(myreader.Item("bdevice"), String), myTempBlock.BeckhoffDevice)
+                    If Not IsDBNull(myreader.Item("bdevice")) Then [Enum].TryParse(CType(myreader.Item("bdevice"), String), myTempBlock.BeckhoffDevice)
                     myTemp.WriteBlock.Add(myTempBlock)
                 Loop
                 myreader.Close()
@@ -286,7 +286,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As New FbCommand()
         Try
             '3. Connection
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             If Bild.ID = 0 Then
                 myCMD.CommandText = "INSERT INTO TBilder (pfad,orgname,binary) VALUES (@pfad,@orgname,@binary)"
@@ -319,7 +319,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(myCMD.Connection, myCMD)
+            ReleaseFBObjects(myCMD.Connection, myCMD, Nothing)
 
         End Try
         Return 0
@@ -334,14 +334,14 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             '3. Connection
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             myCMD.CommandText = "select gen_id(GEN_TBILDER_ID, 0) from rdb$database;"
             Return Convert.ToInt64(myCMD.ExecuteScalar()) + 1
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(myCMD.Connection, myCMD)
+            ReleaseFBObjects(myCMD.Connection, myCMD, Nothing)
         End Try
         Return 0
     End Function
@@ -354,7 +354,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
 
             '3. Connection
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             myCMD.CommandText = "DELETE FROM TBILDER WHERE ID=@ID"
             myCMD.Parameters.Clear()
@@ -364,7 +364,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(myCMD.Connection, myCMD)
+            ReleaseFBObjects(myCMD.Connection, myCMD, Nothing)
         End Try
         Return False
 
@@ -391,7 +391,7 @@ Partial Public Class SQLDBHandlingFirebird
             myCMD.Parameters.Clear()
 
             '3. Connection
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             'open the reader
             myreader = myCMD.ExecuteReader
@@ -430,7 +430,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As New FbCommand()
         Dim myreader As FbDataReader = Nothing
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             myCMD.CommandText = "SELECT * FROM TBilder WHERE id=" & _id.ToString
             myreader = myCMD.ExecuteReader
@@ -458,7 +458,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myCMD As New FbCommand()
         Try
             '3. Connection
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Config)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             myCMD.CommandText = "UPDATE TCONFIGCMICGIDATA SET refSName=@refSName where divtag=@divtag"
 
@@ -478,7 +478,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(myCMD.Connection, myCMD)
+            ReleaseFBObjects(myCMD.Connection, myCMD, Nothing)
 
         End Try
         Return 0

@@ -13,7 +13,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeConfigCMICGINET(Config As PelnoVia.clsConfigCMICGINET) As Integer
         Dim myCMD As New FbCommand
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myCMD.CommandText = "UPDATE TCONFIGCMICGINET SET ip=@ip, cgi=@cgi, username=@username, pass=@pass, interval=@interval where bez=@bez"
             myCMD.Parameters.Clear()
             myCMD.Parameters.AddWithValue("@ip", Config.ip)
@@ -48,11 +48,11 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Sub schreibeUDPCMI(UDPCMI As PelnoVia.clsConfigUDPCMI, table As clsConfigUDPCMI.CMIReadWrite)
         Dim myCMD As New FbCommand
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             Select Case table
-                Case clsConfigUDPCMI.CMIReadWrite.ReadFromCMI
+                Case clsConfigUDPCMI.CMIReadWrite.read
                     myCMD.CommandText = "INSERT INTO TCONFIGUDPCMIREAD (ip,knoten,pdo,analog_digital,refSName) VALUES (@ip,@knoten,@pdo,@analog_digital,@refSName)"
-                Case clsConfigUDPCMI.CMIReadWrite.WriteToCMI
+                Case clsConfigUDPCMI.CMIReadWrite.write
                     myCMD.CommandText = "INSERT INTO TCONFIGUDPCMIWRITE (ip,knoten,pdo,analog_digital,refSName,raw,raw_value,aktiv) VALUES (@ip,@knoten,@pdo,@analog_digital,@refSName,@raw,@raw_value,@aktiv)"
             End Select
             myCMD.Parameters.Clear()
@@ -72,7 +72,7 @@ Partial Public Class SQLDBHandlingFirebird
             myCMD.Parameters.AddWithValue("@raw", UDPCMI.raw)
             myCMD.Parameters.AddWithValue("@raw_value", UDPCMI.raw_value)
             ' Only the write table has an aktiv column, so @aktiv is bound only for WriteToCMI.
-            If table = clsConfigUDPCMI.CMIReadWrite.WriteToCMI Then myCMD.Parameters.AddWithValue("@aktiv", UDPCMI.aktiv)
+            If table = clsConfigUDPCMI.CMIReadWrite.write Then myCMD.Parameters.AddWithValue("@aktiv", UDPCMI.aktiv)
             myCMD.ExecuteNonQuery()
         Catch ex As Exception
             LogError(ex, True, False)
@@ -93,7 +93,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             myCMD.CommandText = "SELECT ID, bez, ip, cgi, username, pass, interval FROM TCONFIGCMICGINET"
             myCMD.Parameters.Clear()
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myDBReader = myCMD.ExecuteReader()
             While myDBReader.Read
                 Dim newcmi As New clsConfigCMICGINET
@@ -126,7 +126,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Try
             myCMD.CommandText = "SELECT * FROM TConfigUDPCMIWrite"
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myDBReader = myCMD.ExecuteReader()
             While myDBReader.Read
                 Dim actUDPCMIread As New clsConfigUDPCMI
@@ -171,7 +171,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myDBReader As FbDataReader = Nothing
 
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myCMD.CommandText = "SELECT * FROM TConfigCMICGIDATA"
             myDBReader = myCMD.ExecuteReader()
             While myDBReader.Read
@@ -205,7 +205,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myDBReader As FbDataReader = Nothing
 
         Try
-            myCMD.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            myCMD.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             myCMD.CommandText = "SELECT * FROM TConfigUDPCMIREAD"
             myDBReader = myCMD.ExecuteReader()
             While myDBReader.Read
@@ -242,7 +242,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeDataKonfig(DK As clsDataKonfig, LoadCache As Boolean) As Integer
         Dim myCmd As New FbCommand
         Try
-            myCmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            myCmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             ' ID 0 marks a new definition. The ID column is left out of this insert, and @ID is
             ' never bound for it.

@@ -14,7 +14,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Dim cmd As New FbCommand
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
 
             ' Every existing row is removed before any insert. Afterwards the table holds only the
             ' rows whose INSERT succeeded; the DELETE is not undone when later inserts fail.
@@ -84,7 +84,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeDataKonfigLoop(DKList As ObservableCollection(Of clsDataKonfig), LoadCache As Boolean) As Integer
         Dim cmd As New FbCommand
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             ' The parameters are typed and added once, and only their values change per row. Each
             ' row's statements therefore bind the same parameter set by name.
             cmd.Parameters.Clear()
@@ -163,7 +163,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function schreibeDataKonfigLoopBySName(DKList As ObservableCollection(Of clsDataKonfig), LoadCache As Boolean) As Integer
         Dim cmd As New FbCommand
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             cmd.Parameters.Add("@bez", FbDbType.VarChar)
             cmd.Parameters.Add("@sName", FbDbType.VarChar)
@@ -256,7 +256,7 @@ Partial Public Class SQLDBHandlingFirebird
 
         Dim cmd As New FbCommand
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             Dim dkitem As New clsDataKonfig
             ' An sName missing from the cache writes nothing. A newly created entry gets values
             ' only after the cache is reloaded.
@@ -269,20 +269,20 @@ Partial Public Class SQLDBHandlingFirebird
                 Exit Sub
             End If
             Select Case dkitem.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     cmd.CommandText = "UPDATE TDataKonfig SET lastvaluebool=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     cmd.CommandText = "UPDATE TDataKonfig SET lastvalueint=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     cmd.CommandText = "UPDATE TDataKonfig SET lastvaluenumeric=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' Decimal commas become points, e.g. "3,14" is stored as "3.14".
                     wert = wert.Replace(",", ".")
-                Case clsDataKonfig.DataKonfigTyp.text
+                Case clsDataKonfig.DataKonfigTyp._String
                     cmd.CommandText = "UPDATE TDataKonfig SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
                     'ggf auf 4000 begrenzen, da Textobjekte größer als 4000 in der Datenbank als Blobs gespeichert werden!
                     If wert.Length > 4000 Then wert = wert.Substring(0, 4000)
                 ' Blob values are written by their own method and never reach the update below.
-                Case clsDataKonfig.DataKonfigTyp.blob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     'blobs auslagern!
                     schreibeDataKonfigBlobLastValueBySName(sName, wert, datum)
                     If Not PortingFromFramework.IsNothing(cmd) Then
@@ -291,7 +291,7 @@ Partial Public Class SQLDBHandlingFirebird
                     End If
                     Exit Sub
                 ' Entries without a defined type get no value written.
-                Case clsDataKonfig.DataKonfigTyp.undefiniert
+                Case clsDataKonfig.DataKonfigTyp._nix
                     If Not PortingFromFramework.IsNothing(cmd) Then
                         CType(cmd, IDisposable).Dispose()
                         cmd = Nothing
@@ -322,7 +322,7 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Sub schreibeDataKonfigBySName(DK As clsDataKonfig)
         Dim cmd As New FbCommand
         Try
-            cmd.Connection = GetNewFBConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
             'Die folgenden Parameter werden nicht via sName geschrieben (aber nur bei Kategorie "data"): 
             'Unnötig, da schreibeDataKonfigLastValueBySName immer dann ausgelöst wird, wenn vom procesiMon Data-config -werte neu gesetzt werden
             ' LastValueBool, LastValueInt, LastValueNumeric, LastValueText, LastValueUpdate: 

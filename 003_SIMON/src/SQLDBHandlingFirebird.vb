@@ -40,7 +40,7 @@ Partial Public Class SQLDBHandlingFirebird
             If String.IsNullOrWhiteSpace(ValueTable) Then
                 Return -1
             End If
-            cmd.Connection = GetNewFBConnection(DBConnectionType.History)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             cmd.CommandText = "SELECT COUNT(*)"
             cmd.CommandText &= " FROM " & ValueTable
             cmd.CommandText &= " WHERE refid=@refid"
@@ -72,7 +72,7 @@ Partial Public Class SQLDBHandlingFirebird
                 ' logged and returns 0, the same as an empty table.
                 Return -1
             End If
-            cmd.Connection = GetNewFBConnection(DBConnectionType.History)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             cmd.CommandText = "SELECT COUNT(*)"
             ' The table name cannot be a parameter, so it is concatenated. Only refid and the
             ' dates are bound.
@@ -110,15 +110,15 @@ Partial Public Class SQLDBHandlingFirebird
             ' An unknown type appends no FROM clause, so the query fails, the error is logged and
             ' "" is returned.
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.Int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' Int values are stored as whole numbers and scaled by their decimal count,
                     ' e.g. Wert 12345 with getDez 2 gives 123.45.
                     cmd.CommandText &= " " & idColumnSelectText & ",CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.Bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     cmd.CommandText &= " " & idColumnSelectText & ",CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.Num
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     cmd.CommandText &= " " & idColumnSelectText & ",Wert as Wert2 FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.Txt
+                Case clsDataKonfig.DataKonfigTyp._String
                     cmd.CommandText &= " " & idColumnSelectText & ",Wert as Wert2 FROM TDataWerteText"
             End Select
 
@@ -126,7 +126,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ID", ID)
 
-            cmd.Connection = GetNewFBConnection(DBConnectionType.History)
+            cmd.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             dbReader = cmd.ExecuteReader()
             Dim ValueTyp As clsDataKonfig.DataKonfigTyp = getValueTypDataKonfigFromID(ID)
             ' LIST returns a single row, so at most one assignment takes effect.
@@ -258,7 +258,7 @@ Partial Public Class SQLDBHandlingFirebird
             Dim DBPortText As String = ""
 
             Select Case ConnType
-                Case DBConnectionType.Config
+                Case DBConnectionType.ConfigConnection
                     DBName = FullInitInfo.DBNameC
                     ' On a successful split, DBPortText receives the host part and DBPort the
                     ' port. Otherwise the whole setting is the host and the port stays at 3050.
@@ -269,7 +269,7 @@ Partial Public Class SQLDBHandlingFirebird
                     End If
                     DBUser = FullInitInfo.DBUserC
                     DBPass = FullInitInfo.DBPassC
-                Case DBConnectionType.History
+                Case DBConnectionType.HistoryConnection
                     DBName = FullInitInfo.DBNameH
                     If PelnoVia.RegExHelper.ServerPortSplit(FullInitInfo.DBServerH, DBPortText, DBPort) Then
                         DBServer = DBPortText

@@ -21,7 +21,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            conn = GetNewSqlConnection
+            conn = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.Connection = conn
             cmd.CommandText = "UPDATE TDataKonfig SET bez=@bez,Dezimalen=@Dezimalen,Einheit=@Einheit,valuetyp=@valuetyp,timePeriod=@timePeriod,history=@history,MaxHistoryCount=@MaxHistoryCount,minValue=@minValue,maxValue=@maxValue,valueChangeRange=@valueChangeRange,valueChangeTimeRange=@valueChangeTimeRange,IgnoreValues=@IgnoreValues,RouterTargetNetwork=@RouterTargetNetwork,Revisionssicher=@Revisionssicher,TimeperiodHistory=@TimeperiodHistory,VIEWERVARIABLE=@VIEWERVARIABLE WHERE sName=@sName"
             cmd.Parameters.Clear()
@@ -94,7 +94,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim conn As SqlConnection = Nothing
 
         Try
-            conn = GetNewSqlConnection()
+            conn = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
 
 
@@ -119,7 +119,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim conn As SqlConnection = Nothing
 
         Try
-            conn = GetNewSqlConnection()
+            conn = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             For Each dk In DKs
                 Dim ID = schreibeDataKonfigBySNameWithoutReloadWithLastValueWithExistingConnection(conn, dk)
@@ -253,16 +253,16 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.Parameters.AddWithValue("@sName", sValueName)
 
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.[boolean]
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     cmd.CommandText = "UPDATE TDataKonfig SET lastvaluebool=@Value, lastvalueupdate=@Date where sName=@sName"
                     cmd.Parameters.AddWithValue("@Value", dk.lastvaluebool)
-                Case clsDataKonfig.DataKonfigTyp.[integer]
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     cmd.CommandText = "UPDATE TDataKonfig SET lastvalueint=@Value, lastvalueupdate=@Date where sName=@sName"
                     cmd.Parameters.AddWithValue("@Value", dk.lastvalueint)
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     cmd.CommandText = "UPDATE TDataKonfig SET lastvaluenumeric=@Value, lastvalueupdate=@Date where sName=@sName"
                     cmd.Parameters.AddWithValue("@Value", dk.lastvaluenumeric)
-                Case clsDataKonfig.DataKonfigTyp.text
+                Case clsDataKonfig.DataKonfigTyp._String
                     cmd.CommandText = "UPDATE TDataKonfig SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
                     Dim s As String = dk.lastvaluetext
                     ' Text values longer than 4000 characters are cut to their first 4000. For
@@ -271,13 +271,13 @@ Partial Public Class SQLDBHandlingSQLServer
                     ' value is written for this entry.
                     If s.Length > 4000 Then s = s.Substring(0, 4000)
                     cmd.Parameters.AddWithValue("@Value", s)
-                Case clsDataKonfig.DataKonfigTyp.JSON
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     ' JSON values go to the blob writer instead. Exit Sub skips ExecuteNonQuery
                     ' here, and Finally still releases cmd.
                     schreibeDataKonfigBlobLastValueBySNameWithExistingConnection(conn, sValueName, dk.lastvaluetext, dDate)
                     Exit Sub
                 ' For undefiniert and any other type, no last value is written.
-                Case clsDataKonfig.DataKonfigTyp.undefiniert
+                Case clsDataKonfig.DataKonfigTyp._nix
                     Exit Sub
                 Case Else
                     Exit Sub
@@ -305,7 +305,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            cmd.Connection = GetNewSqlConnection()
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             ' This UPDATE leaves out the lastvalue* columns, so an existing row keeps its stored
             ' last value and lastvalueupdate. Only the INSERT below takes the last value from DK,
             ' so a new row starts with it.

@@ -23,7 +23,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim objCommand As New SqlClient.SqlCommand
 
         Try
-            objCommand.Connection = GetNewSqlConnection(DBConnectionType.Config)
+            objCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             With objCommand
                 .CommandText = "UPDATE TDataKonfig SET bez=@bez,Dezimalen=@Dezimalen,Einheit=@Einheit,valuetyp=@valuetyp,timePeriod=@timePeriod,history=@history,MaxHistoryCount=@MaxHistoryCount,FilterOUT=@FilterOUT,onlyOnChange=@onlyOnChange,time2change=@time2change,onlyOnChangeLevel=@onlyOnChangeLevel,minValue=@minValue,maxValue=@maxValue,valueChangeRange=@valueChangeRange,valueChangeTimeRange=@valueChangeTimeRange,IgnoreValues=@IgnoreValues,RouterTargetNetwork=@RouterTargetNetwork,Revisionssicher=@Revisionssicher,TimeperiodHistory=@TimeperiodHistory,VIEWERVARIABLE=@VIEWERVARIABLE WHERE sName=@sName"
@@ -98,7 +98,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim objCommand As New SqlClient.SqlCommand
 
         Try
-            objCommand.Connection = GetNewSqlConnection(DBConnectionType.Config)
+            objCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             With objCommand
                 ' This is the short variant. An existing row gets only bez, Dezimalen, Einheit
@@ -149,7 +149,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim objCommand As New SqlClient.SqlCommand
 
         Try
-            objCommand.Connection = GetNewSqlConnection(DBConnectionType.Config)
+            objCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             With objCommand
                 .CommandText = "SELECT ID FROM TDataKonfig WHERE sName=@sName"
@@ -175,7 +175,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim objCommand As New SqlClient.SqlCommand
 
         Try
-            objCommand.Connection = GetNewSqlConnection(DBConnectionType.Config)
+            objCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             With objCommand
                 .CommandText = "DELETE FROM TDATAKONFIG WHERE sName=@sName"
@@ -208,7 +208,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim objRead As SqlClient.SqlDataReader = Nothing
 
         Try
-            objCommand.Connection = GetNewSqlConnection(DBConnectionType.Config)
+            objCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             With objCommand
                 .CommandText = "Select * FROM TDataKonfig WHERE ID=@ID ORDER BY bez"
@@ -246,7 +246,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim objRead As SqlClient.SqlDataReader = Nothing
 
         Try
-            objCommand.Connection = GetNewSqlConnection(DBConnectionType.Config)
+            objCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             With objCommand
                 .CommandText = "Select * FROM TDataKonfig"
@@ -355,7 +355,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim objRead As SqlClient.SqlDataReader = Nothing
 
         Try
-            objCommand.Connection = GetNewSqlConnection(DBConnectionType.Config)
+            objCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             With objCommand
                 .CommandText = "SELECT * FROM TDataKonfig WHERE sName=@sName ORDER BY bez"
@@ -387,7 +387,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim objCommand As New SqlClient.SqlCommand
         Dim objRead As SqlClient.SqlDataReader = Nothing
         Try
-            objCommand.Connection = GetNewSqlConnection(DBConnectionType.Config)
+            objCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             With objCommand
                 .CommandText = "Select * FROM TDataKonfig ORDER BY Bez"
@@ -421,7 +421,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim objCommand As New SqlClient.SqlCommand
 
         Try
-            objCommand.Connection = GetNewSqlConnection(DBConnectionType.Config)
+            objCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             ' One parameter set serves all three statements. The first UPDATE ignores @Value
             ' and the blob statements ignore @Date.
@@ -491,7 +491,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim objRead As SqlClient.SqlDataReader = Nothing
         Try
             ' Called without a DBConnectionType, unlike the other methods here.
-            objCommand.Connection = GetNewSqlConnection()
+            objCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             With objCommand
                 .CommandText = "Select * FROM TDataKonfigBlob"
@@ -538,7 +538,7 @@ Partial Public Class SQLDBHandlingSQLServer
                         params.Add(GetDBParameter("@sname", dkobj.sName))
                         ' The column name comes from the attribute, not from the caller. The
                         ' value and sName go in as parameters.
-                        DoExecuteNonQuery($"UPDATE TDATAKONFIG SET {attr._SQLName}=@v1 WHERE SNAME=@SNAME", DBConnectionType.Config, params)
+                        DoExecuteNonQuery($"UPDATE TDATAKONFIG SET {attr._SQLName}=@v1 WHERE SNAME=@SNAME", DBConnectionType.ConfigConnection, params)
                     End If
                 End If
                 ' The in-memory value is set after the database write. If that write throws,
@@ -574,7 +574,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Dim objCommand As New SqlClient.SqlCommand
         Try
-            objCommand.Connection = GetNewSqlConnection(DBConnectionType.Config)
+            objCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             With objCommand
                 .CommandText = "UPDATE TExport SET bis=@bis, filename=@filename, pfad=@pfad, singleFile=@singleFile, von=@von, dateityp=@dateityp, vorlage=@vorlage, exporttyp=@exporttyp where sName=@sName"

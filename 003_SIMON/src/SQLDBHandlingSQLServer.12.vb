@@ -14,7 +14,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmdDB As New SqlCommand
         Try
             With cmdDB
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
                 .CommandText = "UPDATE TExportDataKonfigs SET sName=@sName, refExport=@refExport where ID=@ID"
                 .Parameters.Clear()
@@ -47,7 +47,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' not rethrow, so the export row is deleted even if this step fails.
             LoescheExportDataKonfigs(sName)
 
-            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             With cmdDB
                 .Parameters.Clear()
                 .Parameters.AddWithValue("@sName", sName)
@@ -67,7 +67,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Sub LoescheExportDataKonfigs(sName As String)
         Dim cmdDB As New SqlCommand
         Try
-            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             With cmdDB
                 .Parameters.Clear()
                 .Parameters.AddWithValue("@sName", sName)
@@ -84,7 +84,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Sub LoescheExportDataKonfigsByID(ID As Long)
         Dim cmdDB As New SqlCommand
         Try
-            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             With cmdDB
                 .Parameters.Clear()
                 .Parameters.AddWithValue("@ID", ID)
@@ -108,7 +108,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             With cmdDB
                 .CommandText = "SELECT * FROM TExport"
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
                 Dim rds As SqlDataReader = cmdDB.ExecuteReader
                 While rds.Read
                     Dim aktExport As New clsExport
@@ -148,7 +148,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim readerDB As SqlDataReader = Nothing
         Try
             With cmdDB
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
                 .CommandText = "SELECT * FROM TExportDataKonfigs WHERE refExport=@refExport"
                 .Parameters.AddWithValue("@refExport", refExport)
                 readerDB = .ExecuteReader
@@ -181,7 +181,7 @@ Partial Public Class SQLDBHandlingSQLServer
             End With
             cmdDB.CommandText = "SELECT * FROM TFilterIN"
 
-            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             readerDB = cmdDB.ExecuteReader
             While readerDB.Read
                 Dim aktFilterIn = New clsFilterIN
@@ -206,7 +206,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Sub LoescheFilterIN(ID As Long)
         Dim cmdDB As New SqlCommand
         Try
-            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             With cmdDB
                 .CommandText = "DELETE FROM TFilterIN WHERE ID=@ID"
                 .Parameters.Clear()
@@ -228,7 +228,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmdDB As New SqlCommand
         Try
             With cmdDB
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
                 .CommandText = "UPDATE TFilterIN SET zielSName=@zielSName,sourceSimon=@sourceSimon,sourceSName=@sourceSName where ID=@ID"
                 .Parameters.Clear()
@@ -261,7 +261,7 @@ Partial Public Class SQLDBHandlingSQLServer
             With cmdDB
                 .CommandText = "SELECT * FROM TFormel ORDER BY bez"
 
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
                 .Parameters.Clear()
                 readerDB = .ExecuteReader
                 While readerDB.Read
@@ -289,7 +289,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Sub LoescheFormel(sName As String)
         Dim cmdDB As New SqlCommand
         Try
-            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmdDB.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             With cmdDB
                 .Parameters.Clear()
                 .Parameters.AddWithValue("@sName", sName)
@@ -311,7 +311,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmdDB As New SqlCommand
         Try
             With cmdDB
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
                 .CommandText = "UPDATE TFormel Set bez=@bez, formel=@formel,IstAktiv=@IstAktiv where sName=@sName"
                 .Parameters.Clear()
@@ -341,7 +341,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmdDB As New SqlCommand
         Try
             With cmdDB
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
                 If Formel.ID <= 0 Then
                     ' A leading "!" asks for a matching data config entry of type Formel. The
                     ' marker is stripped from the caller's object itself, so "!Sum" is saved, and
@@ -350,7 +350,7 @@ Partial Public Class SQLDBHandlingSQLServer
                         Formel.sName = Formel.sName.Remove(0, 1)
                         ' Runs before the formula INSERT and through a separate call, so it is not
                         ' part of the same command.
-                        schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig With {.sName = Formel.sName, .bez = Formel.bez, .valuetyp = clsDataKonfig.DataKonfigTyp.Formel})
+                        schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig With {.sName = Formel.sName, .bez = Formel.bez, .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric})
                     End If
                     .CommandText = "INSERT INTO TFormel (sName,bez,formel,IstAktiv) OUTPUT Inserted.ID VALUES (@sName,@bez,@formel,@IstAktiv)"
                 Else
@@ -394,7 +394,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     .CommandText = "SELECT * FROM TConfigKNXNet"
                 End If
                 .Parameters.Clear()
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
                 readerDB = .ExecuteReader
                 While readerDB.Read
@@ -433,7 +433,7 @@ Partial Public Class SQLDBHandlingSQLServer
             With cmdDB
                 .CommandText = "SELECT * FROM TConfigKNXr"
                 .Parameters.Clear()
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
                 readerDB = .ExecuteReader
                 While readerDB.Read

@@ -20,7 +20,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             sqlcmd.CommandText = "SELECT * FROM TConfigKNXw"
             sqlcmd.Parameters.Clear()
-            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.Logging)
+            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             reader = sqlcmd.ExecuteReader()
 
@@ -67,7 +67,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim id As Long = -1
         Dim cmd = New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Logging)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
 
             ' The branches must agree on @sName: the insert stores it and the update finds the row
@@ -129,7 +129,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd = New SqlCommand
         Dim reader As SqlDataReader = Nothing
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Logging)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "SELECT * FROM TLastgang ORDER BY sName"
             cmd.Parameters.Clear()
 
@@ -190,7 +190,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd = New SqlCommand
         Dim reader As SqlDataReader = Nothing
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Logging)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "SELECT * FROM TLastgang WHERE sName=@sName ORDER BY sName"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sname)
@@ -255,7 +255,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             cmd.CommandText = "Select * FROM TMacroVorlagen ORDER BY sName"
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Logging)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             reader = cmd.ExecuteReader()
 

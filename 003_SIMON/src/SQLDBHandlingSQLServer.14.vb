@@ -30,7 +30,7 @@ Partial Public Class SQLDBHandlingSQLServer
       End If
 
       myCMD.Parameters.Clear()
-      myCMD.Connection = GetNewSqlConnection(DBConnectionType.Settings)
+      myCMD.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myReader = myCMD.ExecuteReader
 
       While myReader.Read
@@ -133,7 +133,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Dim myReader As SqlDataReader = Nothing
 
     Try
-      myCMD.Connection = GetNewSqlConnection(DBConnectionType.Settings)
+      myCMD.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myCMD.Parameters.Clear()
       myCMD.Parameters.AddWithValue("@sName", sName)
       myCMD.CommandText = "DELETE FROM TMacroVorlagen WHERE sName=@sName"
@@ -157,7 +157,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Dim myReader As SqlDataReader = Nothing
 
     Try
-      myCMD.Connection = GetNewSqlConnection(DBConnectionType.Settings)
+      myCMD.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myCMD.Parameters.Clear()
       myCMD.Parameters.AddWithValue("@sName", sName)
       myCMD.CommandText = "DELETE FROM TMacros WHERE sName=@sName"
@@ -181,7 +181,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Dim myReader As SqlDataReader = Nothing
 
     Try
-      myCMD.Connection = GetNewSqlConnection(DBConnectionType.Settings)
+      myCMD.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myCMD.CommandText = "UPDATE TMacroVorlagen SET MacroText=@MacroText,MacroXAML=@MacroXAML,paramName01=@paramName01,paramName02=@paramName02,paramName03=@paramName03,paramName04=@paramName04,paramName05=@paramName05,paramName06=@paramName06,paramName07=@paramName07,paramName08=@paramName08,paramName09=@paramName09,paramName10=@paramName10 where sName=@sName"
 
       myCMD.Parameters.Clear()
@@ -235,7 +235,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Dim myReader As SqlDataReader = Nothing
 
     Try
-      myCMD.Connection = GetNewSqlConnection(DBConnectionType.Settings)
+      myCMD.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
       ' An ID of 0 or below marks a template not yet stored. For example, ID 0 or -1 is inserted
       ' and afterwards carries the key the database assigned, such as 17.

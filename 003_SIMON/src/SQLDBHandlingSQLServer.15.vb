@@ -17,7 +17,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function SchreibeMacro(Macro As clsMacro) As Integer
         Dim cmd As New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.READ_WRITE)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             ' ID <= 0 marks an unsaved macro, which is inserted and given its new ID; any positive
             ' ID means update.
             If Macro.ID <= 0 Then
@@ -117,7 +117,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeMacroForImport(Macro As clsMacro) As Integer
         Dim cmd As New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.READ_WRITE)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "UPDATE TMacros Set refMacroVorlage=@refMacroVorlage,istAktiv=@istAktiv,MacroText=@MacroText,paramName01=@paramName01,paramName02=@paramName02,paramName03=@paramName03,paramName04=@paramName04,paramName05=@paramName05,paramName06=@paramName06,paramName07=@paramName07,paramName08=@paramName08,paramName09=@paramName09,paramName10=@paramName10,StringParam01=@StringParam01,StringParam02=@StringParam02,StringParam03=@StringParam03,StringParam04=@StringParam04,StringParam05=@StringParam05,StringParam06=@StringParam06,StringParam07=@StringParam07,StringParam08=@StringParam08,StringParam09=@StringParam09,StringParam10=@StringParam10,StringParam11=@StringParam11,StringParam12=@StringParam12,StringParam13=@StringParam13,StringParam14=@StringParam14,StringParam15=@StringParam15,StringParam16=@StringParam16,StringParam17=@StringParam17,StringParam18=@StringParam18,StringParam19=@StringParam19,StringParam20=@StringParam20,StringParam21=@StringParam21,StringParam22=@StringParam22,StringParam23=@StringParam23,StringParam24=@StringParam24,StringParam25=@StringParam25,NumericParam01=@NumericParam01,NumericParam02=@NumericParam02,NumericParam03=@NumericParam03,NumericParam04=@NumericParam04,NumericParam05=@NumericParam05,NumericParam06=@NumericParam06,NumericParam07=@NumericParam07,NumericParam08=@NumericParam08,NumericParam09=@NumericParam09,NumericParam10=@NumericParam10,IntParam01=@IntParam01,IntParam02=@IntParam02,IntParam03=@IntParam03,IntParam04=@IntParam04,IntParam05=@IntParam05,IntParam06=@IntParam06,IntParam07=@IntParam07,IntParam08=@IntParam08,IntParam09=@IntParam09,IntParam10=@IntParam10 where sName=@sName"
 
             cmd.Parameters.Clear()
@@ -207,7 +207,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Sub LoescheMail(sName As String)
         Dim cmd As New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.READ_WRITE)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
             cmd.CommandText = "DELETE FROM TMailing WHERE sName=@sName"
@@ -226,7 +226,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeMail(Mail As clsMail) As Integer
         Dim cmd As New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.READ_WRITE)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             If Mail.ID <= 0 Then
                 ' Only new entries (ID <= 0) are checked for the "!" marker; an update keeps the
                 ' name as given. A Nothing sName throws here, and the call returns 0 after
@@ -239,9 +239,9 @@ Partial Public Class SQLDBHandlingSQLServer
                     ' creates "AlarmSender", "AlarmBetreff" and "AlarmText". Any further "!" is
                     ' dropped from the setting names but stays in the stored entry name, so "!A!b"
                     ' gives the settings "AbSender" and so on, and the entry "A!b".
-                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig() With {.sName = Mail.sName.Replace("!", "") & "Sender", .bez = Mail.sName.Replace("!", "") & "Sender", .valuetyp = clsDataKonfig.DataKonfigTyp.STRING, .history = 1})
-                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig() With {.sName = Mail.sName.Replace("!", "") & "Betreff", .bez = Mail.sName.Replace("!", "") & "Betreff", .valuetyp = clsDataKonfig.DataKonfigTyp.STRING, .history = 1})
-                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig() With {.sName = Mail.sName.Replace("!", "") & "Text", .bez = Mail.sName.Replace("!", "") & "Text", .valuetyp = clsDataKonfig.DataKonfigTyp.STRING, .history = 1})
+                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig() With {.sName = Mail.sName.Replace("!", "") & "Sender", .bez = Mail.sName.Replace("!", "") & "Sender", .valuetyp = clsDataKonfig.DataKonfigTyp._String, .history = 1})
+                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig() With {.sName = Mail.sName.Replace("!", "") & "Betreff", .bez = Mail.sName.Replace("!", "") & "Betreff", .valuetyp = clsDataKonfig.DataKonfigTyp._String, .history = 1})
+                    schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig() With {.sName = Mail.sName.Replace("!", "") & "Text", .bez = Mail.sName.Replace("!", "") & "Text", .valuetyp = clsDataKonfig.DataKonfigTyp._String, .history = 1})
                 End If
                 ' The three settings calls run before this insert, so they have already happened
                 ' when the insert fails.
@@ -284,7 +284,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeMailForImport(Mail As clsMail) As Integer
         Dim cmd As New SqlCommand
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.READ_WRITE)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "UPDATE TMailing Set Server=@Server,Username=@Username,Passwort=@Passwort,SSL=@SSL,Port=@Port where sName=@sName"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", Mail.sName)
@@ -321,7 +321,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlCommand
         Dim rd As SqlDataReader = Nothing
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.READ_WRITE)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "SELECT * FROM TMailing"
             rd = cmd.ExecuteReader
 

@@ -18,7 +18,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             With sqlcommand
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
                
                 .CommandText = $"UPDATE TMeldung SET Typ=@Typ, Ziel=@Ziel, Text1=@Text1, Text2=@Text2, Text3=@Text3, Text4=@Text4, Text5=@Text5 " &
                                $"where sName=@sName"
@@ -80,7 +80,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 .CommandText = "Select * FROM TMeldung ORDER BY sName"
                 .Parameters.Clear()
 
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
                 datareader = cmd.ExecuteReader()
 
@@ -127,7 +127,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             With cmd
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
                 .Parameters.Clear()
                 .Parameters.AddWithValue("@sName", sName)
                 .CommandText = "DELETE FROM TMeldung WHERE sName=@sName"
@@ -153,7 +153,7 @@ Partial Public Class SQLDBHandlingSQLServer
         ' or inserted before it stay as they are, and 0 is returned.
         Try
             With sqlcommand
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
                 ' sname is set to the same value it is matched on, so this UPDATE never changes
                 ' the key.
@@ -233,7 +233,7 @@ Partial Public Class SQLDBHandlingSQLServer
         ' leaves the earlier changes in place and returns 0.
         Try
             With sqlcommand
-                .Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                .Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
                 .CommandText = $"UPDATE TConfigNModBusMaster SET bez=@bez, ip=@ip, port=@port, active=@active, defregdataformat=@defregdataformat, " &
                                "defcrossregdataformat=@defcrossregdataformat, defslaveid=@defslaveid, interval=@interval " &
@@ -350,7 +350,7 @@ Partial Public Class SQLDBHandlingSQLServer
             End If
             commandMasterConfig.Parameters.Clear()
 
-            commandMasterConfig.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            commandMasterConfig.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             datareaderMaster = commandMasterConfig.ExecuteReader()
 
@@ -377,7 +377,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
                 ' The address connection is created once, for the first master, and is reused for
                 ' every later master and for both address tables.
-                If commandMasterAddrs.Connection Is Nothing Then commandMasterAddrs.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+                If commandMasterAddrs.Connection Is Nothing Then commandMasterAddrs.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
                 datareaderAddr = commandMasterAddrs.ExecuteReader()
 

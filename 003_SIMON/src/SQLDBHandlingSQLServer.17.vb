@@ -19,7 +19,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             'access config collection
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigDataCollection)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "SELECT * FROM TConfigNModBusSlave ORDER BY id"
             rdr = cmd.ExecuteReader
 
@@ -84,7 +84,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             'access config collection
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigDataCollection)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "SELECT * FROM TConfigNModBusSlaveDKAddr WHERE refsname = @sname"
             cmd.Parameters.AddWithValue("@sname", refObj.SName)
             rdr = cmd.ExecuteReader
@@ -160,7 +160,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim rdr As SqlDataReader = Nothing
         Try
             'access config collection
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigDataCollection)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "SELECT * FROM TNeuralNetworkBase ORDER BY id"
             cmd.Parameters.Clear()
             rdr = cmd.ExecuteReader
@@ -256,7 +256,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlCommand
         Try
             'access config collection
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigDataCollection)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             If NeuralNet.ID <= 0 Then
                 cmd.CommandText = "INSERT INTO TNeuralNetworkBase (sname, bez, inputdk, inputneurons, neurontypes, " &
                 "hiddencount, learningrate, momentum, epochs, outputmultiplier, weights, stdmeans, stddev, stddistinct, standardize, " &
@@ -322,7 +322,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlCommand
         Try
             'access config collection
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigDataCollection)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.CommandText = "UPDATE TNeuralNetworkBase SET trainlastdate=@trainlastdate where sname=@sname"
             cmd.Parameters.Clear()
@@ -346,7 +346,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As New SqlCommand
         Try
             'access config collection
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigDataCollection)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.CommandText = "UPDATE TNeuralNetworkBase SET weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct=@stddistinct where sname=@sname"
             cmd.Parameters.Clear()
@@ -379,7 +379,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.CommandText = "SELECT * FROM TConfigOPCClient ORDER BY id"
 
             'access config collection
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigDataCollection)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.Parameters.Clear()
             rdr = cmd.ExecuteReader
@@ -431,7 +431,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.CommandText = "SELECT * FROM TConfigOPCClientReadAdd WHERE refsname = @sname"
 
             'access config collection
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigDataCollection)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", refsname)

@@ -22,7 +22,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             ' ExecuteReader needs an open connection, so GetNewSqlConnection has to hand one back
             ' already open.
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", refsname)
 
@@ -83,7 +83,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 cmd.Parameters.AddWithValue("@refsName", refsName)
             End If
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             dbReader = cmd.ExecuteReader
 
             While dbReader.Read
@@ -127,7 +127,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 cmd.Parameters.AddWithValue("@refsName", refsName)
             End If
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             dbReader = cmd.ExecuteReader
 
             While dbReader.Read
@@ -162,7 +162,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.CommandText = "SELECT * FROM TRegel ORDER BY sName"
             cmd.Parameters.Clear()
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             dbReader = cmd.ExecuteReader
 
             While dbReader.Read
@@ -209,7 +209,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim dbReader As SqlDataReader = Nothing
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "DELETE FROM TREGELDETAIL WHERE ID=@ID"
             cmd.Parameters.Clear()
 
@@ -229,7 +229,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim dbReader As SqlDataReader = Nothing
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "DELETE FROM TREGELERG WHERE ID=@ID"
             cmd.Parameters.Clear()
 
@@ -252,7 +252,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim dbReader As SqlDataReader = Nothing
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "DELETE FROM TREGELDETAIL WHERE refsName=@sName"
             cmd.Parameters.Clear()
 
@@ -275,7 +275,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim dbReader As SqlDataReader = Nothing
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.CommandText = "DELETE FROM TREGELERG WHERE refsName=@sName"
             cmd.Parameters.Clear()
 
@@ -298,7 +298,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             ' ID <= 0 marks a new row and returns the ID from OUTPUT Inserted.ID; otherwise the
             ' given ID is returned even if the UPDATE matched no row.
@@ -352,7 +352,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             If Regel.ID <= 0 Then
                 cmd.CommandText = "INSERT INTO TRegelErg (refsName,ErgTyp,ErgValue,RegTyp,TargetDataKonfig,Pos) OUTPUT Inserted.ID VALUES " +
@@ -408,7 +408,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.CommandText = "UPDATE TRegelErg Set " +
                               "refsName=@refsName," +
@@ -461,7 +461,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             ' The match is on ID only; sName plays no part in finding the row.
             cmd.CommandText = "UPDATE TRegelDetail Set " +
@@ -514,7 +514,7 @@ Partial Public Class SQLDBHandlingSQLServer
             LoescheRegelDetail(sName)
             LoescheRegelErg(sName)
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.normalDBConn)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
 

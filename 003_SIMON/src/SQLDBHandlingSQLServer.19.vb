@@ -14,7 +14,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Dim comm As New SqlClient.SqlCommand
         Try
-            comm.Connection = GetNewSqlConnection
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             comm.CommandText = "UPDATE TRegel SET BOperator=@BOperator,TTargetDataKonfig=@TTargetDataKonfig,TTyp=@TTyp,TValue=@TValue,FTargetDataKonfig=@FTargetDataKonfig,FTyp=@FTyp,FValue=@FValue,IstAktiv=@IstAktiv,TriggerAlways=@TriggerAlways where sName=@sName"
 
             comm.Parameters.Clear()
@@ -49,7 +49,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             modLogWrapperDLL.LogError(ex, True)
         Finally
-            ReleaseSQLObjects(comm.Connection, comm)
+            ReleaseSQLObjects(comm.Connection, comm, Nothing)
         End Try
 
         Return 0
@@ -63,7 +63,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeRegel(Regel As clsRegel) As Integer
         Dim comm As New SqlClient.SqlCommand
         Try
-            comm.Connection = GetNewSqlConnection
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             If Regel.ID <= 0 Then
                 ' For new rules only, a leading "!" is stripped before storing. A Bool data
                 ' configuration with history 1 is then written under the stripped name.
@@ -71,7 +71,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     Regel.sName = Regel.sName.Remove(0, 1)
                     schreibeDataKonfigBySNameWithoutReload(New clsDataKonfig With {.sName = Regel.sName,
                                                                                    .bez = Regel.sName.Replace("!", ""),
-                                                                                   .valuetyp = clsDataKonfig.DataKonfigTyp.Bool,
+                                                                                   .valuetyp = clsDataKonfig.DataKonfigTyp._Bool,
                                                                                    .history = 1})
                 End If
                 ' OUTPUT Inserted.ID returns the new key as a one-row result, so ExecuteScalar can
@@ -174,7 +174,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             modLogWrapperDLL.LogError(ex, True)
         Finally
-            ReleaseSQLObjects(comm.Connection, comm)
+            ReleaseSQLObjects(comm.Connection, comm, Nothing)
         End Try
 
         Return 0
@@ -196,7 +196,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim reader As SqlClient.SqlDataReader = Nothing
         Try
             comm.CommandText = "SELECT * FROM TS7Base"
-            comm.Connection = GetNewSqlConnection
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             reader = comm.ExecuteReader
 
             Do While reader.Read
@@ -252,7 +252,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             comm.CommandText = "SELECT * FROM TS7WriteConfigs where refsname=@refsname"
             comm.Parameters.AddWithValue("@refsname", refsname)
-            comm.Connection = GetNewSqlConnection
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             reader = comm.ExecuteReader
 
             Do While reader.Read
@@ -307,7 +307,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             comm.CommandText = "SELECT * FROM TS7ReadBase where refsname=@refsname"
             comm.Parameters.AddWithValue("@refsname", refsname)
-            comm.Connection = GetNewSqlConnection
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             reader = comm.ExecuteReader
 
             Do While reader.Read
@@ -355,7 +355,7 @@ Partial Public Class SQLDBHandlingSQLServer
             comm.CommandText = "SELECT * FROM TS7ReadConfigs where refsname=@refsname AND refdbnumber=@refdbnumber"
             comm.Parameters.AddWithValue("@refsname", refsname)
             comm.Parameters.AddWithValue("@refdbnumber", refdbnumber)
-            comm.Connection = GetNewSqlConnection
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             reader = comm.ExecuteReader
 
             Do While reader.Read
@@ -405,7 +405,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Dim comm As New SqlClient.SqlCommand
         Try
-            comm.Connection = GetNewSqlConnection
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             comm.CommandText = "UPDATE TS7Base SET ip=@ip,rack=@rack,slot=@slot,readinterval=@readinterval,istaktiv=@istaktiv where sName=@sName"
             comm.Parameters.Clear()
@@ -443,7 +443,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             modLogWrapperDLL.LogError(ex, True)
         Finally
-            ReleaseSQLObjects(comm.Connection, comm)
+            ReleaseSQLObjects(comm.Connection, comm, Nothing)
         End Try
 
         Return 0
@@ -457,7 +457,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeS7WriteConfig(WriteConfigs As ObjectModel.ObservableCollection(Of clsConfigS7WriteConfig)) As Integer
         Dim comm As New SqlClient.SqlCommand
         Try
-            comm.Connection = GetNewSqlConnection
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             Dim update As String = "UPDATE TS7WriteConfigs SET dbnumber=@dbnumber,mposition=@mposition,bitposition=@bitposition,typ=@typ,istaktiv=@istaktiv where refsName=@refsName and refDK=@refDK"
             Dim insert As String = "INSERT INTO TS7WriteConfigs (refsName,refDK,dbnumber,mposition,bitposition,typ,istaktiv) VALUES (@refsName,@refDK,@dbnumber,@mposition,@bitposition,@typ,@istaktiv)"
@@ -487,7 +487,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             modLogWrapperDLL.LogError(ex, True)
         Finally
-            ReleaseSQLObjects(comm.Connection, comm)
+            ReleaseSQLObjects(comm.Connection, comm, Nothing)
         End Try
 
         Return 0

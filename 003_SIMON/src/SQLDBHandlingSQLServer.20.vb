@@ -16,7 +16,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As SqlCommand = New SqlCommand()
         Try
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
 
             Dim updateString As String = "UPDATE TS7ReadBase SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName"
@@ -62,7 +62,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As SqlCommand = New SqlCommand()
         Try
 
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             Dim updateString As String = "UPDATE TS7ReadConfigs SET mposition=@mposition,bitposition=@bitposition,typ=@typ,istaktiv=@istaktiv where refsName=@refsName and refdbnumber=@refdbnumber and refdk=@refdk"
 
 
@@ -105,7 +105,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim rdr As SqlDataReader = Nothing
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.CommandText = "SELECT * FROM TSchema WHERE ID=@ID"
             cmd.Parameters.Clear()
@@ -137,7 +137,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As SqlCommand = New SqlCommand()
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             If Schema.ID = 0 Then
                 cmd.CommandText = "INSERT INTO TSchema (Bez,sName,bXAML,Typ,Vergangenheit,Zukunft,refBild,timerInterval,backup) OUTPUT Inserted.ID VALUES (@Bez,@sName,@bXAML,@Typ,@Vergangenheit,@Zukunft,@refBild,@timerInterval,@backup)"
             Else
@@ -183,7 +183,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As SqlCommand = New SqlCommand()
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             If Schema.ID = 0 Then
                 cmd.CommandText = "INSERT INTO TSchema (Bez,sName,bXAML,Typ,Vergangenheit,Zukunft,refBild,timerInterval,backup) OUTPUT Inserted.ID VALUES (@Bez,@sName,@bXAML,@Typ,@Vergangenheit,@Zukunft,@refBild,@timerInterval,@backup)"
             Else
@@ -227,7 +227,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As SqlCommand = New SqlCommand()
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
 
             ' A missing ID deletes nothing and raises no error.
@@ -251,7 +251,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmd As SqlCommand = New SqlCommand()
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
 
             cmd.CommandText = "DELETE FROM TSchema WHERE sName=@sName"
@@ -278,7 +278,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim rdr As SqlDataReader = Nothing
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.CommandText = "Select * FROM TSchema where ID=@ID"
             cmd.Parameters.Clear()
@@ -338,7 +338,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim rdr As SqlDataReader = Nothing
 
         Try
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             ' Rows are sorted by Bez. A NULL Bez sorts first in SQL Server.
             cmd.CommandText = "Select * FROM TSchema"
@@ -389,7 +389,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             cmd.CommandText += " ORDER BY Bez"
             cmd.Parameters.Clear()
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             rdr = cmd.ExecuteReader()
             While rdr.Read()
                 Dim SchemaXAML = New clsSchemaXAML
@@ -421,7 +421,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.Parameters.AddWithValue("@bez", SchemaXAML.bez)
             cmd.Parameters.AddWithValue("@bXAML", SchemaXAML.bXAML)
             cmd.Parameters.AddWithValue("@sName", SchemaXAML.sName)
-            cmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             'Nothing updated, insert instead
             If cmd.ExecuteNonQuery = 0 Then

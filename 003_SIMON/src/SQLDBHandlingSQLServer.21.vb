@@ -12,7 +12,7 @@ Partial Public Class SQLDBHandlingSQLServer
             comm.CommandText = "SELECT bXAML,bez FROM TSchema WHERE sname=@sName"
             comm.Parameters.Clear()
             comm.Parameters.AddWithValue("@sName", sName)
-            comm.Connection = GetNewSqlConnection(DBConnectionType.LiveDB)
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             dbReader = comm.ExecuteReader
 
             ' With no row or a NULL bXAML the result stays "" and _titel is left unchanged.
@@ -98,7 +98,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim comm As New System.Data.SqlClient.SqlCommand
         Dim dbReader As SqlDataReader = Nothing
         Try
-            comm.Connection = GetNewSqlConnection(DBConnectionType.LiveDB)
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             comm.CommandText = "SELECT bXAML,bez FROM TSchema WHERE sname=@sName"
             comm.Parameters.Clear()
             comm.Parameters.AddWithValue("@sName", sName)
@@ -192,7 +192,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim comm As New System.Data.SqlClient.SqlCommand
         Dim dbReader As SqlDataReader = Nothing
         Try
-            comm.Connection = GetNewSqlConnection(DBConnectionType.LiveDB)
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             comm.CommandText = "SELECT sName, bXAML, bez FROM TSchema order by sName"
             comm.Transaction = Nothing
             comm.Parameters.Clear()
@@ -223,7 +223,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim comm As New System.Data.SqlClient.SqlCommand
         Try
             comm.CommandText = "SELECT * FROM TConfigSNMP ORDER BY id"
-            comm.Connection = GetNewSqlConnection(DBConnectionType.LiveDB)
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             comm.Parameters.Clear()
             dbReader = comm.ExecuteReader
             Do While dbReader.Read
@@ -256,7 +256,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim comm As New System.Data.SqlClient.SqlCommand
         Try
             comm.CommandText = "SELECT * FROM TConfigSNMPReadAddr WHERE refsname = @sname"
-            comm.Connection = GetNewSqlConnection(DBConnectionType.LiveDB)
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             comm.Parameters.Clear()
             comm.Parameters.AddWithValue("@sname", refsname)
             dbReader = comm.ExecuteReader
@@ -288,7 +288,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim comm As New System.Data.SqlClient.SqlCommand
         Try
             comm.CommandText = "SELECT * FROM TConfigSNMPWriteAddr WHERE refsname = @sname"
-            comm.Connection = GetNewSqlConnection(DBConnectionType.LiveDB)
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             comm.Parameters.Clear()
             comm.Parameters.AddWithValue("@sname", refsname)
             dbReader = comm.ExecuteReader
@@ -316,7 +316,7 @@ Partial Public Class SQLDBHandlingSQLServer
         UserLogin = 0
         Dim comm As New System.Data.SqlClient.SqlCommand
         Try
-            comm.Connection = GetNewSqlConnection(DBConnectionType.LiveDB)
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             comm.CommandText = "SELECT ID FROM TUser WHERE Benutzername=@Benutzername AND PasswortHash=@PasswortHash"
             comm.Parameters.Clear()
             comm.Parameters.AddWithValue("@Benutzername", USER.Benutzername)
@@ -340,7 +340,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim comm As New System.Data.SqlClient.SqlCommand
         Dim dbReader As SqlDataReader = Nothing
         Try
-            comm.Connection = GetNewSqlConnection(DBConnectionType.LiveDB)
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             comm.CommandText = "SELECT * FROM TUser WHERE Benutzername=@Benutzername"
             comm.Parameters.Clear()
             comm.Parameters.AddWithValue("@Benutzername", Benutzername)
@@ -399,7 +399,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Function schreibeUser(ByVal User As clsUser) As Integer
         Dim comm As New System.Data.SqlClient.SqlCommand
         Try
-            comm.Connection = GetNewSqlConnection(DBConnectionType.LiveDB)
+            comm.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             If User.ID = 0 Then
                 comm.CommandText = "INSERT INTO TUser (benutzername,startupSchema,rightConfig,rightUser,rightRegeln,rightXAML,rightDK,rightCalc,UserXamlTag,PasswortHash,HashSalt,HashIterations) VALUES (@benutzername,@startupSchema,@rightConfig,@rightUser,@rightRegeln,@rightXAML,@rightDK,@rightCalc,@UserXamlTag,@PasswortHash,@HashSalt,@HashIterations)"
             Else

@@ -11,7 +11,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim MyConnection As SqlConnection
         Dim cmd As New SqlCommand
         Try
-            MyConnection = GetNewSqlConnection(DBConnectionType.defaultConnection)
+            MyConnection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.Connection = MyConnection
             cmd.CommandText = "UPDATE TUser SET startupSchema=@startupSchema, rightConfig=@rightConfig,rightUser=@rightUser,rightRegeln=@rightRegeln,rightXAML=@rightXAML,rightDK=@rightDK,rightCalc=@rightCalc,UserXamlTag=@UserXamlTag,PasswortHash=@PasswortHash,HashSalt=@HashSalt,HashIterations=@HashIterations where benutzername=@benutzername"
@@ -50,7 +50,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim MyConnection As SqlConnection
         Dim cmd As New SqlCommand
         Try
-            MyConnection = GetNewSqlConnection(DBConnectionType.defaultConnection)
+            MyConnection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.Connection = MyConnection
             ' ID = 0 means a new user. This method writes only the name, startup schema, XAML tag
@@ -88,7 +88,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim MyConnection As SqlConnection
         Dim cmd As New SqlCommand
         Try
-            MyConnection = GetNewSqlConnection(DBConnectionType.defaultConnection)
+            MyConnection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.Connection = MyConnection
             cmd.CommandText = "DELETE FROM TUser WHERE ID=@ID"
@@ -115,7 +115,7 @@ Partial Public Class SQLDBHandlingSQLServer
             Cmd.CommandText = Cmd.CommandText & " ORDER BY benutzername"
 
             Cmd.Parameters.Clear()
-            Cmd.Connection = GetNewSqlConnection(DBConnectionType.defaultConnection)
+            Cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             rdr = Cmd.ExecuteReader
             Dim tmpObj As New clsUser
@@ -156,7 +156,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim MyConnection As SqlConnection
         Dim cmd As New SqlCommand
         Try
-            MyConnection = GetNewSqlConnection(DBConnectionType.defaultConnection)
+            MyConnection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.Connection = MyConnection
             cmd.CommandText = "DELETE FROM TWWWSchema WHERE sName=@sName"
@@ -178,7 +178,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim Cmd As New SqlCommand
         Dim rdr As SqlDataReader = Nothing
         Try
-            Cmd.Connection = GetNewSqlConnection(DBConnectionType.defaultConnection)
+            Cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             Cmd.CommandText = "Select * FROM TWWWSchema where sName=@sName"
             Cmd.Parameters.Clear()
             Cmd.Parameters.AddWithValue("@sName", sName)
@@ -210,7 +210,7 @@ Partial Public Class SQLDBHandlingSQLServer
             Cmd.CommandText = Cmd.CommandText & " ORDER BY Bez"
 
             Cmd.Parameters.Clear()
-            Cmd.Connection = GetNewSqlConnection(DBConnectionType.defaultConnection)
+            Cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             rdr = Cmd.ExecuteReader
             Dim tmpObj As New clsWWWSchema
@@ -235,7 +235,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim MyConnection As SqlConnection
         Dim cmd As New SqlCommand
         Try
-            MyConnection = GetNewSqlConnection(DBConnectionType.defaultConnection)
+            MyConnection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             cmd.Connection = MyConnection
             cmd.CommandText = "UPDATE TWWWSchema SET bez=@bez, bHTML=@bHTML  where sName=@sName"
@@ -258,7 +258,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Return (0)
     End Function
 
-    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.defaultConnection) As Integer
+    Public Overrides Function schreibeXNSystem(xnSys As clsXNSystem, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Dim MyConnection As SqlConnection
         Dim cmd As New SqlCommand
         Try
@@ -286,7 +286,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Return (0)
     End Function
 
-    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.defaultConnection) As ObservableCollection(Of clsXNSystem)
+    Public Overrides Function LoadXNSystem(Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As ObservableCollection(Of clsXNSystem)
         Dim retVal As New ObservableCollection(Of clsXNSystem)
         Dim Cmd As New SqlCommand
         Dim rdr As SqlDataReader = Nothing
@@ -313,7 +313,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Return (retVal)
     End Function
 
-    Public Overrides Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.defaultConnection) As String
+    Public Overrides Function ReadTableXNSystemVarTXT(_bez As String, Optional _defaultValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As String
         Dim Cmd As New SqlCommand
         Dim rdr As SqlDataReader = Nothing
         Dim retVal As String = ""
@@ -365,7 +365,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Return (retVal)
     End Function
 
-    Public Overrides Function ReadFromXNSystem(_bez As String, Optional _defautlValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.defaultConnection) As String
+    Public Overrides Function ReadFromXNSystem(_bez As String, Optional _defautlValue As String = "", Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As String
         Dim Cmd As New SqlCommand
         Dim rdr As SqlDataReader = Nothing
         Dim retVal As String = _defautlValue
@@ -393,7 +393,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Return (retVal)
     End Function
 
-    Public Overrides Sub updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.defaultConnection)
+    Public Overrides Sub updatexnsystem(_name As String, _value As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection)
         Try
             ' The upsert is keyed on bez and touches only wertText. A newly inserted row gets no
             ' wertnr, so that column takes its default. A Nothing name or value is stored as an
@@ -406,7 +406,7 @@ Partial Public Class SQLDBHandlingSQLServer
         End Try
     End Sub
 
-    Public Overrides Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.defaultConnection) As Integer
+    Public Overrides Function setDBVersion(_newVersion As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Dim retVal As Integer = 1
         Try
 

@@ -6,24 +6,24 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Sub alleTabellenInHistoryDBanlegenNew()
         Try
             Dim mycmd As New SqlClient.SqlCommand
-            mycmd.Connection = Me.GetNewSqlConnection(DBConnectionType.History)
+            mycmd.Connection = Me.GetNewSqlConnection(DBConnectionType.HistoryConnection)
 
             ' The four history tables share the REFID, WERT and DATUM layout. Only the type of
             ' WERT differs per value kind.
-            Me.CreateTable(mycmd, "TDATAWERTEBOOL", String.Format("REFID int not null, WERT smallint, DATUM {0}", timestampFunction), DBConnectionType.History)
-            Me.CreateTable(mycmd, "TDATAWERTEINT", String.Format("REFID int not null, WERT int, DATUM {0}", timestampFunction), DBConnectionType.History)
-            Me.CreateTable(mycmd, "TDATAWERTENUMERIC", String.Format("REFID int not null, WERT {0}, DATUM {1}", numeric18_6Function, timestampFunction), DBConnectionType.History)
-            Me.CreateTable(mycmd, "TDATAWERTETEXT", String.Format("REFID int not null, WERT {0}, DATUM {1}", varcharMaxFunction, timestampFunction), DBConnectionType.History)
-            Me.CreateTable(mycmd, getXNSystemNameByConnType(DBConnectionType.History), String.Format("ID {0}, BEZ {1}, WERTNR int, WERTTEXT {2}", autoincText, varchar255Function, BlobTextFunction), DBConnectionType.History)
+            Me.CreateTable(mycmd, "TDATAWERTEBOOL", String.Format("REFID int not null, WERT smallint, DATUM {0}", timestampFunction), DBConnectionType.HistoryConnection)
+            Me.CreateTable(mycmd, "TDATAWERTEINT", String.Format("REFID int not null, WERT int, DATUM {0}", timestampFunction), DBConnectionType.HistoryConnection)
+            Me.CreateTable(mycmd, "TDATAWERTENUMERIC", String.Format("REFID int not null, WERT {0}, DATUM {1}", numeric18_6Function, timestampFunction), DBConnectionType.HistoryConnection)
+            Me.CreateTable(mycmd, "TDATAWERTETEXT", String.Format("REFID int not null, WERT {0}, DATUM {1}", varcharMaxFunction, timestampFunction), DBConnectionType.HistoryConnection)
+            Me.CreateTable(mycmd, getXNSystemNameByConnType(DBConnectionType.HistoryConnection), String.Format("ID {0}, BEZ {1}, WERTNR int, WERTTEXT {2}", autoincText, varchar255Function, BlobTextFunction), DBConnectionType.HistoryConnection)
 
             ' The version entry is written only after all tables above have been created.
             Dim neuxnsystem As New clsXNSystem
             neuxnsystem.BEZ = "version"
             neuxnsystem.WERTTEXT = "10.4"
-            Me.schreibeXNSystem(neuxnsystem, DBConnectionType.History)
+            Me.schreibeXNSystem(neuxnsystem, DBConnectionType.HistoryConnection)
 
             'Indizes anlegen
-            mycmd.Connection = Me.GetNewSqlConnection(DBConnectionType.History)
+            mycmd.Connection = Me.GetNewSqlConnection(DBConnectionType.HistoryConnection)
             ' Each index is on (REFID, DATUM), matching the refID-and-Datum lookups that
             ' ExecuteDBStackItem runs against every history table. A fresh connection is assigned
             ' first because CreateTable releases the command's connection in its Finally block.
@@ -69,7 +69,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' example because the table does not exist yet, is only logged. The command's connection is
     ''' released in Finally, so a caller reusing cmd must assign a new connection.
     ''' </summary>
-    Public Sub CreateTable(ByRef cmd As SqlClient.SqlCommand, tableName As String, data As String, Optional ConnType As DBConnectionType = DBConnectionType.Config)
+    Public Sub CreateTable(ByRef cmd As SqlClient.SqlCommand, tableName As String, data As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection)
         Try
             If IsNothing(cmd.Connection) Then
                 cmd.Connection = Me.GetNewSqlConnection(ConnType)
@@ -116,7 +116,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' batch looks up that constraint's name, drops it through dynamic SQL, and only then drops the
     ''' column. The result is ExecuteNonQuery's return value, or -999 on any error.
     ''' </summary>
-    Public Function DropColumn(tablename As String, columnname As String, Optional ConnType As DBConnectionType = DBConnectionType.Config) As Integer
+    Public Function DropColumn(tablename As String, columnname As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Dim myReader As SqlClient.SqlDataReader = Nothing
         Dim cmd As New SqlClient.SqlCommand
         Dim strSQL As String = "-- first define variables" & System.Environment.NewLine &
@@ -167,8 +167,8 @@ Partial Public Class SQLDBHandlingSQLServer
                 Case DBStackStructType.pwritewerte
                     ' Blob values are stored by sname in TDataKonfigBlob and get no history row.
                     ' Non-blob values are addressed by ID.
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.Blob Then
-                        Dim blobconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.Config)
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
+                        Dim blobconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.ConfigConnection)
                         Try
                             cmd.Connection = blobconn
                             cmd.CommandText = "UPDATE TDataKonfig set lastvalueupdate=@Datum WHERE sname=@refsname"
@@ -193,8 +193,8 @@ Partial Public Class SQLDBHandlingSQLServer
                             Me.ReleaseSQLObjects(blobconn, cmd, Nothing)
                         End Try
                     Else
-                        Dim histconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.History)
-                        Dim configconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.Config)
+                        Dim histconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.HistoryConnection)
+                        Dim configconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.ConfigConnection)
                         Try
                             cmd.Connection = configconn
                             ' The column name depends on the value type and is built into the
@@ -233,8 +233,8 @@ Partial Public Class SQLDBHandlingSQLServer
                 ' This variant writes only the blob table or the history table. It leaves
                 ' TDataKonfig and its lastvalueupdate unchanged.
                 Case DBStackStructType.pwritewerteWOL
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.Blob Then
-                        cmd.Connection = Me.GetNewSqlConnection(DBConnectionType.Config)
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
+                        cmd.Connection = Me.GetNewSqlConnection(DBConnectionType.ConfigConnection)
                         cmd.CommandText = "UPDATE TDataKonfigBlob set lastvalue=@Wert where sname=@refsname"
                         cmd.Parameters.AddWithValue("@refsname", myItem.sName)
                         cmd.Parameters.AddWithValue("@Wert", myItem.Wert)
@@ -243,7 +243,7 @@ Partial Public Class SQLDBHandlingSQLServer
                             cmd.ExecuteNonQuery()
                         End If
                     Else
-                        cmd.Connection = Me.GetNewSqlConnection(DBConnectionType.History)
+                        cmd.Connection = Me.GetNewSqlConnection(DBConnectionType.HistoryConnection)
                         cmd.CommandText = $"UPDATE {GetHistroyDBNameByType(myItem.DKType)} set Wert=@Wert where refID=@refID and Datum=@Datum"
                         cmd.Parameters.AddWithValue("@refID", myItem.ID)
                         cmd.Parameters.AddWithValue("@Wert", myItem.Wert)
@@ -254,8 +254,8 @@ Partial Public Class SQLDBHandlingSQLServer
                         End If
                     End If
                 Case DBStackStructType.revisionsave
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.Blob Then
-                        Dim blobconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.Config)
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
+                        Dim blobconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.ConfigConnection)
                         Try
                             cmd.Connection = blobconn
                             ' The blob value is written only when exactly one config row accepted
@@ -281,8 +281,8 @@ Partial Public Class SQLDBHandlingSQLServer
                             Me.ReleaseSQLObjects(blobconn, cmd, Nothing)
                         End Try
                     Else
-                        Dim configconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.Config)
-                        Dim histconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.History)
+                        Dim configconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.ConfigConnection)
+                        Dim histconn As SqlClient.SqlConnection = Me.GetNewSqlConnection(DBConnectionType.HistoryConnection)
                         Try
                             cmd.Connection = configconn
                             ' The config row only takes the value if it is not older than the

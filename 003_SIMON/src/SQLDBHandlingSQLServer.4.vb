@@ -26,7 +26,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 Case DBStackStructType.pwritewerte
                     Dim SQLConnC As SqlConnection
                     Dim SQLConnH As SqlConnection
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.blob Then
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
                         SQLConnC = connConfig
                         Try
                             myCmd.Connection = SQLConnC
@@ -90,7 +90,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 ' untouched. It has no inner Try, so its errors reach the outer handler and
                 ' also return -99.
                 Case DBStackStructType.pwritewerteWOL
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.blob Then
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
                         myCmd.Connection = connConfig
                         myCmd.CommandText = "UPDATE TDataKonfigBlob set lastvalue=@Wert where sname=@refsname"
                         myCmd.Parameters.AddWithValue("@refsname", myItem.sName)
@@ -114,7 +114,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     'Revision vorhanden-> nur aktuellsten Wert (Datum = lastupdate) einsortieren
                     Dim SQLConnC As SqlConnection
                     Dim SQLConnH As SqlConnection
-                    If myItem.DKType = clsDataKonfig.DataKonfigTyp.blob Then
+                    If myItem.DKType = clsDataKonfig.DataKonfigTyp._XAML Then
                         SQLConnC = connConfig
                         Try
                             myCmd.Connection = SQLConnC
@@ -207,28 +207,28 @@ Partial Public Class SQLDBHandlingSQLServer
                 Return
             End If
             Select Case myDKx.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     mycmd.CommandText = "UPDATE TDataKonfig SET lastvaluebool=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     mycmd.CommandText = "UPDATE TDataKonfig SET lastvalueint=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     mycmd.CommandText = "UPDATE TDataKonfig SET lastvaluenumeric=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' The comma decimal separator is turned into a dot before the text reaches
                     ' the numeric column, for example "12,5" becomes "12.5".
                     wert = wert.Replace(",", ".")
-                Case clsDataKonfig.DataKonfigTyp.text
+                Case clsDataKonfig.DataKonfigTyp._String
                     mycmd.CommandText = "UPDATE TDataKonfig SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
                     If wert.Length > 4000 Then
                         wert = wert.Substring(0, 4000)
                     End If
-                Case clsDataKonfig.DataKonfigTyp.blob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     schreibeDataKonfigBlobLastValueBySName(sName, wert, datum)
                     If Not PortingFromFramework.IsNothing(mycmd) Then
                         mycmd.Dispose()
                         mycmd = Nothing
                     End If
                     Return
-                Case clsDataKonfig.DataKonfigTyp.unknown
+                Case clsDataKonfig.DataKonfigTyp._nix
                     If Not PortingFromFramework.IsNothing(mycmd) Then
                         mycmd.Dispose()
                         mycmd = Nothing
@@ -269,16 +269,16 @@ Partial Public Class SQLDBHandlingSQLServer
                 Return
             End If
             Select Case myDKx.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     mycmd.CommandText = "UPDATE TDataKonfig SET lastvaluebool=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     mycmd.CommandText = "UPDATE TDataKonfig SET lastvalueint=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     mycmd.CommandText = "UPDATE TDataKonfig SET lastvaluenumeric=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' A Nothing value throws here or in the text case, and that exception is
                     ' logged below with nothing written.
                     wert = wert.ToString.Replace(",", ".")
-                Case clsDataKonfig.DataKonfigTyp.text
+                Case clsDataKonfig.DataKonfigTyp._String
                     mycmd.CommandText = "UPDATE TDataKonfig SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' Text longer than 4000 characters is cut, for example a 4500-character
                     ' value keeps its first 4000 characters.
@@ -287,14 +287,14 @@ Partial Public Class SQLDBHandlingSQLServer
                     End If
                 ' Blobs go to a separate routine that receives neither this connection nor the
                 ' output flag.
-                Case clsDataKonfig.DataKonfigTyp.blob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     schreibeDataKonfigBlobLastValueBySName(sName, CStr(wert), datum)
                     If Not PortingFromFramework.IsNothing(mycmd) Then
                         mycmd.Dispose()
                         mycmd = Nothing
                     End If
                     Return
-                Case clsDataKonfig.DataKonfigTyp.unknown
+                Case clsDataKonfig.DataKonfigTyp._nix
                     If Not PortingFromFramework.IsNothing(mycmd) Then
                         mycmd.Dispose()
                         mycmd = Nothing
@@ -324,8 +324,8 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Sub DBUpdate100_101(ByRef output As Integer)
         Try
             output = 2
-            output += DropColumn("TBilder", "hoehe", DBConnectionTypeConfig)
-            output += DropColumn("TBilder", "breite", DBConnectionTypeConfig)
+            output += DropColumn("TBilder", "hoehe", DBConnectionType.ConfigConnection)
+            output += DropColumn("TBilder", "breite", DBConnectionType.ConfigConnection)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -334,10 +334,10 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Sub DBUpdate101_102(ByRef output As Integer)
         Try
             output = 4
-            output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass ADD minversion int", DBConnectionTypeConfig, Nothing)
-            output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass ADD maxversion int", DBConnectionTypeConfig, Nothing)
-            output += DoExecuteNonQuery("ALTER TABLE TConfigApiMethod ADD minversion int", DBConnectionTypeConfig, Nothing)
-            output += DoExecuteNonQuery("ALTER TABLE TConfigApiMethod ADD maxversion int", DBConnectionTypeConfig, Nothing)
+            output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass ADD minversion int", DBConnectionType.ConfigConnection, Nothing)
+            output += DoExecuteNonQuery("ALTER TABLE TConfigApiClass ADD maxversion int", DBConnectionType.ConfigConnection, Nothing)
+            output += DoExecuteNonQuery("ALTER TABLE TConfigApiMethod ADD minversion int", DBConnectionType.ConfigConnection, Nothing)
+            output += DoExecuteNonQuery("ALTER TABLE TConfigApiMethod ADD maxversion int", DBConnectionType.ConfigConnection, Nothing)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -346,8 +346,8 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Sub DBUpdate102_103(ByRef output As Integer)
         Try
             output = 2
-            output += DropColumn("TConfigApiClass", "minversion", DBConnectionTypeConfig)
-            output += DropColumn("TConfigApiClass", "maxversion", DBConnectionTypeConfig)
+            output += DropColumn("TConfigApiClass", "minversion", DBConnectionType.ConfigConnection)
+            output += DropColumn("TConfigApiClass", "maxversion", DBConnectionType.ConfigConnection)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -364,10 +364,10 @@ Partial Public Class SQLDBHandlingSQLServer
             output = 3
             ' The hash columns are added before any row is read, because the UPDATEs below
             ' write into them.
-            output += DoExecuteNonQuery("ALTER TABLE TUser ADD PasswortHash varbinary(256)", DBConnectionTypeConfig, Nothing)
-            output += DoExecuteNonQuery("ALTER TABLE TUser ADD HashSalt varbinary(256)", DBConnectionTypeConfig, Nothing)
-            output += DoExecuteNonQuery("ALTER TABLE TUser ADD HashIterations int", DBConnectionTypeConfig, Nothing)
-            dr = DoSQLExecuteReader("SELECT ID, PASSWORT FROM TUser", cmd, DBConnectionTypeConfig)
+            output += DoExecuteNonQuery("ALTER TABLE TUser ADD PasswortHash varbinary(256)", DBConnectionType.ConfigConnection, Nothing)
+            output += DoExecuteNonQuery("ALTER TABLE TUser ADD HashSalt varbinary(256)", DBConnectionType.ConfigConnection, Nothing)
+            output += DoExecuteNonQuery("ALTER TABLE TUser ADD HashIterations int", DBConnectionType.ConfigConnection, Nothing)
+            dr = DoSQLExecuteReader("SELECT ID, PASSWORT FROM TUser", cmd, DBConnectionType.ConfigConnection)
             While dr.Read
                 If PortingFromFramework.IsDBNull(dr.Item("id")) Then
                     Continue While
@@ -391,16 +391,16 @@ Partial Public Class SQLDBHandlingSQLServer
                 dbParameters.Add(New SqlParameter("@ID", userID))
                 ' The plain password is cleared only when the hash update touched exactly one
                 ' row, so a failed update leaves the old value in place.
-                If DoExecuteNonQuery("UPDATE TUser SET PasswortHash=@PasswortHash, HashSalt=@HashSalt, HashIterations=@HashIterations where ID=@ID", DBConnectionTypeConfig, dbParameters) = 1 Then
+                If DoExecuteNonQuery("UPDATE TUser SET PasswortHash=@PasswortHash, HashSalt=@HashSalt, HashIterations=@HashIterations where ID=@ID", DBConnectionType.ConfigConnection, dbParameters) = 1 Then
                     Dim clearParameters As New List(Of DbParameter)
                     clearParameters.Add(New SqlParameter("@ID", userID))
-                    DoExecuteNonQuery("UPDATE TUser SET Passwort='' where ID=@ID", DBConnectionTypeConfig, clearParameters)
+                    DoExecuteNonQuery("UPDATE TUser SET Passwort='' where ID=@ID", DBConnectionType.ConfigConnection, clearParameters)
                 End If
                 dbParameters.Clear()
                 dbParameters = Nothing
             End While
 
-            dr2 = DoSQLExecuteReader("SELECT ID, PASSWORT FROM TMailing", cmd2, DBConnectionTypeConfig)
+            dr2 = DoSQLExecuteReader("SELECT ID, PASSWORT FROM TMailing", cmd2, DBConnectionType.ConfigConnection)
             While dr2.Read
                 If PortingFromFramework.IsDBNull(dr2.Item("id")) Then
                     Continue While
@@ -415,7 +415,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 Dim dbParameters As New List(Of DbParameter)
                 dbParameters.Add(New SqlParameter("@Passwort", cryptedPW))
                 dbParameters.Add(New SqlParameter("@ID", mailID))
-                DoExecuteNonQuery("UPDATE TMailing SET Passwort=@Passwort where ID=@ID", DBConnectionTypeConfig, dbParameters)
+                DoExecuteNonQuery("UPDATE TMailing SET Passwort=@Passwort where ID=@ID", DBConnectionType.ConfigConnection, dbParameters)
                 dbParameters.Clear()
                 dbParameters = Nothing
             End While
@@ -425,7 +425,7 @@ Partial Public Class SQLDBHandlingSQLServer
             Dim bezListing As New List(Of String)
             bezListing.Add("'email_pass'")
             bezListing.Add("'sms_pwd'")
-            dr3 = DoSQLExecuteReader($"SELECT BEZ, WERTTEXT FROM {getXNSystemNameByConnType(DBConnectionTypeConfig)} where bez in ({String.Join(", ", bezListing)})", cmd3, DBConnectionTypeConfig)
+            dr3 = DoSQLExecuteReader($"SELECT BEZ, WERTTEXT FROM {getXNSystemNameByConnType(DBConnectionType.ConfigConnection)} where bez in ({String.Join(", ", bezListing)})", cmd3, DBConnectionType.ConfigConnection)
             While dr3.Read
                 If PortingFromFramework.IsDBNull(dr3.Item("BEZ")) Then
                     Continue While
@@ -445,7 +445,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 dbParameters.Add(New SqlParameter("@BEZ", mybez))
                 ' The update matches on BEZ, so every row sharing that BEZ gets the value
                 ' encrypted from the current row.
-                DoExecuteNonQuery($"UPDATE {getXNSystemNameByConnType(DBConnectionTypeConfig)} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", DBConnectionTypeConfig, dbParameters)
+                DoExecuteNonQuery($"UPDATE {getXNSystemNameByConnType(DBConnectionType.ConfigConnection)} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", DBConnectionType.ConfigConnection, dbParameters)
                 dbParameters.Clear()
                 dbParameters = Nothing
             End While
@@ -468,7 +468,7 @@ Partial Public Class SQLDBHandlingSQLServer
             output = 1
             'REFDK, BACnetType
             '13.10.2017
-            output += DoExecuteNonQuery($"CREATE TABLE TConfigBACnetServerProp (REFDK {varchar255Function}, BACnetKey {varchar255Function}, BACnetType integer default 0)", DBConnectionTypeConfig, Nothing)
+            output += DoExecuteNonQuery($"CREATE TABLE TConfigBACnetServerProp (REFDK {varchar255Function}, BACnetKey {varchar255Function}, BACnetType integer default 0)", DBConnectionType.ConfigConnection, Nothing)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -479,11 +479,11 @@ Partial Public Class SQLDBHandlingSQLServer
             output = 5
             ' The old tables are dropped before the replacement tables are created, and output
             ' starts at 5 for the five statements.
-            output += DoExecuteNonQuery("DROP TABLE TConfigBeckhoffR", DBConnectionTypeConfig, Nothing)
-            output += DoExecuteNonQuery("DROP TABLE TConfigBeckhoffW", DBConnectionTypeConfig, Nothing)
-            output += DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffInstances (sname {varchar255Function}, AMSID {varchar255Function},interval integer default 0,readcycle integer default 1, readgrp {varchar255Function} default '',readofs {varchar255Function} default '',readport integer default 301, writecycle integer default 1, writegrp {varchar255Function} default '', writeofs {varchar255Function} default '', writeport integer default 301)", DBConnectionTypeConfig, Nothing)
-            output += DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffRBlocks (refsname {varchar255Function}, offset {varchar10Function},refDK {varchar255Function} default '',BType {varchar255Function} default '',BDevice integer default 0)", DBConnectionTypeConfig, Nothing)
-            output += DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffWBlocks (refsname {varchar255Function}, offset {varchar10Function},refDK {varchar255Function} default '',BType {varchar255Function} default '',BDevice integer default 0)", DBConnectionTypeConfig, Nothing)
+            output += DoExecuteNonQuery("DROP TABLE TConfigBeckhoffR", DBConnectionType.ConfigConnection, Nothing)
+            output += DoExecuteNonQuery("DROP TABLE TConfigBeckhoffW", DBConnectionType.ConfigConnection, Nothing)
+            output += DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffInstances (sname {varchar255Function}, AMSID {varchar255Function},interval integer default 0,readcycle integer default 1, readgrp {varchar255Function} default '',readofs {varchar255Function} default '',readport integer default 301, writecycle integer default 1, writegrp {varchar255Function} default '', writeofs {varchar255Function} default '', writeport integer default 301)", DBConnectionType.ConfigConnection, Nothing)
+            output += DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffRBlocks (refsname {varchar255Function}, offset {varchar10Function},refDK {varchar255Function} default '',BType {varchar255Function} default '',BDevice integer default 0)", DBConnectionType.ConfigConnection, Nothing)
+            output += DoExecuteNonQuery($"CREATE TABLE TConfigBeckhoffWBlocks (refsname {varchar255Function}, offset {varchar10Function},refDK {varchar255Function} default '',BType {varchar255Function} default '',BDevice integer default 0)", DBConnectionType.ConfigConnection, Nothing)
         Catch ex As Exception
             LogError(ex, True, False)
             ' Here too a failure forces output to 1.
@@ -494,7 +494,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Public Overrides Sub DBUpdate106_107(ByRef output As Integer)
         Try
             output = 1
-            output += DoExecuteNonQuery("ALTER TABLE TDataKonfig ADD ViewerVariable int", DBConnectionTypeConfig, Nothing)
+            output += DoExecuteNonQuery("ALTER TABLE TDataKonfig ADD ViewerVariable int", DBConnectionType.ConfigConnection, Nothing)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try

@@ -1,6 +1,5 @@
 Imports System.Data.Common
 Imports System.Data.SqlClient
-Imports Microsoft.VisualBasic
 Imports System.Collections.ObjectModel
 Imports PelnoVia
 
@@ -17,7 +16,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' stays at -1.
             output = -1
 
-            output += schreibeXNSystem(New clsXNSystem With {.BEZ = "AllowedCrossNetworks", .WERTTEXT = "*"}, DBConnectionType.CurrentUsedConnection)
+            output += schreibeXNSystem(New clsXNSystem With {.BEZ = "AllowedCrossNetworks", .WERTTEXT = "*"}, DBConnectionType.ConfigConnection)
 
         Catch ex As Exception
             LogError(ex, True, False)
@@ -73,7 +72,7 @@ Partial Public Class SQLDBHandlingSQLServer
         End Try
     End Function
 
-    Public Overrides Sub DeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.CurrentUsedConnection)
+    Public Overrides Sub DeleteAllFromTable(tablename As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection)
         Try
             ' Table names cannot be SQL parameters, so tablename is joined into the statement as
             ' given. Failures are logged by DoExecuteNonQuery, and its result is discarded.
@@ -83,7 +82,7 @@ Partial Public Class SQLDBHandlingSQLServer
         End Try
     End Sub
 
-    Public Overrides Function DoExecuteReader(_statement As String, ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.CurrentUsedConnection) As DbDataReader
+    Public Overrides Function DoExecuteReader(_statement As String, ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As DbDataReader
         Return DoSQLExecuteReader(_statement, CType(commandobj, SqlCommand), ConnType)
     End Function
 
@@ -92,7 +91,7 @@ Partial Public Class SQLDBHandlingSQLServer
     ''' command's connection and the reader. When a command is passed in, its own CommandText runs
     ''' and _statement is ignored. On error the result is Nothing.
     ''' </summary>
-    Public Overloads Function DoSQLExecuteReader(_statement As String, ByRef commandobj As SqlCommand, Optional ConnType As DBConnectionType = DBConnectionType.CurrentUsedConnection) As SqlDataReader
+    Public Overloads Function DoSQLExecuteReader(_statement As String, ByRef commandobj As SqlCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As SqlDataReader
         Dim result As SqlDataReader = Nothing
         Dim connectionobj As SqlConnection = Nothing
 
@@ -119,7 +118,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Return result
     End Function
 
-    Public Overrides Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.CurrentUsedConnection, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+    Public Overrides Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
         Dim result As Integer = 0
         Dim connectionobj As SqlConnection = Nothing
         Dim command As SqlCommand = Nothing
@@ -149,11 +148,11 @@ Partial Public Class SQLDBHandlingSQLServer
         Return result
     End Function
 
-    Public Overrides Function DoExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.CurrentUsedConnection) As Integer
+    Public Overrides Function DoExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Return DoSQLExecuteNonQuery(commandobj, ConnType)
     End Function
 
-    Public Overloads Function DoSQLExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.CurrentUsedConnection) As Integer
+    Public Overloads Function DoSQLExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Dim result As Integer = 0
         Dim connectionobj As SqlConnection = Nothing
 
@@ -179,7 +178,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Return result
     End Function
 
-    Public Overloads Overrides Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.CurrentUsedConnection, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+    Public Overloads Overrides Function DoExecuteScalar(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
         Dim result As Integer = -1
         Dim connectionobj As SqlConnection = Nothing
         Dim command As SqlCommand = Nothing
@@ -210,11 +209,11 @@ Partial Public Class SQLDBHandlingSQLServer
         Return -1
     End Function
 
-    Public Overloads Overrides Function DoExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.CurrentUsedConnection) As Integer
+    Public Overloads Overrides Function DoExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Return DoSQLExecuteScalar(commandobj, ConnType)
     End Function
 
-    Public Overloads Function DoSQLExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.CurrentUsedConnection) As Integer
+    Public Overloads Function DoSQLExecuteScalar(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Dim result As Integer = -1
         Dim connectionobj As SqlConnection = Nothing
 
@@ -248,7 +247,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
 
         Try
-            pCommand.Connection = GetNewSqlConnection(DBConnectionType.NewConnectionWithCustomConnectionstring)
+            pCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             ' The query must use @ID and return Wertsumme and Stunde, plus Wochentag in weekly
             ' mode. A missing column throws in the loop, and the rows already read are still
             ' returned.
@@ -271,7 +270,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     lghistvalue.Hour = Convert.ToInt32(pReader("Stunde"))
                 End If
 
-                If mode = clsLastgang.CalculationMode.weekly AndAlso Not IsDBNull(pReader("Wochentag")) Then
+                If mode = clsLastgang.CalculationMode.SevenDays24HoursPerWeek AndAlso Not IsDBNull(pReader("Wochentag")) Then
                     lghistvalue.Weekday = Convert.ToInt32(pReader("Wochentag"))
                 End If
 
@@ -294,7 +293,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim pReader As SqlDataReader = Nothing
 
         Try
-            pCommand.Connection = GetNewSqlConnection(DBConnectionType.NewConnectionWithCustomConnectionstring)
+            pCommand.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             pCommand.CommandText = "SELECT"
 
             If TOP > 0 Then
@@ -302,13 +301,13 @@ Partial Public Class SQLDBHandlingSQLServer
             End If
 
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.intTyp
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     pCommand.CommandText += " * FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.boolTyp
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     pCommand.CommandText += " * FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.numericTyp
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     pCommand.CommandText += " * FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.textTyp
+                Case clsDataKonfig.DataKonfigTyp._String
                     pCommand.CommandText += " * FROM TDataWerteText"
             End Select
 
@@ -342,20 +341,20 @@ Partial Public Class SQLDBHandlingSQLServer
                 newClass.WertAsString = Convert.ToString(pReader("Wert"))
 
                 Select Case getValueTypDataKonfigFromID(ID)
-                    Case clsDataKonfig.DataKonfigTyp.intTyp
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         If Not IsDBNull(pReader("Wert")) Then
                             newClass.WertInt = Convert.ToInt32(pReader("Wert"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.boolTyp
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         If Not IsDBNull(pReader("Wert")) Then
                             ' Bool values are read through an integer conversion.
                             newClass.WertBool = Convert.ToInt32(pReader("Wert"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.numericTyp
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         If Not IsDBNull(pReader("Wert")) Then
                             newClass.WertNumeric = Convert.ToDouble(pReader("Wert"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.textTyp
+                    Case clsDataKonfig.DataKonfigTyp._String
                         If Not IsDBNull(pReader("Wert")) Then
                             newClass.WertText = Convert.ToString(pReader("Wert"))
                         End If
@@ -394,15 +393,15 @@ Partial Public Class SQLDBHandlingSQLServer
             selectString = "refID,Datum"
 
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.intTyp
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' Wert2 is the stored integer divided by 10 to the power getDez(ID), cast to
                     ' numeric(18,6). The exponent is written into the statement text.
                     pCommand.CommandText += " " & selectString & ",CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.boolTyp
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     pCommand.CommandText += " " & selectString & ",CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.numericTyp
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     pCommand.CommandText += " " & selectString & ",Wert as Wert2 FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.textTyp
+                Case clsDataKonfig.DataKonfigTyp._String
                     pCommand.CommandText += " " & selectString & ",Wert as Wert2 FROM TDataWerteText"
                 ' An unknown type returns an empty list without touching the database.
                 Case Else
@@ -422,7 +421,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' pCommand has no connection yet, so DoSQLExecuteReader attaches a new
             ' custom-connection one. That connection is released below through
             ' pCommand.Connection.
-            pReader = DoSQLExecuteReader(pCommand.CommandText, pCommand, DBConnectionType.NewConnectionWithCustomConnectionstring)
+            pReader = DoSQLExecuteReader(pCommand.CommandText, pCommand, DBConnectionType.ConfigConnection)
 
             enumType = getValueTypDataKonfigFromID(ID)
 
@@ -443,15 +442,15 @@ Partial Public Class SQLDBHandlingSQLServer
 
                 ' Text rows get only refID and Datum. Every other kind is stored as WertNumeric.
                 Select Case enumType
-                    Case clsDataKonfig.DataKonfigTyp.intTyp
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         If Not IsDBNull(pReader("Wert2")) Then
                             newClass.WertNumeric = Convert.ToDouble(pReader("Wert2"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.boolTyp
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         If Not IsDBNull(pReader("Wert2")) Then
                             newClass.WertNumeric = Convert.ToDouble(pReader("Wert2"))
                         End If
-                    Case clsDataKonfig.DataKonfigTyp.numericTyp
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         If Not IsDBNull(pReader("Wert2")) Then
                             newClass.WertNumeric = Convert.ToDouble(pReader("Wert2"))
                         End If
@@ -493,13 +492,13 @@ Partial Public Class SQLDBHandlingSQLServer
             ' Each line is refID, Datum and value joined by semicolons, with the decimal point in
             ' numeric values replaced by a comma.
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.intTyp
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     pCommand.CommandText += " " & selectString & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',') AS Wert) as Txt FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.boolTyp
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     pCommand.CommandText += " " & selectString & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',') AS Wert) as Txt  FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.numericTyp
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     pCommand.CommandText += " " & selectString & "REPLACE(Wert,'.',',') as Txt  FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.textTyp
+                Case clsDataKonfig.DataKonfigTyp._String
                     pCommand.CommandText += " " & selectString & "Wert as Txt FROM TDataWerteText"
             End Select
 
@@ -516,7 +515,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' alone, while an earlier failure returns the empty string.
             result = "refID;Datum;Wert"
 
-            pReader = DoSQLExecuteReader(pCommand.CommandText, pCommand, DBConnectionType.NewConnectionWithCustomConnectionstring)
+            pReader = DoSQLExecuteReader(pCommand.CommandText, pCommand, DBConnectionType.ConfigConnection)
 
             While pReader.Read
                 ' Rows whose text is NULL are skipped, so the line count can be lower than the row

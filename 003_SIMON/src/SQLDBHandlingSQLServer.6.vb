@@ -22,7 +22,7 @@ Partial Class SQLDBHandlingSQLServer
 		Try
 			TypeOfvalue = getValueTypDataKonfigFromID(ID)
 
-			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Main)
+			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.HistoryConnection)
 			SQLcmd.CommandText = "SELECT"
 
 			' The FIRST clause and the @TOPN parameter are added under the same condition, so the
@@ -32,13 +32,13 @@ Partial Class SQLDBHandlingSQLServer
 			End If
 
 			Select Case TypeOfvalue
-				Case clsDataKonfig.DataKonfigTyp.INTEGER_Typ
+				Case clsDataKonfig.DataKonfigTyp._Integer
 					SQLcmd.CommandText &= " * FROM TDataWerteInt"
-				Case clsDataKonfig.DataKonfigTyp.BOOLEAN_Typ
+				Case clsDataKonfig.DataKonfigTyp._Bool
 					SQLcmd.CommandText &= " * FROM TDataWerteBool"
-				Case clsDataKonfig.DataKonfigTyp.NUMERIC_Typ
+				Case clsDataKonfig.DataKonfigTyp._Numeric
 					SQLcmd.CommandText &= " * FROM TDataWerteNumeric"
-				Case clsDataKonfig.DataKonfigTyp.TEXT_Typ
+				Case clsDataKonfig.DataKonfigTyp._String
 					SQLcmd.CommandText &= " * FROM TDataWerteText"
 			End Select
 
@@ -64,15 +64,15 @@ Partial Class SQLDBHandlingSQLServer
 				If Not IsDBNull(_DataReader.Item("Datum")) Then tmpWert.Datum = Convert.ToDateTime(_DataReader.Item("Datum"))
 
 				Select Case TypeOfvalue
-					Case clsDataKonfig.DataKonfigTyp.INTEGER_Typ
+					Case clsDataKonfig.DataKonfigTyp._Integer
 						If Not IsDBNull(_DataReader.Item("Wert")) Then tmpWert.Wert = Convert.ToInt32(_DataReader.Item("Wert"))
-					Case clsDataKonfig.DataKonfigTyp.BOOLEAN_Typ
+					Case clsDataKonfig.DataKonfigTyp._Bool
 						' Boolean values are read as Int32, so callers see 0 or 1 rather than True
 						' or False.
 						If Not IsDBNull(_DataReader.Item("Wert")) Then tmpWert.Wert = Convert.ToInt32(_DataReader.Item("Wert"))
-					Case clsDataKonfig.DataKonfigTyp.NUMERIC_Typ
+					Case clsDataKonfig.DataKonfigTyp._Numeric
 						If Not IsDBNull(_DataReader.Item("Wert")) Then tmpWert.Wert = Convert.ToDouble(_DataReader.Item("Wert"))
-					Case clsDataKonfig.DataKonfigTyp.TEXT_Typ
+					Case clsDataKonfig.DataKonfigTyp._String
 						If Not IsDBNull(_DataReader.Item("Wert")) Then tmpWert.Wert = Convert.ToString(_DataReader.Item("Wert"))
 				End Select
 
@@ -102,7 +102,7 @@ Partial Class SQLDBHandlingSQLServer
 		Dim _DataReader As SqlDataReader = Nothing
 
 		Try
-			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Main)
+			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.HistoryConnection)
 			SQLcmd.CommandText = ""
 
 			Dim selectString As String = "SELECT "
@@ -134,13 +134,13 @@ Partial Class SQLDBHandlingSQLServer
 
 				Dim tableName As String = ""
 				Select Case getValueTypDataKonfigFromID(ID)
-					Case clsDataKonfig.DataKonfigTyp.INTEGER_Typ
+					Case clsDataKonfig.DataKonfigTyp._Integer
 						tableName = "TDATAWERTEINT"
-					Case clsDataKonfig.DataKonfigTyp.BOOLEAN_Typ
+					Case clsDataKonfig.DataKonfigTyp._Bool
 						tableName = "TDATAWERTEBOOL"
-					Case clsDataKonfig.DataKonfigTyp.NUMERIC_Typ
+					Case clsDataKonfig.DataKonfigTyp._Numeric
 						tableName = "TDATAWERTENUMERIC"
-					Case clsDataKonfig.DataKonfigTyp.TEXT_Typ
+					Case clsDataKonfig.DataKonfigTyp._String
 						tableName = "TDATAWERTETEXT"
 				End Select
 
@@ -196,10 +196,10 @@ Partial Class SQLDBHandlingSQLServer
 		Dim lineNames As New List(Of String)
 
 		Try
-			If Not getValueTypDataKonfigFromID(ID) = clsDataKonfig.DataKonfigTyp.NUMERIC_Typ Then Return LoadFormattedHistoryByDKIDWithinTimeframe
+			If Not getValueTypDataKonfigFromID(ID) = clsDataKonfig.DataKonfigTyp._Numeric Then Return LoadFormattedHistoryByDKIDWithinTimeframe
 
 			Dim sqlCmd As String = ""
-			If Modus = clsLastgang.CalculationMode.TagUhr_Standardabruf Then
+			If Modus = clsLastgang.CalculationMode.SevenDays24HoursPerWeek Then
 				sqlCmd &= "SELECT SUM(Wert) as Wertsumme, EXTRACT(HOUR FROM Datum) AS Stunde, EXTRACT(WEEKDAY FROM Datum) AS Wochentag "
 				sqlCmd &= "FROM TDataWerteNumeric "
 				sqlCmd &= "WHERE refID=@ID "
@@ -209,7 +209,7 @@ Partial Class SQLDBHandlingSQLServer
 
 				LoadFormattedHistoryByDKIDWithinTimeframe = HandleFormattedHistoryValueQuery(ID, sqlCmd, Modus)
 
-			ElseIf Modus = clsLastgang.CalculationMode.StundenLastGang_SonntagWahlAus Then
+			ElseIf Modus = clsLastgang.CalculationMode.ThreeDays24HoursPerWeek Then
 				'Sonntag
 				Dim localResults As New List(Of LastgangHistoryValue)
 				sqlCmd &= "SELECT SUM(Wert) as Wertsumme, EXTRACT(HOUR FROM Datum) AS Stunde, EXTRACT(WEEKDAY FROM Datum) AS Wochentag "
@@ -277,7 +277,7 @@ Partial Class SQLDBHandlingSQLServer
 					LoadFormattedHistoryByDKIDWithinTimeframe.Add(singleResult)
 				Next
 
-			ElseIf Modus = clsLastgang.CalculationMode.StundenLastgang_Durchschnitt_Über_Wochentage Then
+			ElseIf Modus = clsLastgang.CalculationMode.OneDay24HoursPerWeek Then
 
 				' Sums all days per hour, without splitting by weekday. Every result is tagged as
 				' weekday 0.
@@ -319,7 +319,7 @@ Partial Class SQLDBHandlingSQLServer
 		Dim SQLcmd As New SqlCommand
 
 		Try
-			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Main)
+			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.HistoryConnection)
 			' A table name cannot be passed as a parameter, so only letters, digits and
 			' underscores are accepted. Any other name throws, is logged, and the method returns
 			' 0.
@@ -346,9 +346,9 @@ Partial Class SQLDBHandlingSQLServer
 		Try
 			' Only integer and numeric data points are filled with the value stored at exactly
 			' _datum.
-			LoadDataKonfigByDatum = From x In LoadDataKonfig().Values Where x.valuetyp = clsDataKonfig.DataKonfigTyp.INTEGER_Typ Or x.valuetyp = clsDataKonfig.DataKonfigTyp.NUMERIC_Typ
+			LoadDataKonfigByDatum = From x In LoadDataKonfig().Values Where x.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Or x.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
 
-			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Main)
+			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.HistoryConnection)
 			SQLcmd.CommandText = "SELECT * FROM TDATAWERTENUMERIC WHERE Datum=@Datum AND refid in @IDS"
 			SQLcmd.Parameters.Clear()
 			SQLcmd.Parameters.AddWithValue("@Datum", _datum)
@@ -400,7 +400,7 @@ Partial Class SQLDBHandlingSQLServer
 		Dim SQLcmd As New SqlCommand
 
 		Try
-			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
+			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 			SQLcmd.CommandText = "UPDATE TCONFIGAPICLASS set sname=@sname, class_body=@class_body where id=@id"
 			SQLcmd.Parameters.Clear()
 			SQLcmd.Parameters.AddWithValue("@id", Config.ID)
@@ -435,7 +435,7 @@ Partial Class SQLDBHandlingSQLServer
 		Dim SQLcmd As New SqlCommand
 
 		Try
-			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
+			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 			SQLcmd.CommandText = "UPDATE TCONFIGAPIMETHOD set sname=@sname, method_body=@method_body, returnvaluetype=@returnvaluetype, is_active=@is_active, minversion=@minversion, maxversion=@maxversion where id=@id"
 			SQLcmd.Parameters.Clear()
 			SQLcmd.Parameters.AddWithValue("@id", Config.ID)
@@ -479,7 +479,7 @@ Partial Class SQLDBHandlingSQLServer
 			SQLcmd.CommandText = "SELECT * FROM TConfigApiClass"
 			SQLcmd.Parameters.Clear()
 
-			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.Config)
+			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 			_DataReader = SQLcmd.ExecuteReader
 
 			Do While _DataReader.Read

@@ -21,7 +21,7 @@ Partial Public Class SQLDBHandlingSQLServer
       myCMD1.CommandText = "SELECT * FROM TConfigApiMethod"
       myCMD1.Parameters.Clear()
 
-      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.Default)
+      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myReader = myCMD1.ExecuteReader
 
       While myReader.Read
@@ -63,7 +63,7 @@ Partial Public Class SQLDBHandlingSQLServer
       myCMD1.CommandText = "SELECT * FROM TConfigBACnetProp"
       myCMD1.Parameters.Clear()
 
-      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.Default)
+      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myReader = myCMD1.ExecuteReader
 
       While myReader.Read
@@ -109,7 +109,7 @@ Partial Public Class SQLDBHandlingSQLServer
       myCMD1.CommandText = "SELECT * FROM TConfigBACnetServerProp order by BACnetKey"
       myCMD1.Parameters.Clear()
 
-      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.Default)
+      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myReader = myCMD1.ExecuteReader
 
       While myReader.Read
@@ -157,7 +157,7 @@ Partial Public Class SQLDBHandlingSQLServer
       myCMD1.CommandText = "SELECT * FROM TConfigBACnetTransport"
       myCMD1.Parameters.Clear()
 
-      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.Default)
+      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myReader = myCMD1.ExecuteReader
 
       While myReader.Read
@@ -187,7 +187,7 @@ Partial Public Class SQLDBHandlingSQLServer
       myCMD1.CommandText = "SELECT * FROM xnSystemConfig WHERE bez='BACnetServerBBMD'"
       myCMD1.Parameters.Clear()
 
-      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.Default)
+      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myReader = myCMD1.ExecuteReader
 
       While myReader.Read
@@ -213,7 +213,7 @@ Partial Public Class SQLDBHandlingSQLServer
   Public Overrides Function DeleteBasicUDPBySName(sName As String) As Boolean
     Dim myCMD As SqlClient.SqlCommand = New SqlClient.SqlCommand
     Try
-      myCMD.Connection = GetNewSqlConnection(DBConnectionType.Default)
+      myCMD.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myCMD.CommandText = "DELETE FROM TUDPReceive WHERE sName=@sName"
       myCMD.Parameters.Clear()
       myCMD.Parameters.AddWithValue("@sName", sName)
@@ -237,7 +237,7 @@ Partial Public Class SQLDBHandlingSQLServer
       myCMD1.CommandText &= " ORDER BY sName"
       myCMD1.Parameters.Clear()
 
-      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.Default)
+      myCMD1.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myReader = myCMD1.ExecuteReader
 
       Dim myConfig As clsBasicUDP = New clsBasicUDP
@@ -276,7 +276,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
     Dim myCMD As SqlClient.SqlCommand = New SqlClient.SqlCommand
     Try
-      myCMD.Connection = GetNewSqlConnection(DBConnectionType.Default)
+      myCMD.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
       myCMD.CommandText = "UPDATE TUDPReceive SET port=@port,ip=@ip,refsname=@refsname,crypt=@crypt,aktiv=@aktiv where sName=@sName"
       myCMD.Parameters.Clear()
@@ -328,7 +328,7 @@ Partial Public Class SQLDBHandlingSQLServer
       myCMD.CommandText = "SELECT * FROM TConfigBeckhoffInstances"
       myCMD.Parameters.Clear()
 
-      myCMD.Connection = GetNewSqlConnection(DBConnectionType.Default)
+      myCMD.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
       myReader = myCMD.ExecuteReader
       While myReader.Read
         Dim clsConfigBeck As New clsConfigBeckhoffNet
@@ -364,7 +364,7 @@ Partial Public Class SQLDBHandlingSQLServer
           If Not IsDBNull(myReader("ofs")) Then myRBlock.Offset = myReader("ofs").ToString
           If Not IsDBNull(myReader("refdk")) Then myRBlock.RefDK = myReader("refdk").ToString
           If Not IsDBNull(myReader("btype")) Then myRBlock.BType = myReader("btype").ToString
-          If Not IsDBNull(myReader("bdevice")) Then Integer.TryParse(myReader("bdevice"), myRBlock.BeckhoffDevice)
+          If Not IsDBNull(myReader("bdevice")) Then [Enum].TryParse(CStr(myReader("bdevice")), myRBlock.BeckhoffDevice)
           mycnf.ReadBlock.Add(myRBlock)
         End While
 
@@ -378,7 +378,7 @@ Partial Public Class SQLDBHandlingSQLServer
           If Not IsDBNull(myReader("ofs")) Then myWBlock.Offset = myReader("ofs").ToString
           If Not IsDBNull(myReader("refdk")) Then myWBlock.RefDK = myReader("refdk").ToString
           If Not IsDBNull(myReader("btype")) Then myWBlock.BType = myReader("btype").ToString
-          If Not IsDBNull(myReader("bdevice")) Then Integer.TryParse(myReader("bdevice"), myWBlock.BeckhoffDevice)
+          If Not IsDBNull(myReader("bdevice")) Then [Enum].TryParse(CStr(myReader("bdevice")), myWBlock.BeckhoffDevice)
           mycnf.WriteBlock.Add(myWBlock)
         End While
 
@@ -408,7 +408,7 @@ Partial Public Class SQLDBHandlingSQLServer
   Public Overrides Function schreibeBild(Bild As clsBilder) As Integer
     Dim myCMD As SqlClient.SqlCommand = New SqlClient.SqlCommand
     Try
-      myCMD.Connection = GetNewSqlConnection(DBConnectionType.Default)
+      myCMD.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
       'check if ID is filled. if it is filled update if not filled do update or insert!
       If Bild.ID = 0 Then

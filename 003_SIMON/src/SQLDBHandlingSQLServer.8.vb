@@ -9,7 +9,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Dim cmdDatabase As New SqlCommand
         Try
-            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.standard)
+            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmdDatabase.CommandText = "select gen_id(GEN_TBILDER_ID, 0) from rdb$database;"
             Return Convert.ToInt64(cmdDatabase.ExecuteScalar) + 1
 
@@ -27,7 +27,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Dim cmdDatabase As New SqlCommand
         Try
-            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.standard)
+            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmdDatabase.CommandText = "DELETE FROM TBILDER WHERE ID=@ID"
             cmdDatabase.Parameters.Clear()
             cmdDatabase.Parameters.AddWithValue("@ID", ID)
@@ -63,7 +63,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmdDatabase.Parameters.Clear()
             ' Each call opens its own connection, and the Finally block releases it together with
             ' the command and reader.
-            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.standard)
+            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             recRead = cmdDatabase.ExecuteReader()
 
 
@@ -104,7 +104,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim recRead As SqlDataReader = Nothing
 
         Try
-            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.standard)
+            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmdDatabase.CommandText = "SELECT * FROM TBilder WHERE id=" & _id.ToString
             recRead = cmdDatabase.ExecuteReader
 
@@ -132,7 +132,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmdDatabase As New SqlCommand
 
         Try
-            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.standard)
+            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmdDatabase.CommandText = "UPDATE TCONFIGCMICGIDATA SET refSName=@refSName where divtag=@divtag"
             cmdDatabase.Parameters.Clear()
             cmdDatabase.Parameters.AddWithValue("@refSName", Config.refSName)
@@ -161,7 +161,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim cmdDatabase As New SqlCommand
 
         Try
-            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.standard)
+            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmdDatabase.CommandText = "UPDATE TCONFIGCMICGINET SET ip=@ip, cgi=@cgi, username=@username, pass=@pass, interval=@interval where bez=@bez"
             cmdDatabase.Parameters.Clear()
             cmdDatabase.Parameters.AddWithValue("@ip", Config.ip)
@@ -194,7 +194,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Dim cmdDatabase As New SqlCommand
         Try
-            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.standard)
+            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             ' Any other table value leaves CommandText empty, so ExecuteNonQuery throws and the
             ' error is only logged.
             Select Case table
@@ -246,7 +246,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmdDatabase.CommandText = "SELECT ID, bez, ip, cgi, username, pass, interval FROM TCONFIGCMICGINET"
 
             cmdDatabase.Parameters.Clear()
-            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.standard)
+            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             recRead = cmdDatabase.ExecuteReader()
 
             While recRead.Read
@@ -288,7 +288,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
             cmdDatabase.CommandText = "SELECT * FROM TConfigUDPCMIWrite"
 
-            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.standard)
+            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             recRead = cmdDatabase.ExecuteReader()
 
             While recRead.Read
@@ -339,7 +339,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim listeCMICGIDATA As New ObservableCollection(Of clsConfigCMICGIDATA)
         Dim cmdDatabase As New SqlCommand
         Try
-            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.standard)
+            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmdDatabase.CommandText = "SELECT * FROM TConfigCMICGIDATA"
             recRead = cmdDatabase.ExecuteReader()
 
@@ -383,7 +383,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim listeUDPCMIREAD As New ObservableCollection(Of clsConfigUDPCMI)
         Dim cmdDatabase As New SqlCommand
         Try
-            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.standard)
+            cmdDatabase.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             cmdDatabase.CommandText = "SELECT * FROM TConfigUDPCMIREAD"
 
             recRead = cmdDatabase.ExecuteReader()

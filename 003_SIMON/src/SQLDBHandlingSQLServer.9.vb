@@ -16,7 +16,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             'Verbindung zur DB herstellen
-            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             ' ID 0 marks an entry that is not yet in the table. The insert leaves out ID so the
             ' database supplies it.
@@ -98,7 +98,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             'Verbindung zur DB herstellen
-            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             ' The delete is not undone if later inserts fail. Entries whose insert throws are
             ' absent from the table afterwards.
@@ -174,7 +174,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             'Verbindung zur DB herstellen
-            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             ' Each parameter is declared once with a fixed type. Only its Value changes per entry.
             With sqlcmd
@@ -258,7 +258,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             'Verbindung zur DB herstellen
-            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             With sqlcmd
                 .Parameters.Clear()
@@ -357,7 +357,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             'Verbindung zur DB herstellen
-            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.Standard)
+            sqlcmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
             Dim clsDK As New clsDataKonfig
             ' The value type comes from the cache, not the table. A name missing from
@@ -368,27 +368,27 @@ Partial Public Class SQLDBHandlingSQLServer
             End If
 
             Select Case clsDK.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.dktBool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     sqlcmd.CommandText = "UPDATE TDataKonfig SET lastvaluebool=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.dktINT
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     sqlcmd.CommandText = "UPDATE TDataKonfig SET lastvalueint=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.dktNumeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     sqlcmd.CommandText = "UPDATE TDataKonfig SET lastvaluenumeric=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' A comma decimal separator becomes a point, so SQL Server can convert the
                     ' text to a number. For example, "12,5" becomes "12.5".
                     wert = wert.Replace(",", ".")
-                Case clsDataKonfig.DataKonfigTyp.dktText
+                Case clsDataKonfig.DataKonfigTyp._String
                     sqlcmd.CommandText = "UPDATE TDataKonfig SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' Longer text is cut to its first 4000 characters. For example, a
                     ' 4500-character value keeps only characters 1 to 4000.
                     If wert.Length > 4000 Then wert = wert.Substring(0, 4000)
-                Case clsDataKonfig.DataKonfigTyp.dktBlob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     'Do not use Blob because this is to big for lastvalue
                     schreibeDataKonfigBlobLastValueBySName(sName, wert, datum)
                     ' Blob values are written by the separate method above, so the common update
                     ' below must be skipped.
                     Exit Sub
-                Case clsDataKonfig.DataKonfigTyp.dktNone
+                Case clsDataKonfig.DataKonfigTyp._nix
                     ' dktNone has no last-value column, so nothing is written.
                     Exit Sub
             End Select

@@ -53,7 +53,7 @@ Partial Public Class SQLDBHandlingSQLServer
             If String.IsNullOrWhiteSpace(tableName) Then
                 Return -1
             End If
-            SQLcommand.Connection = GetNewSqlConnection(DBConnectionType.HISTPROD)
+            SQLcommand.Connection = GetNewSqlConnection(DBConnectionType.HistoryConnection)
             SQLcommand.CommandText = "SELECT COUNT(*)"
             ' A table name cannot be passed as a parameter, so it is joined into the text; only
             ' the refid is bound.
@@ -94,7 +94,7 @@ Partial Public Class SQLDBHandlingSQLServer
             If String.IsNullOrWhiteSpace(tableName) Then
                 Return -1
             End If
-            SQLcommand.Connection = GetNewSqlConnection(DBConnectionType.HISTPROD)
+            SQLcommand.Connection = GetNewSqlConnection(DBConnectionType.HistoryConnection)
             SQLcommand.CommandText = "SELECT COUNT(*)"
             SQLcommand.CommandText &= " FROM " & tableName
             SQLcommand.CommandText &= " WHERE refid=@refid"
@@ -124,22 +124,22 @@ Partial Public Class SQLDBHandlingSQLServer
             Dim repairStr As String = ""
 
             Select Case getValueTypDataKonfigFromID(ID)
-                Case clsDataKonfig.DataKonfigTyp.INT
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' INT values are stored scaled by 10^getDez; Wert 1234 with 2 decimals gives
                     ' 12.34.
                     SQLcmd.CommandText &= " " & repairStr & ",CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
-                Case clsDataKonfig.DataKonfigTyp.BOOL
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     SQLcmd.CommandText &= " " & repairStr & ",CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
-                Case clsDataKonfig.DataKonfigTyp.LNG
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     SQLcmd.CommandText &= " " & repairStr & ",Wert as Wert2 FROM TDataWerteNumeric"
-                Case clsDataKonfig.DataKonfigTyp.TXT
+                Case clsDataKonfig.DataKonfigTyp._String
                     SQLcmd.CommandText &= " " & repairStr & ",Wert as Wert2 FROM TDataWerteText"
             End Select
             SQLcmd.CommandText &= " WHERE refID=@ID"
 
             SQLcmd.Parameters.Clear()
             SQLcmd.Parameters.AddWithValue("@ID", ID)
-            SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.HISTPROD)
+            SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.HistoryConnection)
             Reader = SQLcmd.ExecuteReader
             getValueTypDataKonfigFromID(ID)
             ' Only the last non-null ResultString is kept; with no rows, or after an error, the
@@ -287,12 +287,12 @@ Partial Public Class SQLDBHandlingSQLServer
             Dim dbServer As String = ""
             ' Only CONFIG and HISTPROD have settings. Any other type returns an empty string, and
             ' opening with it then fails and is logged.
-            If ConnType = DBConnectionType.CONFIG Then
+            If ConnType = DBConnectionType.ConfigConnection Then
                 dbName = FullInitInfo.DBNameC
                 dbServer = FullInitInfo.DBServerC
                 uid = FullInitInfo.DBUserC
                 pass = FullInitInfo.DBPassC
-            ElseIf ConnType = DBConnectionType.HISTPROD Then
+            ElseIf ConnType = DBConnectionType.HistoryConnection Then
                 dbName = FullInitInfo.DBNameH
                 dbServer = FullInitInfo.DBServerH
                 uid = FullInitInfo.DBUserH

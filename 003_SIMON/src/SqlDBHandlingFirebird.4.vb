@@ -32,27 +32,27 @@ Partial Public Class SQLDBHandlingFirebird
             ' Blob values go through their own writer, and notSet writes nothing; both leave
             ' before any UPDATE runs.
             Select Case cpKonfig.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     readConfig.CommandText = "UPDATE TDataKonfig SET lastvaluebool=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.ganzzahl
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     readConfig.CommandText = "UPDATE TDataKonfig SET lastvalueint=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.gleitkommazahl
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     readConfig.CommandText = "UPDATE TDataKonfig SET lastvaluenumeric=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' A decimal comma becomes a point, e.g. "12,5" is sent as "12.5".
                     wert = wert.Replace(",", ".")
-                Case clsDataKonfig.DataKonfigTyp.text
+                Case clsDataKonfig.DataKonfigTyp._String
                     readConfig.CommandText = "UPDATE TDataKonfig SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' Text is cut to its first 4000 characters, e.g. a 4500-character value keeps
                     ' characters 1 to 4000.
                     If wert.Length > 4000 Then wert = wert.Substring(0, 4000)
-                Case clsDataKonfig.DataKonfigTyp.blob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     schreibeDataKonfigBlobLastValueBySName(sName, wert, datum)
                     If Not PortingFromFramework.IsNothing(readConfig) Then
                         readConfig.Dispose()
                         readConfig = Nothing
                     End If
                     Exit Sub
-                Case clsDataKonfig.DataKonfigTyp.notSet
+                Case clsDataKonfig.DataKonfigTyp._nix
                     If Not PortingFromFramework.IsNothing(readConfig) Then
                         readConfig.Dispose()
                         readConfig = Nothing
@@ -104,26 +104,26 @@ Partial Public Class SQLDBHandlingFirebird
             End If
 
             Select Case cpKonfig.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     readConfig.CommandText = "UPDATE TDataKonfig SET lastvaluebool=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.ganzzahl
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     readConfig.CommandText = "UPDATE TDataKonfig SET lastvalueint=@Value, lastvalueupdate=@Date where sName=@sName"
-                Case clsDataKonfig.DataKonfigTyp.gleitkommazahl
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     readConfig.CommandText = "UPDATE TDataKonfig SET lastvaluenumeric=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' "12,5" is sent as "12.5"; other types pass the object unchanged.
                     wert = wert.ToString.Replace(",", ".")
-                Case clsDataKonfig.DataKonfigTyp.text
+                Case clsDataKonfig.DataKonfigTyp._String
                     readConfig.CommandText = "UPDATE TDataKonfig SET lastvaluetext=@Value, lastvalueupdate=@Date where sName=@sName"
                     ' Longer text keeps its first 4000 characters.
                     If wert.ToString.Length > 4000 Then wert = wert.ToString.Substring(0, 4000)
-                Case clsDataKonfig.DataKonfigTyp.blob
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     schreibeDataKonfigBlobLastValueBySName(sName, wert, datum)
                     If Not PortingFromFramework.IsNothing(readConfig) Then
                         readConfig.Dispose()
                         readConfig = Nothing
                     End If
                     Exit Sub
-                Case clsDataKonfig.DataKonfigTyp.notSet
+                Case clsDataKonfig.DataKonfigTyp._nix
                     If Not PortingFromFramework.IsNothing(readConfig) Then
                         readConfig.Dispose()
                         readConfig = Nothing
@@ -298,7 +298,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             'email Password encrypt
 
-            encryptReader = DoFBExecuteReader(String.Format("SELECT BEZ, WERTTEXT FROM {0} where bez in ({1})", getXNSystemNameByConnType(DBConnectionType.XN), String.Join(", ", SMandMailPassforEncrypt)), encryptCommand, DBConnectionType.XN)
+            encryptReader = DoFBExecuteReader(String.Format("SELECT BEZ, WERTTEXT FROM {0} where bez in ({1})", getXNSystemNameByConnType(DBConnectionType.ConfigConnection), String.Join(", ", SMandMailPassforEncrypt)), encryptCommand, DBConnectionType.ConfigConnection)
 
             Do While encryptReader.Read
                 If PortingFromFramework.IsDBNull(encryptReader.Item("BEZ")) Then
@@ -322,7 +322,7 @@ Partial Public Class SQLDBHandlingFirebird
                 storeparams.Add(New FbParameter("@BEZ", key))
 
                 'update password
-                DoExecuteNonQuery(String.Format("UPDATE {0} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", getXNSystemNameByConnType(DBConnectionType.XN)), DBConnectionType.XN, storeparams)
+                DoExecuteNonQuery(String.Format("UPDATE {0} SET WERTTEXT=@WERTTEXT where BEZ=@BEZ", getXNSystemNameByConnType(DBConnectionType.ConfigConnection)), DBConnectionType.ConfigConnection, storeparams)
 
                 storeparams.Clear()
                 storeparams = Nothing
@@ -375,7 +375,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             ' Starts at -1 so that a result of 1 from schreibeXNSystem sums to 0.
             output = -1
-            output += schreibeXNSystem(New clsXNSystem With {.BEZ = "AllowedCrossNetworks", .WERTTEXT = "*"}, DBConnectionType.XN)
+            output += schreibeXNSystem(New clsXNSystem With {.BEZ = "AllowedCrossNetworks", .WERTTEXT = "*"}, DBConnectionType.ConfigConnection)
         Catch ex As Exception
             LogError(ex, True, False)
         End Try
@@ -428,7 +428,7 @@ Partial Public Class SQLDBHandlingFirebird
         Return _command
     End Function
 
-    Public Overrides Sub DeleteAllFromTable(ByVal tablename As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.XN)
+    Public Overrides Sub DeleteAllFromTable(ByVal tablename As String, Optional ByVal ConnType As DBConnectionType = DBConnectionType.ConfigConnection)
         Try
             DoExecuteNonQuery("DELETE FROM " & tablename, ConnType)
         Catch ex As Exception
@@ -436,7 +436,7 @@ Partial Public Class SQLDBHandlingFirebird
         End Try
     End Sub
 
-    Overrides Function DoExecuteReader(_statement As String, ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.XN) As DbDataReader
+    Overrides Function DoExecuteReader(_statement As String, ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As DbDataReader
         Dim dataReader As FbDataReader = DoFBExecuteReader(_statement, commandobj, ConnType)
 
         Return dataReader
@@ -447,7 +447,7 @@ Partial Public Class SQLDBHandlingFirebird
     ''' after reading, as DBUpdate104_105 does; the release here gets only Nothing so the reader
     ''' stays usable. It returns Nothing when execution fails, after logging.
     ''' </summary>
-    Function DoFBExecuteReader(_statement As String, ByRef commandobj As FbCommand, Optional ConnType As DBConnectionType = DBConnectionType.XN) As FbDataReader
+    Function DoFBExecuteReader(_statement As String, ByRef commandobj As FbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As FbDataReader
         Dim dataReader As FbDataReader = Nothing
         Dim objConn As FbConnection = Nothing
         Try
@@ -479,7 +479,7 @@ Partial Public Class SQLDBHandlingFirebird
         Return dataReader
     End Function
 
-    Overloads Overrides Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.XN, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
+    Overloads Overrides Function DoExecuteNonQuery(_statement As String, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection, Optional SQLParameters As List(Of DbParameter) = Nothing) As Integer
         Dim nonQueryResult As Integer
 
         Dim objconn As FbConnection = Nothing
@@ -512,11 +512,11 @@ Partial Public Class SQLDBHandlingFirebird
         Return nonQueryResult
     End Function
 
-    Overloads Overrides Function DoExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.XN) As Integer
+    Overloads Overrides Function DoExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Return DoFBExecuteNonQuery(commandobj, ConnType)
     End Function
 
-    Function DoFBExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.XN) As Integer
+    Function DoFBExecuteNonQuery(ByRef commandobj As DbCommand, Optional ConnType As DBConnectionType = DBConnectionType.ConfigConnection) As Integer
         Dim nonQueryResult As Integer
 
         Dim objConn As FbConnection = Nothing
