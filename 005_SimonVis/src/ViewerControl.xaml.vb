@@ -463,7 +463,7 @@ Public Class ViewerControl
 		CultureControl = control
 	End Sub
 
-	Private Sub NavigationEventHandler(sender As Object, e As SiMon_CommonControls.WPF.Views.ChangeXamlEventArgs)
+	Private Sub NavigationEventHandler(sender As Object, e As ChangeXamlEventArgs)
 	End Sub
 
 	Private Sub XamlControlWantsToCloseHandler(sender As Object, e As EventArgs)

@@ -1,5 +1,6 @@
 Imports System.ComponentModel
 Imports System.Reflection
+Imports System.Text.RegularExpressions
 Imports System.Windows.Markup
 Imports System.Windows.Media.Media3D
 Imports PelnoVia
@@ -9,7 +10,7 @@ Namespace Views
 
     ''' <summary>
     ''' Shows one schema of the cache (the clsSchemaXAML whose sName is the schema name) as live
-    ''' controls. Its stored XAML is resolved by XamlTagResolver (version tags, replace tags,
+    ''' controls. Its stored XAML is resolved by XamlReplacer (version tags, replace tags,
     ''' includes, data point tags) and parsed by XamlReader, with the prefixes "", "x" and "SimonVis"
     ''' predefined; "SimonVis" is namespace SimonVis in the assembly of the cache's class (005's
     ''' clsCache), where the viewer controls live.
@@ -120,10 +121,13 @@ Namespace Views
                 Dim schema = _Cache.CachedSchemaXAML.FirstOrDefault(Function(s) s.sName IsNot Nothing AndAlso s.sName.Equals(_SchemaName))
                 If schema Is Nothing Then Throw New KeyNotFoundException($"Schema {_SchemaName} does not exist.")
 
-                Dim resolver As New XamlTagResolver(_Cache)
-                _ResolvedXaml = resolver.Resolve(schema.bXAML, _ReplaceTags)
-                _Messages.AddRange(resolver.Messages)
-                AttachIncludedDataKonfigs(resolver.IncludedDataKonfigs)
+                Dim replacer As New XamlReplacer(_Cache)
+                Dim maybeStatic = 1
+                _ResolvedXaml = replacer.ReplaceForXaml(schema.bXAML, maybeStatic, _ReplaceTags)
+                _ResolvedXaml = replacer.ReplaceSDKInXamlWithRegex(replacer.ReplaceSimonDKInXamlWithRegex(_ResolvedXaml))
+                _Messages.AddRange(replacer.GetErrorMessages())
+                ' 0: a data point was included as XAML.
+                If maybeStatic = 0 Then AttachIncludedDataKonfigs(schema.bXAML)
 
                 Content = XamlReader.Parse(_ResolvedXaml, CreateParserContext())
                 PassHostValues(TryCast(Content, DependencyObject), New HashSet(Of DependencyObject))
@@ -179,10 +183,22 @@ Namespace Views
             If value Is Nothing OrElse prop.PropertyType.IsInstanceOfType(value) Then prop.SetValue(target, value)
         End Sub
 
-        Private Sub AttachIncludedDataKonfigs(dataKonfigs As IEnumerable(Of clsDataKonfig))
-            For Each dataKonfig In dataKonfigs.Distinct()
+        ''' <summary>
+        ''' Follows the includes of the XAML as XamlReplacer does and subscribes the data points
+        ''' included as XAML ("DK:name"), whose values the shown schema holds.
+        ''' </summary>
+        Private Sub AttachIncludedDataKonfigs(xaml As String)
+            For Each include As Match In Regex.Matches(If(xaml, ""), "IncludeSchema=""([^""]*)""")
+                Dim name = include.Groups(1).Value
+                If Not name.Contains("DK:") Then
+                    AttachIncludedDataKonfigs(_Cache.CachedSchemaXAML.FirstOrDefault(Function(s) s.sName IsNot Nothing AndAlso s.sName.Equals(name))?.bXAML)
+                    Continue For
+                End If
+                Dim dataKonfig As clsDataKonfig = Nothing
+                If Not _Cache.NewDKCacheDictionary.TryGetValue(name.Replace("DK:", ""), dataKonfig) OrElse _IncludedDataKonfigs.Contains(dataKonfig) Then Continue For
                 AddHandler dataKonfig.PropertyChanged, AddressOf IncludedDataKonfig_PropertyChanged
                 _IncludedDataKonfigs.Add(dataKonfig)
+                AttachIncludedDataKonfigs(dataKonfig.LastValue)
             Next
         End Sub
 
@@ -221,7 +237,7 @@ Namespace Views
             _SchemaName = targetSchema.Trim()
             _ReplaceTags = Nothing
             ShowSchema(False)
-            RaiseEvent NavigationToSchema(Me, New ChangeXamlEventArgs(_SchemaName))
+            RaiseEvent NavigationToSchema(Me, New ChangeXamlEventArgs(_SchemaName, Nothing, Nothing))
         End Sub
 
     End Class
