@@ -140,7 +140,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         If tmpar.Count >= 3 Then
             dkTime = tmpar(2)
         Else
-            dkTime = DateTimeDK.LastValue.ToString
+            dkTime = If(DateTimeDK?.LastValue, Date.Now.ToString)
         End If
         Dim dk As clsDataKonfig = Nothing
         If Not IsNothing(_newDataConfigCache) AndAlso _newDataConfigCache.TryGetValue(dkname, dk) Then

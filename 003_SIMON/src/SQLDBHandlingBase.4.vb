@@ -170,11 +170,11 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
     Public Function WriteAction_Numeric_TriggerIfNeeded(ByRef myDK As clsDataKonfig, ByRef Input As clsWriteAction_Input) As Boolean
         Try
-            ' Uebertragung is set for every input. The cached value is cleared only when
-            ' SetInCacheWithoutTrigger did not flag the input as older.
+            ' Uebertragung is set for every input. The change notice (the value itself stays) is
+            ' raised only when SetInCacheWithoutTrigger did not flag the input as older.
             myDK.Uebertragung = 1
             If Input.DontTrigger = False Then
-                myDK.lastvaluenumeric = Nothing
+                myDK.lastvaluenumeric(True, Nothing) = Nothing
             End If
             Return True
         Catch ex As Exception
@@ -381,11 +381,11 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
     Public Function WriteAction_Integer_TriggerIfNeeded(ByRef myDK As clsDataKonfig, ByRef Input As clsWriteAction_Input) As Boolean
         Try
-            ' Uebertragung is set for every input. The cached value is cleared only when
-            ' SetInCacheWithoutTrigger did not flag the input as older.
+            ' Uebertragung is set for every input. The change notice (the value itself stays) is
+            ' raised only when SetInCacheWithoutTrigger did not flag the input as older.
             myDK.Uebertragung = 1
             If Input.DontTrigger = False Then
-                myDK.lastvalueint = Nothing
+                myDK.lastvalueint(True, Nothing) = Nothing
             End If
             Return True
         Catch ex As Exception

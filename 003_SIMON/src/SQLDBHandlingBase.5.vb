@@ -142,15 +142,15 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
 #Region "WriteAction_String_TriggerIfNeeded"
     ''' <summary>
-    ''' Always marks the config as transmitted. lastvaluetext is reset to Nothing unless the cache
-    ''' step refused the input as older.
+    ''' Always marks the config as transmitted. The change notice for lastvaluetext (the value
+    ''' itself stays) is raised unless the cache step refused the input as older.
     ''' </summary>
     Public Function WriteAction_String_TriggerIfNeeded(ByRef myDK As clsDataKonfig, ByRef Input As clsWriteAction_Input) As Boolean
         'UDP Update or same date and a later value should already transmitted.
         Try
             myDK.Uebertragung = 1
             If Input.DontTrigger = False Then
-                myDK.lastvaluetext = Nothing
+                myDK.lastvaluetext(True, Nothing) = Nothing
             End If
         Catch ex As Exception
             LogError(ex, True, False)
@@ -430,7 +430,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
         Try
             myDK.Uebertragung = 1
             If Input.DontTrigger = False Then
-                myDK.lastvaluetext = Nothing
+                myDK.lastvaluetext(True, Nothing) = Nothing
             End If
         Catch ex As Exception
             LogError(ex, True, False)

@@ -703,14 +703,18 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 dk = _ExtendedVirtualDataKonfigs.Values.SelectMany(Function(x) x.Values).FirstOrDefault(Function(x) x.ID = virtualID)
             End If
             If IsNothing(dk) Then Return ""
-            Dim clientAnswer As New JObject
-            clientAnswer.Add("m", "RealTimeDK")
-            clientAnswer.Add("d", dk.sName & "|" & dk.LastValue)
-            If _lastValueChanged.GetValueOrDefault(True) Then
-                myPHostAnswer.Add("m", "RealTimeDK")
-                myPHostAnswer.Add("d", dk.sName & "|" & dk.LastValue & "|" & dk.lastvalueupdate.ToString)
-            End If
-            Return clientAnswer.ToString
+            ' The write chain that queued this message holds the config's lock until it has stored
+            ' the new value, so the value is read once that chain is done.
+            SyncLock dk.MyLockObject
+                Dim clientAnswer As New JObject
+                clientAnswer.Add("m", "RealTimeDK")
+                clientAnswer.Add("d", dk.sName & "|" & dk.LastValue)
+                If _lastValueChanged.GetValueOrDefault(True) Then
+                    myPHostAnswer.Add("m", "RealTimeDK")
+                    myPHostAnswer.Add("d", dk.sName & "|" & dk.LastValue & "|" & dk.lastvalueupdate.ToString)
+                End If
+                Return clientAnswer.ToString
+            End SyncLock
         Catch ex As Exception
             LogError(ex)
         End Try

@@ -580,7 +580,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             __myDBStackNew = New ConcurrentQueue(Of DBStackStructNew)
             __myDBStackNewAsBlockingCollection = New BlockingCollection(Of DBStackStructNew)(__myDBStackNew)
             _ExtendedVirtualDataKonfigs = New ConcurrentDictionary(Of String, ConcurrentDictionary(Of String, clsDataKonfig))
-            _DelegateDictionary = New Dictionary(Of String, WebsocketMessageHandler)
+            _DelegateDictionary = WebsocketHandlers()
 
             CustomInitBeforeBaseInit()
 
@@ -597,6 +597,82 @@ Partial Public MustInherit Class SQLDBHandlingBase
             End If
         Catch ex As Exception
             LogError(ex, True, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The websocket handlers by the lowercase message name ("m") the clients send; CalcWebsocketMessage
+    ''' looks them up.
+    ''' </summary>
+    Private Function WebsocketHandlers() As Dictionary(Of String, WebsocketMessageHandler)
+        Return New Dictionary(Of String, WebsocketMessageHandler) From {
+            {"viewerpingreq", AddressOf ViewerPingRequest}, {"userlogin", AddressOf UserLogin}, {"pwchangelogin", AddressOf PWChangeLogin}, {"pwchange", AddressOf PWChange},
+            {"requestviewerinicomp", AddressOf RequestViewerIniComp}, {"requestviewerini", AddressOf RequestViewerIni},
+            {"requestreconnectviewerinicomp", AddressOf RequestReconnectViewerIniComp}, {"requestreconnectviewerini", AddressOf RequestReconnectViewerIni},
+            {"requestdkscomp", AddressOf RequestDKsComp}, {"postdk", AddressOf PostDK}, {"realtimedk", AddressOf RealtimeDK}, {"receivedk", AddressOf ReceiveDK},
+            {"changedk", AddressOf ChangeDKFromWS}, {"createdk", AddressOf CreateDKFromWS}, {"changedkname", AddressOf ChangeDKName}, {"requestnodkpush", AddressOf RequestNoDKPush},
+            {"requestimagebinaries", AddressOf RequestImageBinaries}, {"deleteimage", AddressOf DeleteImage}, {"requesthostversion", AddressOf RequestHostVersion},
+            {"requestdiagrammcomp", AddressOf RequestDiagrammComp}, {"requestdiagramm", AddressOf RequestDiagramm}, {"requestlastgangdiagramm", AddressOf RequestLastgangDiagramm},
+            {"requestvaluelistcomp", AddressOf RequestValueListComp}, {"requestvaluelist", AddressOf RequestValueList},
+            {"exportrequestcomp", AddressOf ExportRequestComp}, {"exportrequest", AddressOf ExportRequest}, {"requestexportbyname", AddressOf RequestExportByName},
+            {"requestexportcomp", AddressOf RequestExportComp}, {"requestexport", AddressOf RequestExport},
+            {"schreibemacrocomp", AddressOf SchreibeMacroComp}, {"schreibemacro", AddressOf SchreibeMacro}, {"requestxamlscomp", AddressOf RequestXAMLsComp},
+            {"requestschemes", AddressOf RequestSchemes}, {"changeview", AddressOf ChangeView}, {"loadchartdatatest", AddressOf LoadChartDataTest},
+            {"registerpushtoken", AddressOf RegisterPushToken}, {"unregisterpushtoken", AddressOf UnregisterPushToken}, {"sizetest", AddressOf SizeTest}, {"requestdebugtest", AddressOf RequestDebugTest},
+            {"requestinitconfigcomp", AddressOf RequestInitConfigComp}, {"requestinitconfig", AddressOf RequestInitConfig}, {"requestapiinitcomp", AddressOf RequestAPIInitComp},
+            {"requestappini", AddressOf RequestAppIni}, {"s7serviceinitalrequest", AddressOf S7ServiceInitialRequest}, {"requesthistoryvalues_comp_async", AddressOf RequestHistoryValues_Comp_Async},
+            {"datavis_requesthistorycount_timeframe", AddressOf DataVis_RequestHistoryCount_TimeFrame},
+            {"datavis_requesthistoryvalues_compressed_list", AddressOf DataVis_RequestHistoryValues_Compressed_List},
+            {"datavis_requesthistoryvalues_compressed_csv", AddressOf DataVis_RequestHistoryValues_Compressed_CSV},
+            {"save_xamlscomp", AddressOf SaveXAMLsComp}, {"save_xamls", AddressOf SaveXAMLs}, {"save_htmlcomp", AddressOf SaveHTMLComp}, {"save_html", AddressOf SaveHTML},
+            {"save_bildercomp", AddressOf SaveBilderComp}, {"save_bilder", AddressOf SaveBilder}, {"save_usercomp", AddressOf SaveUserComp}, {"save_user", AddressOf SaveUser},
+            {"save_cmiudpreadcomp", AddressOf SaveCMIUDPReadComp}, {"save_cmiudpread", AddressOf SaveCMIUDPRead}, {"save_cmiudpwritecomp", AddressOf SaveCMIUDPWriteComp}, {"save_cmiudpwrite", AddressOf SaveCMIUDPWrite},
+            {"save_cmicgidatacomp", AddressOf SaveCMICGIDataComp}, {"save_cmicgidata", AddressOf SaveCMICGIData}, {"save_cmicginetcomp", AddressOf SaveCMICGINetComp}, {"save_cmicginet", AddressOf SaveCMICGINet},
+            {"save_xnsystemcomp", AddressOf SaveXNSystemComp}, {"save_xnsystem", AddressOf SaveXNSystem}, {"save_regelncomp", AddressOf SaveRegelnComp}, {"save_regeln", AddressOf SaveRegeln},
+            {"save_meldungcomp", AddressOf SaveMeldungComp}, {"save_meldung", AddressOf SaveMeldung}, {"save_formelncomp", AddressOf SaveFormelnComp}, {"save_formeln", AddressOf SaveFormeln},
+            {"save_datakonfigscomp", AddressOf SaveDatakonfigsComp}, {"save_datakonfigs", AddressOf SaveDatakonfigs}, {"save_mailcomp", AddressOf SaveMailComp}, {"save_mail", AddressOf SaveMail},
+            {"save_macrovorlagencomp", AddressOf SaveMacroVorlagenComp}, {"save_macrovorlagen", AddressOf SaveMacroVorlagen}, {"save_macroscomp", AddressOf SaveMacrosComp}, {"save_macros", AddressOf SaveMacros},
+            {"save_exportscomp", AddressOf SaveExportsComp}, {"save_exports", AddressOf SaveExports}, {"save_basicupdcomp", AddressOf SaveBasicUDPComp}, {"save_basicudp", AddressOf SaveBasicUDP},
+            {"save_apiclassescomp", AddressOf SaveAPIClassesComp}, {"save_apimethodscomp", AddressOf SaveAPIMethodsComp}, {"save_filterin", AddressOf SaveFilterIN},
+            {"deletealldata", AddressOf DeleteAllData}, {"reloadhost", AddressOf ReloadHost}, {"dorestart", AddressOf DoRestart}, {"redundanzrequest", AddressOf RedundanzRequest},
+            {"hostrouterpingreq", AddressOf HostRouterPingRequest}, {"routerhostpingansw", AddressOf HostRouterPingAnswer}, {"tcppunch", AddressOf RequestTcppunch}}
+    End Function
+
+    ''' <summary>
+    ''' Starts the host's websocket side: the server on ws://address:port/simon, each of whose frames
+    ''' goes through CalcWebsocketMessage, and, when routerAddress is given, the link to the router
+    ''' (ws://routerAddress:routerPortNumber/router, as host of the network networkName, open to the
+    ''' networks in allowedNetworks), whose frames go through CalcWebsocketMessage as well.
+    ''' </summary>
+    Public Sub StartWebsocket(address As String, port As Integer, Optional routerAddress As String = "", Optional routerPortNumber As Integer = 80, Optional networkName As String = "", Optional allowedNetworks As String = "*")
+        _MyWebServer = New WebServer(address, port, "simon")
+        AddHandler _MyWebServer.rText, AddressOf _MyWebServer_rText
+        _MyWebServer.Start()
+        If String.IsNullOrWhiteSpace(routerAddress) Then Exit Sub
+        routerIP = routerAddress
+        routerPort = routerPortNumber.ToString
+        routerChannel = "router"
+        m_TNetwork = networkName
+        m_router_allowednetworks = allowedNetworks
+        m_AllowedCrossNetworks = allowedNetworks
+        routerClient = New clsWSClientHostRouter(New clsWSInitInfo With {.isHost = True, .targetIP = routerIP, .targetPort = routerPortNumber, .targetChannel = routerChannel,
+                                                                          .networkname = m_TNetwork, .AllowedCrossNetworks = m_AllowedCrossNetworks})
+        AddHandler routerClient.TextReceived, AddressOf RouterClient_TextFrame
+        routerClient.InitConnection()
+    End Sub
+
+    ''' <summary>
+    ''' Closes the router link, the punch-through links and the server with all its connections.
+    ''' </summary>
+    Public Sub StopWebsocket()
+        Try
+            routerClient?.ManuallyClose()
+            For Each punch In ActivePunchThroughs.ToList()
+                punch.PunchClient?.ManuallyClose()
+            Next
+            _MyWebServer?.Stop()
+        Catch ex As Exception
+            LogError(ex, True, False)
         End Try
     End Sub
 
