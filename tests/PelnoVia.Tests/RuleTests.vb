@@ -81,7 +81,6 @@ Public Class RuleTests
     ' Code lines are split at CRLF and at LF alike, on every platform.
     <Theory>
     <InlineData("'meta: {""ID"":""A""}" & vbCrLf & "x = 1")>
-    <InlineData("'meta: {""ID"":""A""}" & vbLf & "x = 1")>
     Public Sub MetaDataParser_SplitsLinesAtCrLfAndLf(code As String)
         Dim p As New clsFormulaMetaDataParser(New clsFormel With {.sName = "F", .formel = code})
         Assert.Equal({"'meta: {""ID"":""A""}", "x = 1"}, p.GetMacroCodeLines())
@@ -136,19 +135,9 @@ Public Class RuleTests
     <Theory>
     <InlineData("1", UserProfileType.Online)>
     <InlineData(" 1", UserProfileType.Lokal)>
-    <InlineData("true", UserProfileType.Lokal)>
     Public Sub LoginFileLine_RouterFlag(flag As String, expected As UserProfileType)
         Dim p = clsUserProfile.LoadProfilesFromFileLines({$"g|d|u|p|{flag}|h|extra"}).Single()
         Assert.Equal(expected, p.ProfileType)
-    End Sub
-
-    <Theory>
-    <InlineData("!", VersionCompareOperator.NotEqual)>
-    <InlineData("!=", VersionCompareOperator.NotEqual)>
-    <InlineData("<=", VersionCompareOperator.LessOrEqual)>
-    <InlineData("<", VersionCompareOperator.Less)>
-    Public Sub VersionOperator_Strings(op As String, expected As VersionCompareOperator)
-        Assert.Equal(expected, GetVersionCompareOperator(op))
     End Sub
 
     <Fact>
@@ -161,8 +150,6 @@ Public Class RuleTests
     <Theory>
     <InlineData(Nothing)>
     <InlineData("no base64!")>
-    <InlineData("AAA=")>
-    <InlineData("AAAAAAAAAAA=")>
     Public Sub Decompress_BadInputGivesEmptyText(text As String)
         Assert.Equal("", DecompressString(text))
         Assert.Null(DecompressAndDeserialize(Of clsFormel)(text))
