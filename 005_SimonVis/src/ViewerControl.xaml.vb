@@ -379,6 +379,7 @@ Public Class ViewerControl
 		Try
 
 			'Versionsabfrage, kurzfristig mit Versionabgleich
+			AddHandler _WebsocketHandler.HostVersionReceived, AddressOf WebSocketHandler_HostVersionReceived
 			_WebsocketSender.RequestHostVersion()
 
 			messageAction.Invoke(SiMon_Languages.Resources.loading_ui)

@@ -258,7 +258,7 @@ Public Class clsWebsocketHandler
         Dim cache = args.Cache
         Dim callBackID As JToken = args.CallBackID
 
-        Dim d = data.GetValue("d").ToString
+        Dim d As Integer = CInt(data.GetValue("d"))
 
         Dim oCallBackHandler As clsCallBackHandler = Nothing
 
