@@ -197,7 +197,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             myObj.ID = 0
             ' The export's data configurations are dropped by name before it is written. The
             ' ones sent with it then replace the old ones instead of adding to them.
-            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & Replace(myObj.sName, "'", "''") & "'", DBConnectionType.ConfigConnection, Nothing)
+            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE REFEXPORT = '" & Replace(myObj.sName, "'", "''") & "'", DBConnectionType.ConfigConnection, Nothing)
             schreibeExport(myObj)
 
             ' The names build a quoted, comma-separated SQL list with single quotes doubled.
@@ -215,7 +215,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
 
             ' Lösche Filter, die in der Konfiguration nicht mehr vorhanden sind
-            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
+            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE REFEXPORT NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
             DeleteAllFromTable("TEXPORT", DBConnectionType.ConfigConnection)
             DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.ConfigConnection)
@@ -235,7 +235,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
         For Each myObj In myExports
             myObj.ID = 0
-            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME = '" & Replace(myObj.sName, "'", "''") & "'", DBConnectionType.ConfigConnection, Nothing)
+            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE REFEXPORT = '" & Replace(myObj.sName, "'", "''") & "'", DBConnectionType.ConfigConnection, Nothing)
             schreibeExport(myObj)
 
             If String.IsNullOrEmpty(myWhereCondition) Then
@@ -249,7 +249,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             DoExecuteNonQuery("DELETE FROM TEXPORT WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
 
             ' Lösche Filter, die in der Konfiguration nicht mehr vorhanden sind
-            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE SNAME NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
+            DoExecuteNonQuery("DELETE FROM TEXPORTDATAKONFIGS WHERE REFEXPORT NOT IN (" & myWhereCondition & ")", DBConnectionType.ConfigConnection, Nothing)
         Else
             DeleteAllFromTable("TEXPORT", DBConnectionType.ConfigConnection)
             DeleteAllFromTable("TEXPORTDATAKONFIGS", DBConnectionType.ConfigConnection)

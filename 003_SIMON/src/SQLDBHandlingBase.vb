@@ -588,16 +588,24 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 ' Creates missing tables in both databases and runs the version updates;
                 ' checkDBVersionNew sets DBVersion.
                 alleTabellenInDBanlegenNew()
-                __InstName = ReadFromXNSystem("iname")
-                _CachedIPs = ReadFromXNSystem("tudp")
-                __newDataConfigCache = LoadDataKonfig()
-                ' The memory database hands back Nothing here; the empty collection then stays.
-                LastgangCollection = If(LoadAllLastgaenge(), LastgangCollection)
+                LoadCaches()
                 StartDBStackConsumer()
             End If
         Catch ex As Exception
             LogError(ex, True, True)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Reads the instance name (iname), the UDP targets (tudp), the data configs and the load profiles
+    ''' into the caches; the constructor and a reload of the host (reloadhost) call it.
+    ''' </summary>
+    Public Sub LoadCaches()
+        __InstName = ReadFromXNSystem("iname")
+        _CachedIPs = ReadFromXNSystem("tudp")
+        __newDataConfigCache = LoadDataKonfig()
+        ' The memory database hands back Nothing here; the empty collection then stays.
+        LastgangCollection = If(LoadAllLastgaenge(), LastgangCollection)
     End Sub
 
     ''' <summary>

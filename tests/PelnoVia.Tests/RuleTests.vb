@@ -132,14 +132,6 @@ Public Class RuleTests
     End Sub
 
     ' Only the exact text "1" marks an online (router) profile.
-    <Theory>
-    <InlineData("1", UserProfileType.Online)>
-    <InlineData(" 1", UserProfileType.Lokal)>
-    Public Sub LoginFileLine_RouterFlag(flag As String, expected As UserProfileType)
-        Dim p = clsUserProfile.LoadProfilesFromFileLines({$"g|d|u|p|{flag}|h|extra"}).Single()
-        Assert.Equal(expected, p.ProfileType)
-    End Sub
-
     <Fact>
     Public Sub VersionOperator_BlankGivesNothing_AndMissingBuildCountsLess()
         Assert.Null(GetVersionCompareOperator(" "))

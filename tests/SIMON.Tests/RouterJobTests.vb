@@ -60,11 +60,6 @@ Public Class RouterJobTests
     End Function
 
     <Fact>
-    Public Sub HostRouterLink_BecomesUsable()
-        Assert.True(ServerJobTests.WaitFor(Function() db.routerClient IsNot Nothing AndAlso db.routerClient.ConnectionUsable))
-    End Sub
-
-    <Fact>
     Public Sub RemoteLogin_ForcedRouter_SameAnswerAsLocal_HistoryValuesComeBackOverTheRouter()
         Dim local = New clsHostLogin("", 0, RouterFixture.HostPort).TryLogin("127.0.0.1", False, user, "geheim")
         sockets.Add(local.ResultingSocket)

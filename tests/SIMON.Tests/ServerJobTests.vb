@@ -12,12 +12,22 @@ Imports Simon_MobileAppWebsocketVBHandler
 ''' <summary>
 ''' The real server, started in-process as Main starts it (modStart.StartServer) on the databases of
 ''' FirebirdFixture, listening on 127.0.0.1 and SIMON_TEST_PORT (default 18766); stopped at the end.
+''' DB is the running server, the new one after a restart.
 ''' </summary>
 Public Class ServerFixture
     Implements IDisposable
 
     Public Shared ReadOnly Port As Integer = CInt(If(Environment.GetEnvironmentVariable("SIMON_TEST_PORT"), "18766"))
-    Public ReadOnly Property DB As SQLDBHandlingBase = StartServer(FirebirdFixture.IniFor(enumDBType.firebird), "127.0.0.1", Port)
+
+    Public Sub New()
+        StartServer(FirebirdFixture.IniFor(enumDBType.firebird), "127.0.0.1", Port)
+    End Sub
+
+    Public ReadOnly Property DB As SQLDBHandlingBase
+        Get
+            Return modStart.Server
+        End Get
+    End Property
 
     Public Sub Dispose() Implements IDisposable.Dispose
         DB.StopWebsocket()
@@ -51,7 +61,8 @@ Public Class TestViewer
         Return New Dictionary(Of String, WebsocketRequestHandler) From {
             {"realtimedk", AddressOf RealTimeDK},
             {"requestimagebinaries", Sub(a) ToCallback(a, TryReadDataDecompressAndDeserialize(Of List(Of clsBilder))(a.DataItem, "bilder"))},
-            {"requestdiagrammcomp", Sub(a) ToCallback(a, TryReadDataDecompressAndDeserialize(Of ObservableCollection(Of clsValueDate))(a.DataItem, "value"))}}
+            {"requestdiagrammcomp", Sub(a) ToCallback(a, TryReadDataDecompressAndDeserialize(Of ObservableCollection(Of clsValueDate))(a.DataItem, "value"))},
+            {"exportanswercomp", Sub(a) ToCallback(a, DecompressString(a.DataItem("value").ToString()))}}
     End Function
 
     Private Shared Sub ToCallback(args As clsWebsocketRequestArgs, value As Object)
@@ -124,8 +135,8 @@ Public Class ServerJobTests
         Return viewer
     End Function
 
-    Private Function NewDK() As clsDataKonfig
-        Dim name = "Server.Test." & tag
+    Private Function NewDK(Optional suffix As String = "") As clsDataKonfig
+        Dim name = "Server.Test." & tag & suffix
         Assert.Equal(1, db.schreibeDataKonfig(New clsDataKonfig With {.sName = name, .bez = name, .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric, .history = 1}, True))
         Return db._newDataConfigCache(name)
     End Function
@@ -203,6 +214,56 @@ Public Class ServerJobTests
         Dim asked As New List(Of clsBilder) From {New clsBilder With {.ID = db.LoadBilder(withBinary:=False).Single(Function(b) b.Orgname = "serverbild" & tag).ID}}
         Assert.True(Connect().Sender.RequestImageBinariesAndWaitForAnswer(asked, CancellationToken.None, 10))
         Assert.Equal(New Byte() {4, 5, 6}, asked(0).Binary)
+    End Sub
+
+    <Fact>
+    Public Sub ExportByName_TwoDataPoints_ComesBackAsOneCsvFileWithThePostedValues()
+        Dim first = NewDK(".1"), second = NewDK(".2")
+        Dim viewer = Connect()
+        viewer.Sender.PostDKToWebsocket(first.sName, 21.5)
+        viewer.Sender.PostDKToWebsocket(second.sName, 22.5)
+        Assert.True(WaitFor(Function() db.CountOfDBStack = 0 AndAlso db.LoadDataKonfigBySName(second.sName).lastvaluenumeric = 22.5))
+        Dim export As New clsExport With {.sName = "export" & tag, .singleFile = 1, .von = Date.Now.AddHours(-1).ToWebsocketString(), .bis = Date.Now.AddHours(1).ToWebsocketString()}
+        export.TargetDataKonfigs.Add(New clsExportDataKonfigs With {.sName = first.sName, .refExport = export.sName})
+        export.TargetDataKonfigs.Add(New clsExportDataKonfigs With {.sName = second.sName, .refExport = export.sName})
+        viewer.Sender.SendWebsocketRequest(clsCacheBase.WebsocketMessageType.configsave_exportscomp, CompressString(Serialize(New ObservableCollection(Of clsExport) From {export})))
+
+        Dim tokens = CStr(viewer.Ask(clsCacheBase.WebsocketMessageType.viewerrequestexportbyname, export.sName)).Split("|simonsplit|")
+        Assert.Equal(2, tokens.Length)
+        Assert.Equal("csv", tokens(1))
+        Dim file = Text.Encoding.UTF8.GetString(Convert.FromBase64String(tokens(0)))
+        Assert.StartsWith($"Datum;{first.sName};{second.sName}", file)
+        Assert.Contains("21,5", file)
+        Assert.Contains("22,5", file)
+    End Sub
+
+    <Fact>
+    Public Sub ExportByName_UnknownName_AnswersNothing()
+        Assert.Equal("nothing", CStr(Connect().Ask(clsCacheBase.WebsocketMessageType.viewerrequestexportbyname, "noexport" & tag)))
+    End Sub
+
+    <Fact>
+    Public Sub SavedDataPoints_GoLiveOnReloadhost_PostdkReachesASecondClient()
+        Dim name = "Server.Saved." & tag
+        Dim dks As New ObservableCollection(Of clsDataKonfig)(db.LoadDataKonfig().Values)
+        dks.Add(New clsDataKonfig With {.sName = name, .bez = name, .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric, .history = 1})
+        Dim poster = Connect()
+        Dim watcher = Connect()
+        Dim watched As New clsDataKonfig With {.sName = name, .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric}
+        watcher.Cache.NewDKCacheDictionary.TryAdd(name, watched)
+
+        poster.Sender.SendWebsocketRequest(clsCacheBase.WebsocketMessageType.configsave_datakonfigscomp, CompressString(Serialize(dks)))
+        poster.Sender.SendWebsocketRequest(clsCacheBase.WebsocketMessageType.configreloadhost)
+        Assert.True(WaitFor(Function() db._newDataConfigCache.ContainsKey(name)))
+        poster.Sender.PostDKToWebsocket(name, 23.5)
+        Assert.True(WaitFor(Function() watched.lastvaluenumeric = 23.5))
+    End Sub
+
+    <Fact>
+    Public Sub DoRestart_ThenTheServerAnswersAPingAgain()
+        Connect().Sender.SendWebsocketRequest(clsCacheBase.WebsocketMessageType.configdorestart)
+        Assert.True(WaitFor(Function() modStart.Server IsNot db, 30))
+        Viewer_Connects_PingAnsweredWithHostpingansw()
     End Sub
 
 End Class
