@@ -339,6 +339,8 @@ Public Class ViewerControl
 		UnsubscribeFromSystemDKs()
 		RemoveMessageHandler()
 
+		If _WebsocketHandler IsNot Nothing Then RemoveHandler _WebsocketHandler.WebsocketConnectionChanged, AddressOf WebsocketHandler_WebsocketConnectionChanged
+
 		If _Websocket IsNot Nothing Then
 			' The status handler is removed before closing so that the close does not update the
 			' tooltip text of a control being torn down.
@@ -549,6 +551,18 @@ Public Class ViewerControl
 		'ToolTip, Direct
 		ConnectionToolTipText = e.GetEnumDescription
 
+	End Sub
+	''' <summary>
+	''' After the first load, a reconnect asks the host for fresh data points; the answer is
+	''' merged by HandleRequestReconnectViewerIniComp.
+	''' </summary>
+	Private Sub WebsocketHandler_WebsocketConnectionChanged(sender As Object, isConnected As Boolean)
+		Try
+			' No WebsocketMessageType member carries this text, so the string overload is used.
+			If isConnected AndAlso IsLoadingRoutingDone Then _WebsocketSender.SendWebsocketRequest("requestreconnectviewerinicomp")
+		Catch ex As Exception
+			Call LogError(ex)
+		End Try
 	End Sub
 	Private Sub WebsocketStatusView_ShowMoreInformation(sender As Object, e As EventArgs)
 

@@ -60,6 +60,7 @@ Partial Public Class ViewerControl
 
 		'Websocket und Websocketsender festlegen
 		_WebsocketHandler = handler
+		AddHandler handler.WebsocketConnectionChanged, AddressOf WebsocketHandler_WebsocketConnectionChanged
 		_WebsocketSender = sender
 
 		'Cache-lokal übertragen

@@ -65,20 +65,19 @@ Public Class simonComboBox
         End Get
         Set(ByVal value As String)
             SetValue(ValueListProperty, value)
-            ' The list is rebuilt only in this setter, so a value that reaches the property by
-            ' SetValue or a binding without passing here leaves the items unchanged.
-            Me._myItems = New Collection()
-            ' Items are separated by "|", e.g. "Auto|Hand|Off" gives three items; empty parts and
-            ' duplicates are kept, and an empty string gives one empty item.
-            For Each t As String In Split(value, "|")
-                Me._myItems.Add(t)
-            Next
-            Me.cb.ItemsSource = Me._myItems
         End Set
     End Property
 
     Private Shared Sub ValueListChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-
+        With DirectCast(d, simonComboBox)
+            ._myItems = New Collection()
+            ' Items are separated by "|", e.g. "Auto|Hand|Off" gives three items; empty parts and
+            ' duplicates are kept, and an empty string gives one empty item.
+            For Each t As String In Split(CStr(e.NewValue), "|")
+                ._myItems.Add(t)
+            Next
+            .cb.ItemsSource = ._myItems
+        End With
     End Sub
 
     Public Shared ReadOnly DoActivityLogProperty As DependencyProperty =
