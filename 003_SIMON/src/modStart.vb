@@ -32,10 +32,10 @@ Public Module modStart
         Try
             Dim setting = Function(name As String, fallback As String) If(Environment.GetEnvironmentVariable(name), fallback)
             Dim ini As clsIniOutput = New IniRegexParser().ParseIni(args(0), False)
-            Dim db As SQLDBHandlingBase = StartServer(ini, If(args.Length > 1, args(1), setting("SIMON_ADDRESS", "127.0.0.1")),
-                                                      CInt(If(args.Length > 2, args(2), setting("SIMON_PORT", "8080"))),
-                                                      setting("SIMON_ROUTER_ADDRESS", ""), CInt(setting("SIMON_ROUTER_PORT", "80")),
-                                                      setting("SIMON_NETWORK", ""), setting("SIMON_ALLOWED_NETWORKS", "*"))
+            StartServer(ini, If(args.Length > 1, args(1), setting("SIMON_ADDRESS", "127.0.0.1")),
+                        CInt(If(args.Length > 2, args(2), setting("SIMON_PORT", "8080"))),
+                        setting("SIMON_ROUTER_ADDRESS", ""), CInt(setting("SIMON_ROUTER_PORT", "80")),
+                        setting("SIMON_NETWORK", ""), setting("SIMON_ALLOWED_NETWORKS", "*"))
 
             ' Läuft bis Ctrl+C oder bis die Standardeingabe endet.
             Dim stopped As New ManualResetEventSlim
