@@ -97,10 +97,10 @@ Public Class clsMacroMetaData
             Dim compareVmacroreplaces As clsMacroReplacesMetaData = Nothing
             If Not other.Replaces.TryGetValue(OKkey, compareVmacroreplaces) Then Return False
 
-            ' A null value in the other dictionary against a non-null value here means not
-            ' equal.
+            ' A null value on one side only means not equal.
             If compareVmacroreplaces Is Nothing AndAlso OVmacroreplaces IsNot Nothing Then Return False
-            If Not OVmacroreplaces.Equals(compareVmacroreplaces) Then Return False
+            If OVmacroreplaces Is Nothing AndAlso compareVmacroreplaces IsNot Nothing Then Return False
+            If OVmacroreplaces IsNot Nothing AndAlso Not OVmacroreplaces.Equals(compareVmacroreplaces) Then Return False
 
         Next
 
@@ -122,7 +122,7 @@ Public Class clsMacroMetaData
         For Each element As KeyValuePair(Of String, clsMacroReplacesMetaData) In Me.Replaces
 
             Dim OKkey = element.Key
-            Dim OVmacroreplaces = element.Value.DeepClone
+            Dim OVmacroreplaces = element.Value?.DeepClone
 
             result.Replaces.Add(OKkey, OVmacroreplaces)
 
