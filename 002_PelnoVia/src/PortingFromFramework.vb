@@ -31,7 +31,7 @@ Public Module PortingFromFramework
             Case DateInterval.Month
                 ' Month and Year look only at calendar fields, ignore day and time, and are never
                 ' negative.
-                LngDateDiffValue = (Math.Abs(EndDate.Year - StartDate.Year) * 12) + Math.Abs(EndDate.Month - StartDate.Month)
+                LngDateDiffValue = Math.Abs(((EndDate.Year - StartDate.Year) * 12) + (EndDate.Month - StartDate.Month))
             Case DateInterval.Year
                 LngDateDiffValue = Math.Abs(EndDate.Year - StartDate.Year)
             Case Else
