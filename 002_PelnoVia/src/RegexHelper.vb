@@ -3,10 +3,10 @@ Imports System.Text.RegularExpressions
 Public Module RegExHelper
 
     Public Function ServerPortSplit(_line As String, ByRef _server As String, ByRef _port As Integer) As Boolean
-        ' The server group is greedy, so the split is at the last colon followed by 2 to 5
-        ' digits. For example, "db:host:1433" gives "db:host" and 1433. A one-digit port does
+        ' The line must end with a colon followed by 2 to 5 digits, which form the port.
+        ' For example, "db:host:1433" gives "db:host" and 1433. A one-digit port does
         ' not match.
-        Dim lineExpr As New Regex("(?<server>.*):(?<port>\d{2,5})")
+        Dim lineExpr As New Regex("(?<server>.*):(?<port>\d{2,5})$")
 
         If String.IsNullOrEmpty(_line) Then Return False
 
