@@ -49,7 +49,7 @@ Public Module VersionCompareOperatorStringExtension
         If OperatorTable Is Nothing Then Return Nothing
 
         Dim Result As VersionCompareOperator = VersionCompareOperator.Equal
-        OperatorTable.TryGetValue(operatorValue, Result)
+        If Not OperatorTable.TryGetValue(operatorValue, Result) Then Return Nothing
         Return Result
     End Function
 
