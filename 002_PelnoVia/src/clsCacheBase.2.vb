@@ -110,6 +110,7 @@ Partial Public MustInherit Class clsCacheBase
             DKCacheAdd(tDK, False)
 
         Catch ex As Exception
+            LogError(ex, True)
             tDK = Nothing
 
         End Try
