@@ -180,7 +180,7 @@ Partial Public MustInherit Class clsCacheBase
                         End If
                     End If
                     _UDPPacket = xNetAES.Encrypt(_UDPPacket)
-                    _sndUDPClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, True)
+                    _sndUDPClient.Client.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.IpTimeToLive, True)
                     _sndUDPClient.EnableBroadcast = True
                     ' With an empty OnlyIP the split yields no addresses and no packet is sent.
                     ' Several targets are given as "ip1|ip2". A failing address is logged and the
@@ -255,7 +255,7 @@ Partial Public MustInherit Class clsCacheBase
 
                         Dim udpPacket As String = udpData.ToString
                         udpPacket = encryption.Encrypt(udpPacket)
-                        udpClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, True)
+                        udpClient.Client.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.IpTimeToLive, True)
                         udpClient.EnableBroadcast = True
                         udpClient.Send(udpEncoding.GetBytes(udpPacket), udpPacket.Length, New System.Net.IPEndPoint(IPAddress.Parse(ip), port))
                     End Using
@@ -302,6 +302,7 @@ Partial Public MustInherit Class clsCacheBase
                     End Sub, threadContext)
             End If
         Catch ex As Exception
+            LogError(ex, True)
         End Try
     End Sub
 
