@@ -25,47 +25,49 @@ Partial Public MustInherit Class clsCacheBase
 
             If IO.File.Exists(CachedExportsMergePath) Then
 
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedExportsMergePath)
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedExportsMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
 
-                ' With an encrypter, the whole file is read and handed back as a decrypted
-                ' in-memory reader. Without one, the file must hold plain XML.
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    ' With an encrypter, the whole file is read and handed back as a decrypted
+                    ' in-memory reader. Without one, the file must hold plain XML.
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
 
-                Dim myNewExports As ObservableCollection(Of clsExport)
+                    Dim myNewExports As ObservableCollection(Of clsExport)
 
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsExport)))
-                myNewExports = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsExport))
+                    Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsExport)))
+                    myNewExports = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsExport))
 
-                For Each _Export In myNewExports
-                    ' An export whose sName is already cached is updated field by field on the
-                    ' calling thread. The cached object is kept, so anything holding a
-                    ' reference to it sees the new values.
-                    If CachedExports.Select(Function(c) c.sName).Contains(_Export.sName) Then
-                        Dim cachedExport = CachedExports.FirstOrDefault(Function(c) c.sName = _Export.sName)
-                        With cachedExport
-                            .bis = _Export.bis
-                            .filename = _Export.filename
-                            .pfad = _Export.pfad
-                            .singleFile = _Export.singleFile
-                            .von = _Export.von
-                            ' This takes over the imported list instance as it is, rather than
-                            ' merging it entry by entry.
-                            .TargetDataKonfigs = _Export.TargetDataKonfigs
-                        End With
-                    Else
-                        ' Only Add goes through TrySync, because adding raises
-                        ' CollectionChanged on an ObservableCollection that may be bound on
-                        ' the thread of threadContext.
-                        TrySync(
-                            Sub()
-                                CachedExports.Add(_Export)
-                            End Sub,
-                            threadContext)
-                    End If
-                Next
-                myFileReader.Close()
-                myNewExports = Nothing
-                myFileReader = Nothing
+                    For Each _Export In myNewExports
+                        ' An export whose sName is already cached is updated field by field on the
+                        ' calling thread. The cached object is kept, so anything holding a
+                        ' reference to it sees the new values.
+                        If CachedExports.Select(Function(c) c.sName).Contains(_Export.sName) Then
+                            Dim cachedExport = CachedExports.FirstOrDefault(Function(c) c.sName = _Export.sName)
+                            With cachedExport
+                                .bis = _Export.bis
+                                .filename = _Export.filename
+                                .pfad = _Export.pfad
+                                .singleFile = _Export.singleFile
+                                .von = _Export.von
+                                ' This takes over the imported list instance as it is, rather than
+                                ' merging it entry by entry.
+                                .TargetDataKonfigs = _Export.TargetDataKonfigs
+                            End With
+                        Else
+                            ' Only Add goes through TrySync, because adding raises
+                            ' CollectionChanged on an ObservableCollection that may be bound on
+                            ' the thread of threadContext.
+                            TrySync(
+                                Sub()
+                                    CachedExports.Add(_Export)
+                                End Sub,
+                                threadContext)
+                        End If
+                    Next
+                    myFileReader.Close()
+                    myNewExports = Nothing
+                    myFileReader = Nothing
+                End Using
             End If
 
         Catch ex As Exception
@@ -83,49 +85,51 @@ Partial Public MustInherit Class clsCacheBase
             Dim CachedBilderMergePath As String = IO.Path.Combine(DirPfad, "Bilder.txt")
 
             If IO.File.Exists(CachedBilderMergePath) Then
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedBilderMergePath)
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedBilderMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
 
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
 
-                Dim myNewBilder As ObservableCollection(Of clsBilder)
+                    Dim myNewBilder As ObservableCollection(Of clsBilder)
 
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsBilder)))
-                myNewBilder = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsBilder))
-                Dim exists As Boolean = False
-                Dim itemindex As Integer = -1
-                For Each _Bild In myNewBilder
-                    exists = False
-                    itemindex = -1
-                    For Each bild2 In CachedImages
-                        ' SequenceEqual throws on a null Binary. That exception lands in the
-                        ' Catch below and ends the import for the remaining images.
-                        If _Bild.Binary.SequenceEqual(bild2.Binary) Then
-                            exists = True
-                            itemindex = CachedImages.IndexOf(bild2)
-                            Exit For
+                    Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsBilder)))
+                    myNewBilder = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsBilder))
+                    Dim exists As Boolean = False
+                    Dim itemindex As Integer = -1
+                    For Each _Bild In myNewBilder
+                        exists = False
+                        itemindex = -1
+                        For Each bild2 In CachedImages
+                            ' SequenceEqual throws on a null Binary. That exception lands in the
+                            ' Catch below and ends the import for the remaining images.
+                            If _Bild.Binary.SequenceEqual(bild2.Binary) Then
+                                exists = True
+                                itemindex = CachedImages.IndexOf(bild2)
+                                Exit For
+                            End If
+                        Next
+                        ' A match only refreshes Orgname and pfad. The binary content is left as
+                        ' it is, because it is the match key.
+                        If exists Then
+                            With CachedImages(itemindex)
+                                .Orgname = _Bild.Orgname
+
+                                .pfad = _Bild.pfad
+                            End With
+                        Else
+                            ' Additions are marshalled through TrySync for the same reason as the
+                            ' exports.
+                            TrySync(
+                                Sub()
+                                    CachedImages.Add(_Bild)
+                                End Sub,
+                                threadContext)
                         End If
                     Next
-                    ' A match only refreshes Orgname and pfad. The binary content is left as
-                    ' it is, because it is the match key.
-                    If exists Then
-                        With CachedImages(itemindex)
-                            .Orgname = _Bild.Orgname
-
-                            .pfad = _Bild.pfad
-                        End With
-                    Else
-                        ' Additions are marshalled through TrySync for the same reason as the
-                        ' exports.
-                        TrySync(
-                            Sub()
-                                CachedImages.Add(_Bild)
-                            End Sub,
-                            threadContext)
-                    End If
-                Next
-                myFileReader.Close()
-                myNewBilder = Nothing
-                myFileReader = Nothing
+                    myFileReader.Close()
+                    myNewBilder = Nothing
+                    myFileReader = Nothing
+                End Using
             End If
 
         Catch ex As Exception
@@ -138,18 +142,20 @@ Partial Public MustInherit Class clsCacheBase
             Dim CachedMergePath As String = IO.Path.Combine(DirPfad, "ConfigCMICGINET.txt")
             If IO.File.Exists(CachedMergePath) Then
                 Dim myObservableCollection As ObservableCollection(Of clsConfigCMICGINET)
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigCMICGINET)))
-                myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigCMICGINET))
-                TrySync(
-                    Sub()
-                    End Sub,
-                    threadContext)
-                myFileReader.Close()
-                myObservableCollection = Nothing
-                mySerializer = Nothing
-                myFileReader = Nothing
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigCMICGINET)))
+                    myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigCMICGINET))
+                    TrySync(
+                        Sub()
+                        End Sub,
+                        threadContext)
+                    myFileReader.Close()
+                    myObservableCollection = Nothing
+                    mySerializer = Nothing
+                    myFileReader = Nothing
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -168,64 +174,66 @@ Partial Public MustInherit Class clsCacheBase
 
             If IO.File.Exists(DataKonfigsMergePath) Then
 
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(DataKonfigsMergePath)
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(DataKonfigsMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
 
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
 
-                Dim myNewDKs As List(Of clsDataKonfig)
-                ' This file is deserialized as a List, not an ObservableCollection, so its XML
-                ' root must match the List form.
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(List(Of clsDataKonfig)))
-                myNewDKs = CType(mySerializer.Deserialize(myFileReader), List(Of clsDataKonfig))
+                    Dim myNewDKs As List(Of clsDataKonfig)
+                    ' This file is deserialized as a List, not an ObservableCollection, so its XML
+                    ' root must match the List form.
+                    Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(List(Of clsDataKonfig)))
+                    myNewDKs = CType(mySerializer.Deserialize(myFileReader), List(Of clsDataKonfig))
 
-                For Each DK In myNewDKs
-                    ' The last-update value is raised to at least 01.01.1999 before it is
-                    ' compared or copied. Both merged and newly added entries therefore carry
-                    ' the clamped value.
-                    If DK.lastvalueupdate(True, 1) <= "01.01.1999" Then DK.lastvalueupdate(True, 1) = "01.01.1999"
+                    For Each DK In myNewDKs
+                        ' The last-update value is raised to at least 01.01.1999 before it is
+                        ' compared or copied. Both merged and newly added entries therefore carry
+                        ' the clamped value.
+                        If DK.lastvalueupdate(True, 1) <= "01.01.1999" Then DK.lastvalueupdate(True, 1) = "01.01.1999"
 
-                    Dim mergeDataKonfig As clsDataKonfig = Nothing
-                    If NewDKCacheDictionary.TryGetValue(DK.sName, mergeDataKonfig) Then
-                        With mergeDataKonfig
-                            .bez = DK.bez
-                            .backup = DK.backup
-                            .Dezimalen = DK.Dezimalen
-                            .Einheit = DK.Einheit
-                            .FilterOUT = DK.FilterOUT
-                            .history = DK.history
-                            ' A null IgnoreValuesString in the file leaves the cached value as
-                            ' it is. Every other field listed here is overwritten, even when
-                            ' it is empty.
-                            If Not IsNothing(DK.IgnoreValuesString) Then .IgnoreValuesString = DK.IgnoreValuesString
-                            .lastvalueupdate(True, 1) = DK.lastvalueupdate(True, 1)
-                            .maxValue = DK.maxValue
-                            .minValue = DK.minValue
-                            .onlyOnChange = DK.onlyOnChange
-                            .onlyOnChangeLevel = DK.onlyOnChangeLevel
-                            .time2change = DK.time2change
-                            .timePeriod = DK.timePeriod
-                            .valueChangeRange = DK.valueChangeRange
-                            .valueChangeTimeRange = DK.valueChangeTimeRange
-                            .valuetyp = DK.valuetyp
-                            .LastValue = DK.LastValue
-                        End With
-                    Else
-                        ' New entries enter the dictionary with ID 0. The ID read from the
-                        ' file is never kept.
-                        DK.ID = 0
-                        TrySync(
-                        Sub()
-                            ' TryAdd returns False if the name has been added in the meantime.
-                            ' In that case the imported entry is dropped without any message.
-                            NewDKCacheDictionary.TryAdd(DK.sName, DK)
-                        End Sub,
-                        threadContext)
+                        Dim mergeDataKonfig As clsDataKonfig = Nothing
+                        If NewDKCacheDictionary.TryGetValue(DK.sName, mergeDataKonfig) Then
+                            With mergeDataKonfig
+                                .bez = DK.bez
+                                .backup = DK.backup
+                                .Dezimalen = DK.Dezimalen
+                                .Einheit = DK.Einheit
+                                .FilterOUT = DK.FilterOUT
+                                .history = DK.history
+                                ' A null IgnoreValuesString in the file leaves the cached value as
+                                ' it is. Every other field listed here is overwritten, even when
+                                ' it is empty.
+                                If Not IsNothing(DK.IgnoreValuesString) Then .IgnoreValuesString = DK.IgnoreValuesString
+                                .lastvalueupdate(True, 1) = DK.lastvalueupdate(True, 1)
+                                .maxValue = DK.maxValue
+                                .minValue = DK.minValue
+                                .onlyOnChange = DK.onlyOnChange
+                                .onlyOnChangeLevel = DK.onlyOnChangeLevel
+                                .time2change = DK.time2change
+                                .timePeriod = DK.timePeriod
+                                .valueChangeRange = DK.valueChangeRange
+                                .valueChangeTimeRange = DK.valueChangeTimeRange
+                                .valuetyp = DK.valuetyp
+                                .LastValue = DK.LastValue
+                            End With
+                        Else
+                            ' New entries enter the dictionary with ID 0. The ID read from the
+                            ' file is never kept.
+                            DK.ID = 0
+                            TrySync(
+                            Sub()
+                                ' TryAdd returns False if the name has been added in the meantime.
+                                ' In that case the imported entry is dropped without any message.
+                                NewDKCacheDictionary.TryAdd(DK.sName, DK)
+                            End Sub,
+                            threadContext)
 
-                    End If
-                Next
-                myFileReader.Close()
-                myNewDKs = Nothing
-                myFileReader = Nothing
+                        End If
+                    Next
+                    myFileReader.Close()
+                    myNewDKs = Nothing
+                    myFileReader = Nothing
+                End Using
             End If
 
         Catch ex As Exception
@@ -242,40 +250,42 @@ Partial Public MustInherit Class clsCacheBase
             'Import AlarmMail.
             Dim CachedMailClientsMergePath As String = IO.Path.Combine(DirPfad, "Mailing.txt")
             If IO.File.Exists(CachedMailClientsMergePath) Then
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedMailClientsMergePath)
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedMailClientsMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
 
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
 
-                Dim myNewMailClients As ObservableCollection(Of clsMail)
+                    Dim myNewMailClients As ObservableCollection(Of clsMail)
 
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsMail)))
-                myNewMailClients = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsMail))
+                    Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsMail)))
+                    myNewMailClients = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsMail))
 
-                For Each _Client In myNewMailClients
-                    If CachedMailClients.Select(Function(c) c.sName).Contains(_Client.sName) Then
-                        Dim cachedClient = CachedMailClients.FirstOrDefault(Function(c) c.sName = _Client.sName)
-                        With cachedClient
-                            ' Passwort and PwIsCrypted are copied together. The flag states
-                            ' whether the copied password is stored encrypted, so the two must
-                            ' always be taken from the same source.
-                            .Passwort = _Client.Passwort
-                            .Port = _Client.Port
-                            .Server = _Client.Server
-                            .SSL = _Client.SSL
-                            .Username = _Client.Username
-                            .PwIsCrypted = _Client.PwIsCrypted
-                        End With
-                    Else
-                        TrySync(
-                            Sub()
-                                CachedMailClients.Add(_Client)
-                            End Sub,
-                            threadContext)
-                    End If
-                Next
-                myFileReader.Close()
-                myNewMailClients = Nothing
-                myFileReader = Nothing
+                    For Each _Client In myNewMailClients
+                        If CachedMailClients.Select(Function(c) c.sName).Contains(_Client.sName) Then
+                            Dim cachedClient = CachedMailClients.FirstOrDefault(Function(c) c.sName = _Client.sName)
+                            With cachedClient
+                                ' Passwort and PwIsCrypted are copied together. The flag states
+                                ' whether the copied password is stored encrypted, so the two must
+                                ' always be taken from the same source.
+                                .Passwort = _Client.Passwort
+                                .Port = _Client.Port
+                                .Server = _Client.Server
+                                .SSL = _Client.SSL
+                                .Username = _Client.Username
+                                .PwIsCrypted = _Client.PwIsCrypted
+                            End With
+                        Else
+                            TrySync(
+                                Sub()
+                                    CachedMailClients.Add(_Client)
+                                End Sub,
+                                threadContext)
+                        End If
+                    Next
+                    myFileReader.Close()
+                    myNewMailClients = Nothing
+                    myFileReader = Nothing
+                End Using
             End If
 
         Catch ex As Exception
@@ -288,18 +298,20 @@ Partial Public MustInherit Class clsCacheBase
             Dim CachedMergePath As String = IO.Path.Combine(DirPfad, "ConfigAPIClasses.txt")
             If IO.File.Exists(CachedMergePath) Then
                 Dim myObservableCollection As ObservableCollection(Of clsConfigApiClass)
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigApiClass)))
-                myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigApiClass))
-                TrySync(
-                    Sub()
-                    End Sub,
-                    threadContext)
-                myFileReader.Close()
-                myObservableCollection = Nothing
-                mySerializer = Nothing
-                myFileReader = Nothing
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigApiClass)))
+                    myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigApiClass))
+                    TrySync(
+                        Sub()
+                        End Sub,
+                        threadContext)
+                    myFileReader.Close()
+                    myObservableCollection = Nothing
+                    mySerializer = Nothing
+                    myFileReader = Nothing
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -311,18 +323,20 @@ Partial Public MustInherit Class clsCacheBase
             Dim CachedMergePath As String = IO.Path.Combine(DirPfad, "ConfigAPIMethods.txt")
             If IO.File.Exists(CachedMergePath) Then
                 Dim myObservableCollection As ObservableCollection(Of clsConfigApiMethod)
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigApiMethod)))
-                myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigApiMethod))
-                TrySync(
-                    Sub()
-                    End Sub,
-                    threadContext)
-                myFileReader.Close()
-                myObservableCollection = Nothing
-                mySerializer = Nothing
-                myFileReader = Nothing
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigApiMethod)))
+                    myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigApiMethod))
+                    TrySync(
+                        Sub()
+                        End Sub,
+                        threadContext)
+                    myFileReader.Close()
+                    myObservableCollection = Nothing
+                    mySerializer = Nothing
+                    myFileReader = Nothing
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -334,18 +348,20 @@ Partial Public MustInherit Class clsCacheBase
             Dim CachedMergePath As String = IO.Path.Combine(DirPfad, "ConfigKNXNet.txt")
             If IO.File.Exists(CachedMergePath) Then
                 Dim myObservableCollection As ObservableCollection(Of clsConfigKNXNet)
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigKNXNet)))
-                myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigKNXNet))
-                TrySync(
-                    Sub()
-                    End Sub,
-                    threadContext)
-                myFileReader.Close()
-                myObservableCollection = Nothing
-                mySerializer = Nothing
-                myFileReader = Nothing
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigKNXNet)))
+                    myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigKNXNet))
+                    TrySync(
+                        Sub()
+                        End Sub,
+                        threadContext)
+                    myFileReader.Close()
+                    myObservableCollection = Nothing
+                    mySerializer = Nothing
+                    myFileReader = Nothing
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -357,18 +373,20 @@ Partial Public MustInherit Class clsCacheBase
             Dim CachedMergePath As String = IO.Path.Combine(DirPfad, "ConfigKNXr.txt")
             If IO.File.Exists(CachedMergePath) Then
                 Dim myObservableCollection As ObservableCollection(Of clsConfigKNXData)
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigKNXData)))
-                myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigKNXData))
-                TrySync(
-                    Sub()
-                    End Sub,
-                    threadContext)
-                myFileReader.Close()
-                myObservableCollection = Nothing
-                mySerializer = Nothing
-                myFileReader = Nothing
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigKNXData)))
+                    myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigKNXData))
+                    TrySync(
+                        Sub()
+                        End Sub,
+                        threadContext)
+                    myFileReader.Close()
+                    myObservableCollection = Nothing
+                    mySerializer = Nothing
+                    myFileReader = Nothing
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -380,18 +398,20 @@ Partial Public MustInherit Class clsCacheBase
             Dim CachedMergePath As String = IO.Path.Combine(DirPfad, "ConfigKNXw.txt")
             If IO.File.Exists(CachedMergePath) Then
                 Dim myObservableCollection As ObservableCollection(Of clsConfigKNXData)
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigKNXData)))
-                myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigKNXData))
-                TrySync(
-                    Sub()
-                    End Sub,
-                    threadContext)
-                myFileReader.Close()
-                myObservableCollection = Nothing
-                mySerializer = Nothing
-                myFileReader = Nothing
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigKNXData)))
+                    myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigKNXData))
+                    TrySync(
+                        Sub()
+                        End Sub,
+                        threadContext)
+                    myFileReader.Close()
+                    myObservableCollection = Nothing
+                    mySerializer = Nothing
+                    myFileReader = Nothing
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -403,18 +423,20 @@ Partial Public MustInherit Class clsCacheBase
             Dim CachedMergePath As String = IO.Path.Combine(DirPfad, "ConfigCMICGIDATA.txt")
             If IO.File.Exists(CachedMergePath) Then
                 Dim myObservableCollection As ObservableCollection(Of clsConfigCMICGIDATA)
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigCMICGIDATA)))
-                myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigCMICGIDATA))
-                TrySync(
-                    Sub()
-                    End Sub,
-                    threadContext)
-                myFileReader.Close()
-                myObservableCollection = Nothing
-                mySerializer = Nothing
-                myFileReader = Nothing
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigCMICGIDATA)))
+                    myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigCMICGIDATA))
+                    TrySync(
+                        Sub()
+                        End Sub,
+                        threadContext)
+                    myFileReader.Close()
+                    myObservableCollection = Nothing
+                    mySerializer = Nothing
+                    myFileReader = Nothing
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -426,34 +448,9 @@ Partial Public MustInherit Class clsCacheBase
             Dim CachedMergePath As String = IO.Path.Combine(DirPfad, "ConfigUDPCMIRead.txt")
             If IO.File.Exists(CachedMergePath) Then
                 Dim myObservableCollection As ObservableCollection(Of clsConfigUDPCMI)
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
-                Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigUDPCMI)))
-                myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigUDPCMI))
-                TrySync(
-                    Sub()
-                    End Sub,
-                    threadContext)
-                myFileReader.Close()
-                myObservableCollection = Nothing
-                mySerializer = Nothing
-                myFileReader = Nothing
-            End If
-        Catch ex As Exception
-            LogError(ex, True)
-        End Try
-    End Sub
-
-    Public Sub ImportConfigUDPCMIWrite(DirPfad As String, ByRef _mEncrypter As CryptWithSalt, Optional threadContext As SynchronizationContext = Nothing)
-        Try
-            Dim CachedMergePath As String = IO.Path.Combine(DirPfad, "ConfigUDPCMIWrite.txt")
-            If IO.File.Exists(CachedMergePath) Then
-                Dim myFileReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
-                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
-                ' If ForImportConvertAndDecrypt returns Nothing, the method skips
-                ' deserializing.
-                If Not IsNothing(myFileReader) Then
-                    Dim myObservableCollection As ObservableCollection(Of clsConfigUDPCMI)
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
                     Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigUDPCMI)))
                     myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigUDPCMI))
                     TrySync(
@@ -464,7 +461,36 @@ Partial Public MustInherit Class clsCacheBase
                     myObservableCollection = Nothing
                     mySerializer = Nothing
                     myFileReader = Nothing
-                End If
+                End Using
+            End If
+        Catch ex As Exception
+            LogError(ex, True)
+        End Try
+    End Sub
+
+    Public Sub ImportConfigUDPCMIWrite(DirPfad As String, ByRef _mEncrypter As CryptWithSalt, Optional threadContext As SynchronizationContext = Nothing)
+        Try
+            Dim CachedMergePath As String = IO.Path.Combine(DirPfad, "ConfigUDPCMIWrite.txt")
+            If IO.File.Exists(CachedMergePath) Then
+                Using mySourceReader As IO.TextReader = New IO.StreamReader(CachedMergePath)
+                    Dim myFileReader As IO.TextReader = mySourceReader
+                    If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                    ' If ForImportConvertAndDecrypt returns Nothing, the method skips
+                    ' deserializing.
+                    If Not IsNothing(myFileReader) Then
+                        Dim myObservableCollection As ObservableCollection(Of clsConfigUDPCMI)
+                        Dim mySerializer As XmlSerializer = New XmlSerializer(GetType(ObservableCollection(Of clsConfigUDPCMI)))
+                        myObservableCollection = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of clsConfigUDPCMI))
+                        TrySync(
+                            Sub()
+                            End Sub,
+                            threadContext)
+                        myFileReader.Close()
+                        myObservableCollection = Nothing
+                        mySerializer = Nothing
+                        myFileReader = Nothing
+                    End If
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -533,11 +559,11 @@ Partial Public MustInherit Class clsCacheBase
                 tmpWriter.WriteLine(CachedUsersEncrypted)
                 tmpWriter.Close()
             Else
-                Dim tmpWriter2 As IO.StreamWriter
-                tmpWriter2 = New IO.StreamWriter(CachedUsersPath)
-                tmpWriter2.Write("")
-                tmpWriter2.WriteLine(CachedUsersEncrypted)
-                tmpWriter2.Close()
+                Using tmpWriter2 As New IO.StreamWriter(CachedUsersPath)
+                    tmpWriter2.Write("")
+                    tmpWriter2.WriteLine(CachedUsersEncrypted)
+                    tmpWriter2.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -573,11 +599,11 @@ Partial Public MustInherit Class clsCacheBase
                 tmpWriter.WriteLine(CachedContent)
                 tmpWriter.Close()
             Else
-                Dim tmpWriter2 As IO.StreamWriter
-                tmpWriter2 = New IO.StreamWriter(CachedPath)
-                tmpWriter2.Write("")
-                tmpWriter2.WriteLine(CachedContent)
-                tmpWriter2.Close()
+                Using tmpWriter2 As New IO.StreamWriter(CachedPath)
+                    tmpWriter2.Write("")
+                    tmpWriter2.WriteLine(CachedContent)
+                    tmpWriter2.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -620,11 +646,11 @@ Partial Public MustInherit Class clsCacheBase
                 tmpWriter.WriteLine(CachedFilterINEncrypted)
                 tmpWriter.Close()
             Else
-                Dim tmpWriter2 As IO.StreamWriter
-                tmpWriter2 = New IO.StreamWriter(CachedFilterINPath)
-                tmpWriter2.Write("")
-                tmpWriter2.WriteLine(CachedFilterINEncrypted)
-                tmpWriter2.Close()
+                Using tmpWriter2 As New IO.StreamWriter(CachedFilterINPath)
+                    tmpWriter2.Write("")
+                    tmpWriter2.WriteLine(CachedFilterINEncrypted)
+                    tmpWriter2.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -666,11 +692,11 @@ Partial Public MustInherit Class clsCacheBase
                 tmpWriter.WriteLine(CachedMeldungenEncrypted)
                 tmpWriter.Close()
             Else
-                Dim tmpWriter2 As IO.StreamWriter
-                tmpWriter2 = New IO.StreamWriter(CachedMeldungenPath)
-                tmpWriter2.Write("")
-                tmpWriter2.WriteLine(CachedMeldungenEncrypted)
-                tmpWriter2.Close()
+                Using tmpWriter2 As New IO.StreamWriter(CachedMeldungenPath)
+                    tmpWriter2.Write("")
+                    tmpWriter2.WriteLine(CachedMeldungenEncrypted)
+                    tmpWriter2.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -712,11 +738,11 @@ Partial Public MustInherit Class clsCacheBase
                 tmpWriter.WriteLine(CachedBasicUDPEncrypted)
                 tmpWriter.Close()
             Else
-                Dim tmpWriter2 As IO.StreamWriter
-                tmpWriter2 = New IO.StreamWriter(CachedBasicUDPPath)
-                tmpWriter2.Write("")
-                tmpWriter2.WriteLine(CachedBasicUDPEncrypted)
-                tmpWriter2.Close()
+                Using tmpWriter2 As New IO.StreamWriter(CachedBasicUDPPath)
+                    tmpWriter2.Write("")
+                    tmpWriter2.WriteLine(CachedBasicUDPEncrypted)
+                    tmpWriter2.Close()
+                End Using
             End If
 
         Catch ex As Exception

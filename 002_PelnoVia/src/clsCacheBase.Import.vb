@@ -12,11 +12,13 @@ Partial Public MustInherit Class clsCacheBase
         Try
             Dim mergePath As String = IO.Path.Combine(DirPfad, fileName)
             If Not IO.File.Exists(mergePath) Then Return
-            Dim myFileReader As IO.TextReader = New IO.StreamReader(mergePath)
-            If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
-            Dim mySerializer As New XmlSerializer(GetType(ObservableCollection(Of T)))
-            Dim myNewItems = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of T))
-            myFileReader.Close()
+            Dim myNewItems As ObservableCollection(Of T)
+            Using mySourceReader As IO.TextReader = New IO.StreamReader(mergePath)
+                Dim myFileReader As IO.TextReader = mySourceReader
+                If Not IsNothing(_mEncrypter) Then myFileReader = ForImportConvertAndDecrypt(myFileReader, _mEncrypter)
+                Dim mySerializer As New XmlSerializer(GetType(ObservableCollection(Of T)))
+                myNewItems = CType(mySerializer.Deserialize(myFileReader), ObservableCollection(Of T))
+            End Using
             For Each newItem In myNewItems
                 TrySync(
                     Sub()
