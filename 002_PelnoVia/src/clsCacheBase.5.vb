@@ -469,12 +469,12 @@ Partial Public MustInherit Class clsCacheBase
             Dim SerializerObj As New Xml.Serialization.XmlSerializer(GetType(List(Of clsDataKonfig)))
 
             Using swriter As New IO.StringWriter()
-                ' And evaluates both operands, so sName(0) is read for every entry, even one with
-                ' a negative ID. Each entry therefore needs a non-empty sName, or the whole export
-                ' goes to the log and no file is written. Entries with an ID below zero, or a name
+                ' sName(0) is only read for entries with a non-negative ID and a non-empty sName.
+                ' An entry with an empty or missing sName is exported if its ID is not negative.
+                ' Entries with an ID below zero, or a name
                 ' starting with "@", are left out. For example, IDs 3, -1 and 7 named "A", "B" and
                 ' "@x" export only ID 3.
-                SerializerObj.Serialize(swriter, Me.NewDKCacheDictionary.Values.Where(Function(x) x.ID >= 0 And x.sName(0) <> "@").ToList)
+                SerializerObj.Serialize(swriter, Me.NewDKCacheDictionary.Values.Where(Function(x) x.ID >= 0 AndAlso (String.IsNullOrEmpty(x.sName) OrElse x.sName(0) <> "@")).ToList)
                 If myEncrypter Is Nothing Then
                     sRet = swriter.ToString()
                 Else
