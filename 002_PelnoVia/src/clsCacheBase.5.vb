@@ -45,13 +45,14 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                ' WriteLine adds a line break after the payload. A reader gets the XML or cipher
-                ' text plus that trailing break.
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    ' WriteLine adds a line break after the payload. A reader gets the XML or cipher
+                    ' text plus that trailing break.
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
         Catch ex As Exception
             ' Every failure ends here and is logged, not raised. A failure in serializing or
@@ -87,11 +88,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -150,11 +152,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -189,11 +192,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -226,10 +230,11 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                Using XMLB As New IO.StreamWriter(Filename)
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -286,11 +291,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -322,11 +328,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -368,11 +375,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -405,11 +413,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -442,11 +451,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -488,11 +498,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -528,11 +539,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
 
 
@@ -566,11 +578,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
         Catch ex As Exception
 
@@ -604,11 +617,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
         Catch ex As Exception
 
@@ -645,11 +659,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
         Catch ex As Exception
 
@@ -686,11 +701,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
         Catch ex As Exception
 
@@ -726,11 +742,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
         Catch ex As Exception
 
@@ -763,11 +780,12 @@ Partial Public MustInherit Class clsCacheBase
                 XMLB.WriteLine(sRet)
                 XMLB.Close()
             Else
-                Dim XMLB As New IO.StreamWriter(Filename)
+                Using XMLB As New IO.StreamWriter(Filename)
 
-                XMLB.Write("")
-                XMLB.WriteLine(sRet)
-                XMLB.Close()
+                    XMLB.Write("")
+                    XMLB.WriteLine(sRet)
+                    XMLB.Close()
+                End Using
             End If
 
         Catch ex As Exception

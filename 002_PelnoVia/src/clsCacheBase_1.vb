@@ -129,12 +129,13 @@ Partial Public MustInherit Class clsCacheBase
                 objWriter.WriteLine(MyConfigFileString)
                 objWriter.Close()
             Else
-                Dim objWriter As New System.IO.StreamWriter(MyFilePath)
-                objWriter.Write("")
+                Using objWriter As New System.IO.StreamWriter(MyFilePath)
+                    objWriter.Write("")
 
-                objWriter.WriteLine(MyConfigFileString)
+                    objWriter.WriteLine(MyConfigFileString)
 
-                objWriter.Close()
+                    objWriter.Close()
+                End Using
             End If
         Catch ex As Exception
             ' If writing fails after the writer opened, the file may be left empty or partly
@@ -178,12 +179,13 @@ Partial Public MustInherit Class clsCacheBase
                 objWriter.WriteLine(MyConfigFileString)
                 objWriter.Close()
             Else
-                Dim objWriter As New System.IO.StreamWriter(MyFilePath)
-                objWriter.Write("")
+                Using objWriter As New System.IO.StreamWriter(MyFilePath)
+                    objWriter.Write("")
 
-                objWriter.WriteLine(MyConfigFileString)
+                    objWriter.WriteLine(MyConfigFileString)
 
-                objWriter.Close()
+                    objWriter.Close()
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -225,12 +227,13 @@ Partial Public MustInherit Class clsCacheBase
                 objWriter.WriteLine(MyConfigFileString)
                 objWriter.Close()
             Else
-                Dim objWriter As New System.IO.StreamWriter(MyFilePath)
-                objWriter.Write("")
+                Using objWriter As New System.IO.StreamWriter(MyFilePath)
+                    objWriter.Write("")
 
-                objWriter.WriteLine(MyConfigFileString)
+                    objWriter.WriteLine(MyConfigFileString)
 
-                objWriter.Close()
+                    objWriter.Close()
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -272,12 +275,13 @@ Partial Public MustInherit Class clsCacheBase
                 objWriter.WriteLine(MyConfigFileString)
                 objWriter.Close()
             Else
-                Dim objWriter As New System.IO.StreamWriter(MyFilePath)
-                objWriter.Write("")
+                Using objWriter As New System.IO.StreamWriter(MyFilePath)
+                    objWriter.Write("")
 
-                objWriter.WriteLine(MyConfigFileString)
+                    objWriter.WriteLine(MyConfigFileString)
 
-                objWriter.Close()
+                    objWriter.Close()
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
@@ -320,12 +324,13 @@ Partial Public MustInherit Class clsCacheBase
                 objWriter.WriteLine(MyConfigFileString)
                 objWriter.Close()
             Else
-                Dim objWriter As New System.IO.StreamWriter(MyFilePath)
-                objWriter.Write("")
+                Using objWriter As New System.IO.StreamWriter(MyFilePath)
+                    objWriter.Write("")
 
-                objWriter.WriteLine(MyConfigFileString)
+                    objWriter.WriteLine(MyConfigFileString)
 
-                objWriter.Close()
+                    objWriter.Close()
+                End Using
             End If
         Catch ex As Exception
             LogError(ex, True)
