@@ -112,9 +112,9 @@ Public Class clsConfigBeckhoffNet
             ' The text is stored before conversion. If conversion throws, ReadGrp holds the new
             ' text while ReadGrpUInt32 keeps its old value.
             _ReadGrp = Value
-            ' Parsed as hexadecimal, e.g. "F020" gives 61472. Text that is not hex, or that
-            ' exceeds UInt32, throws.
-            ReadGrpUInt32 = Convert.ToUInt32(_ReadGrp, 16)
+            ' Parsed as hexadecimal, e.g. "F020" gives 61472. Empty text gives 0. Other text that
+            ' is not hex, or that exceeds UInt32, throws.
+            ReadGrpUInt32 = If(String.IsNullOrEmpty(_ReadGrp), 0UI, Convert.ToUInt32(_ReadGrp, 16))
         End Set
     End Property
 
@@ -125,7 +125,7 @@ Public Class clsConfigBeckhoffNet
         Set(ByVal Value As String)
             _WriteGrp = Value
             ' Same hex parsing and store-then-convert order as ReadGrp.
-            WriteGrpUInt32 = Convert.ToUInt32(_WriteGrp, 16)
+            WriteGrpUInt32 = If(String.IsNullOrEmpty(_WriteGrp), 0UI, Convert.ToUInt32(_WriteGrp, 16))
         End Set
     End Property
 
@@ -136,7 +136,7 @@ Public Class clsConfigBeckhoffNet
         Set(ByVal Value As String)
             _ReadOfs = Value
             ' Same hex parsing and store-then-convert order as ReadGrp.
-            ReadOfsUInt32 = Convert.ToUInt32(_ReadOfs, 16)
+            ReadOfsUInt32 = If(String.IsNullOrEmpty(_ReadOfs), 0UI, Convert.ToUInt32(_ReadOfs, 16))
         End Set
     End Property
 
@@ -147,7 +147,7 @@ Public Class clsConfigBeckhoffNet
         Set(ByVal Value As String)
             _WriteOfs = Value
             ' Same hex parsing and store-then-convert order as ReadGrp.
-            WriteOfsUInt32 = Convert.ToUInt32(_WriteOfs, 16)
+            WriteOfsUInt32 = If(String.IsNullOrEmpty(_WriteOfs), 0UI, Convert.ToUInt32(_WriteOfs, 16))
         End Set
     End Property
 
