@@ -144,7 +144,7 @@ Public Class clsConfigS7Base
                 Case S7Types._Bit
                     Return 1
                 Case S7Types._Byte
-                    Return 2
+                    Return 1
                 Case S7Types._Char
                     Return 1
                 Case S7Types._Counter
