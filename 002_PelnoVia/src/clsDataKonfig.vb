@@ -709,7 +709,8 @@ Public Class clsDataKonfig
             ' The compare and the restart or stop must happen together, so that two concurrent
             ' value changes cannot leave the timer in the state of the older value.
             SyncLock SyncObjResetTimerOnLastValue
-                If Me.LastValue <> Me.FallBackWert Then
+                Dim lastValueNumber As Double
+                If Not Double.TryParse(Me.LastValue, lastValueNumber) OrElse lastValueNumber <> Me.FallBackWert Then
                     FallBackTimerRestart()
                 Else
                     FallBackTimerStop()
