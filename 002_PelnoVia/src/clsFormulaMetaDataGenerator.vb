@@ -37,7 +37,7 @@ Public Class clsFormulaMetaDataGenerator
         If DoesMetaDataExist AndAlso
            IsMetaDataInCorrectFormat Then
 
-            Output.Invoke(parser.GetFullMetaData)
+            _FormulaConfigID = If(Output.Invoke(parser.GetFullMetaData)?.ID, "")
             _MetaDataCodeLine = MetaDataCodeLine
             _MetaDataCodeLineBehaviour = CodeLineBehaviour.Replace
             _AllowSettingMetaData = True
@@ -45,7 +45,7 @@ Public Class clsFormulaMetaDataGenerator
 
         ElseIf DoesMetaDataExist AndAlso Not IsMetaDataInCorrectFormat Then
 
-            Output.Invoke(parser.GetEmptyMetaData)
+            _FormulaConfigID = If(Output.Invoke(parser.GetEmptyMetaData)?.ID, "")
             ' With a malformed header, TryGenerateFullFormulaCode always returns False, so the
             ' existing line is never overwritten.
             _AllowSettingMetaData = False
@@ -53,7 +53,7 @@ Public Class clsFormulaMetaDataGenerator
 
         Else
 
-            Output.Invoke(parser.GetEmptyMetaData)
+            _FormulaConfigID = If(Output.Invoke(parser.GetEmptyMetaData)?.ID, "")
             _AllowSettingMetaData = True
             _MetaDataCodeLine = If(DoesTriggerDKExist, 2, 1)
             _MetaDataCodeLineBehaviour = CodeLineBehaviour.Add
