@@ -32,8 +32,8 @@ Public Class clsMacroTemplateMetaData
 
 
     ''' <summary>
-    ''' List order is ignored. Each DK of this list must be found in the other list through
-    ''' Contains, which uses clsIODKMetaData's equality, and the list counts must match.
+    ''' List order is ignored. Each DK of this list must occur as often in the other list,
+    ''' compared with clsIODKMetaData's default equality, and the list counts must match.
     ''' </summary>
     Public Overloads Function Equals(other As clsMacroTemplateMetaData) As Boolean Implements IEquatable(Of clsMacroTemplateMetaData).Equals
 
@@ -47,11 +47,13 @@ Public Class clsMacroTemplateMetaData
         If Me.MaxMacroInstances <> other.MaxMacroInstances Then Return False
 
         For Each item In Me.InputDK
-            If Not other.InputDK.Contains(item) Then Return False
+            If Me.InputDK.Where(Function(x) EqualityComparer(Of clsIODKMetaData).Default.Equals(x, item)).Count() <>
+               other.InputDK.Where(Function(x) EqualityComparer(Of clsIODKMetaData).Default.Equals(x, item)).Count() Then Return False
         Next
 
         For Each item In Me.OutputDK
-            If Not other.OutputDK.Contains(item) Then Return False
+            If Me.OutputDK.Where(Function(x) EqualityComparer(Of clsIODKMetaData).Default.Equals(x, item)).Count() <>
+               other.OutputDK.Where(Function(x) EqualityComparer(Of clsIODKMetaData).Default.Equals(x, item)).Count() Then Return False
         Next
 
         Return True
