@@ -93,6 +93,7 @@ Public Class clsSiMonInstanz
             ' assignments therefore act as a heartbeat.
             If value = True Then
                 myTimerCounter = 0
+                myTimerInstanz.Start()
             End If
 
             Dim NotifyThatChanged As Boolean = False
@@ -118,6 +119,7 @@ Public Class clsSiMonInstanz
             ' Only True resets the countdown; setting False leaves it running.
             If value = True Then
                 myTimerCounter = 0
+                myTimerInstanz.Start()
             End If
             _myHost = value
             Me.NotifyPropertyChanged()
@@ -145,11 +147,12 @@ Public Class clsSiMonInstanz
     Private Sub mytimer_tick(sender As Object, e As EventArgs)
 
         Try
-            ' Ticks 1 to 120 count 0 up to 120, and tick 121 sets offline. After that, each tick
-            ' sets False again without raising events.
+            ' Ticks 1 to 120 count 0 up to 120, and tick 121 stops the timer and sets offline.
+            ' Setting online or myHost to True starts the timer again.
             If Me.myTimerCounter < 120 Then '120s = 2min
                 Me.myTimerCounter += 1
             Else
+                myTimerInstanz.Stop()
                 Me.online = False
             End If
 
