@@ -17,7 +17,7 @@ Public Class clsWinEncryption
     Public Shared Function Encrypt(input As String) As String
         Dim Value As String = ""
         Try
-            Value = Convert.ToBase64String(ProtectedData.Protect(System.Text.Encoding.ASCII.GetBytes(input), s_additionalEntropy, DataProtectionScope.LocalMachine))
+            Value = Convert.ToBase64String(ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(input), s_additionalEntropy, DataProtectionScope.LocalMachine))
         Catch ex As Exception
             LogError(ex, True)
         End Try
@@ -31,7 +31,7 @@ Public Class clsWinEncryption
     Public Shared Function Decrypt(input As String) As String
         Dim Value As String = ""
         Try
-            Value = System.Text.Encoding.ASCII.GetString(ProtectedData.Unprotect(Convert.FromBase64String(input), s_additionalEntropy, DataProtectionScope.LocalMachine))
+            Value = System.Text.Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(input), s_additionalEntropy, DataProtectionScope.LocalMachine))
         Catch ex As Exception
             LogError(ex, True)
         End Try
