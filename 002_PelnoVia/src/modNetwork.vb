@@ -102,7 +102,7 @@ Public Module modNetwork
 
                         Dim dataSND = sb.ToString
                         dataSND = encryption.Encrypt(dataSND)
-                        UDP.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, True)
+                        UDP.Client.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.IpTimeToLive, 1)
 
                         UDP.EnableBroadcast = True
                         ' ASCII encodes one byte per character, so the string length equals the
