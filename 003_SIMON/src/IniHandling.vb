@@ -100,9 +100,9 @@ Public Class IniHandling
             If Pfad = "" Then ' Wenn noch kein Pfad gesetzt: Raus hier
                 Exit Sub
             End If
-            ' For a bare file name this yields an empty string. CreateDirectory then throws, and
-            ' the exception is caught and logged.
-            Dim Verzeichnispfad As String = IO.Path.GetDirectoryName(Pfad)
+            ' The directory is taken from the full path, so a bare file name resolves to the
+            ' current directory instead of an empty string.
+            Dim Verzeichnispfad As String = IO.Path.GetDirectoryName(IO.Path.GetFullPath(Pfad))
 #Disable Warning BC42016 ' Implizite Konvertierung von "Boolean" in "String".
             If Not IO.Directory.Exists(Verzeichnispfad) Then
                 IO.Directory.CreateDirectory(Verzeichnispfad)
@@ -134,7 +134,7 @@ Public Class IniHandling
             End If
 #Disable Warning BC42016 ' Implizite Konvertierung von "Boolean" in "String".
             ' Only the directory is checked here, not the file.
-            If Not IO.Directory.Exists(IO.Path.GetDirectoryName(Pfad)) Then
+            If Not IO.Directory.Exists(IO.Path.GetDirectoryName(IO.Path.GetFullPath(Pfad))) Then
                 Exit Sub
             End If
 #Enable Warning BC42016 ' Implizite Konvertierung von "Boolean" in "String".
@@ -180,7 +180,7 @@ Public Class IniHandling
                 Exit Sub
             End If
 #Disable Warning BC42016 ' Implizite Konvertierung von "Boolean" in "String".
-            If Not IO.Directory.Exists(IO.Path.GetDirectoryName(Pfad)) Then
+            If Not IO.Directory.Exists(IO.Path.GetDirectoryName(IO.Path.GetFullPath(Pfad))) Then
                 Exit Sub
             End If
 #Enable Warning BC42016 ' Implizite Konvertierung von "Boolean" in "String".
