@@ -326,6 +326,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             ' Filtering, live-value update and queueing for one DK run under its lock. Concurrent
             ' values for the same DK are therefore applied one at a time, and each sees the
             ' lastvalue left by the previous one.
+            If IsNothing(tempCon) Then Return 0
             SyncLock tempCon.MyLockObject
                 If IsNothing(tempCon) Then
                     tempCon = tempCon

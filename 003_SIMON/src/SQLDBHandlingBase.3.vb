@@ -14,6 +14,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
             ' The per-configuration lock serialises writes to the same data point. The
             ' read-compare-update of lastvalueupdate and lastvaluebool across the steps therefore
             ' cannot interleave with another write.
+            If IsNothing(tempCon) Then Return 0
             SyncLock tempCon.MyLockObject
 
                 If IsNothing(tempCon) Then
