@@ -103,145 +103,148 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' </summary>
     Public Sub WriteActions_GenerateWriteActionsForDK(ByRef input As clsDataKonfig)
         Try
-            Select Case input.valuetyp
-                Case clsDataKonfig.DataKonfigTyp._Bool
-                    input.WriteCheckList_Bool = New List(Of clsDataKonfig.DelegateCheckNoType)
-                    ' The incoming date and the configuration's stored date are both cut with the
-                    ' same timePeriod. This keeps the later date comparisons on the same time
-                    ' grid.
-                    If input.timePeriod <> 0 Then
-                        input.WriteCheckList_Bool.Add(AddressOf WriteActions_CutWriteDate)
-                        input.WriteCheckList_Bool.Add(AddressOf WriteActions_CutDKDate)
-                    End If
-                    input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_CheckForIsNothing)
-                    input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_PushToWebsocket)
-                    ' Only configurations with a positive ID get a database step. The others are
-                    ' still pushed to the websocket and cached.
-                    If input.ID > 0 Then
-                        ' The database branch has a fixed priority. No history, either on the
-                        ' configuration or set globally, wins over only-on-change, which wins over
-                        ' revision-safe. When only-on-change is set, revision-safe is handled
-                        ' inside OnlyOnChangeDBStackAdd instead.
-                        If input.history = 0 OrElse _NoHistory Then
-                            input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_TryToAddNoHistoryDKToDBStack)
-                        ElseIf input.onlyOnChange = 1 Then
-                            input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_CheckForOnlyOnChange)
-                            input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_OnlyOnChangeDBStackAdd)
-                        ElseIf input.Revisionssicher = 1 Then
-                            input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_NormalDBStackAddRevisionssicher)
-                        Else
-                            input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_NormalDBStackAdd)
+            ' The chain is rebuilt under the same lock the writers hold while they run it.
+            SyncLock input.MyLockObject
+                Select Case input.valuetyp
+                    Case clsDataKonfig.DataKonfigTyp._Bool
+                        input.WriteCheckList_Bool = New List(Of clsDataKonfig.DelegateCheckNoType)
+                        ' The incoming date and the configuration's stored date are both cut with the
+                        ' same timePeriod. This keeps the later date comparisons on the same time
+                        ' grid.
+                        If input.timePeriod <> 0 Then
+                            input.WriteCheckList_Bool.Add(AddressOf WriteActions_CutWriteDate)
+                            input.WriteCheckList_Bool.Add(AddressOf WriteActions_CutDKDate)
                         End If
-                    End If
-                    input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_SetInCacheWithoutTrigger)
-                    input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_TriggerIfNeeded)
-                    Exit Select
-                Case clsDataKonfig.DataKonfigTyp._Numeric
-                    input.WriteCheckList_Numeric = New List(Of clsDataKonfig.DelegateCheckNoType)
-                    If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_IgnoreValues)
-                    ' The range check is added only when at least one bound is nonzero. With both
-                    ' bounds at 0 there is no limit at all, so a range of exactly 0 to 0 cannot be
-                    ' expressed.
-                    If input.maxValue <> 0 OrElse input.minValue <> 0 Then input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_MinMaxValues)
-                    ' The change-range filter is active only for a positive valueChangeRange. A
-                    ' value of 0 or below disables it.
-                    If input.valueChangeRange > 0 Then input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_ValueChangeRange)
-                    If input.timePeriod <> 0 Then
-                        input.WriteCheckList_Numeric.Add(AddressOf WriteActions_CutWriteDate)
-                        input.WriteCheckList_Numeric.Add(AddressOf WriteActions_CutDKDate)
-                    End If
-                    input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_CheckForIsNothing)
-                    input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_PushToWebsocket)
-                    If input.ID > 0 Then
-                        If input.history = 0 OrElse _NoHistory Then
-                            input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_TryToAddNoHistoryDKToDBStack)
-                        ElseIf input.onlyOnChange = 1 Then
-                            input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_CheckForOnlyOnChange)
-                            input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_OnlyOnChangeDBStackAdd)
-                        ElseIf input.Revisionssicher = 1 Then
-                            input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_NormalDBStackAddRevisionssicher)
-                        Else
-                            input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_NormalDBStackAdd)
+                        input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_CheckForIsNothing)
+                        input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_PushToWebsocket)
+                        ' Only configurations with a positive ID get a database step. The others are
+                        ' still pushed to the websocket and cached.
+                        If input.ID > 0 Then
+                            ' The database branch has a fixed priority. No history, either on the
+                            ' configuration or set globally, wins over only-on-change, which wins over
+                            ' revision-safe. When only-on-change is set, revision-safe is handled
+                            ' inside OnlyOnChangeDBStackAdd instead.
+                            If input.history = 0 OrElse _NoHistory Then
+                                input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_TryToAddNoHistoryDKToDBStack)
+                            ElseIf input.onlyOnChange = 1 Then
+                                input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_CheckForOnlyOnChange)
+                                input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_OnlyOnChangeDBStackAdd)
+                            ElseIf input.Revisionssicher = 1 Then
+                                input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_NormalDBStackAddRevisionssicher)
+                            Else
+                                input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_NormalDBStackAdd)
+                            End If
                         End If
-                    End If
-                    input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_SetInCacheWithoutTrigger)
-                    input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_TriggerIfNeeded)
-                    Exit Select
-                Case clsDataKonfig.DataKonfigTyp._Integer
-                    input.WriteCheckList_Integer = New List(Of clsDataKonfig.DelegateCheckNoType)
-                    If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_IgnoreValues)
-                    If input.maxValue <> 0 OrElse input.minValue <> 0 Then input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_MinMaxValues)
-                    If input.valueChangeRange > 0 Then input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_ValueChangeRange)
-                    If input.timePeriod <> 0 Then
-                        input.WriteCheckList_Integer.Add(AddressOf WriteActions_CutWriteDate)
-                        input.WriteCheckList_Integer.Add(AddressOf WriteActions_CutDKDate)
-                    End If
-                    input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_CheckForIsNothing)
-                    input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_PushToWebsocket)
-                    If input.ID > 0 Then
-                        If input.history = 0 OrElse _NoHistory Then
-                            input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_TryToAddNoHistoryDKToDBStack)
-                        ElseIf input.onlyOnChange = 1 Then
-                            input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_CheckForOnlyOnChange)
-                            input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_OnlyOnChangeDBStackAdd)
-                        ElseIf input.Revisionssicher = 1 Then
-                            input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_NormalDBStackAddRevisionssicher)
-                        Else
-                            input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_NormalDBStackAdd)
+                        input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_SetInCacheWithoutTrigger)
+                        input.WriteCheckList_Bool.Add(AddressOf WriteAction_Bool_TriggerIfNeeded)
+                        Exit Select
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
+                        input.WriteCheckList_Numeric = New List(Of clsDataKonfig.DelegateCheckNoType)
+                        If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_IgnoreValues)
+                        ' The range check is added only when at least one bound is nonzero. With both
+                        ' bounds at 0 there is no limit at all, so a range of exactly 0 to 0 cannot be
+                        ' expressed.
+                        If input.maxValue <> 0 OrElse input.minValue <> 0 Then input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_MinMaxValues)
+                        ' The change-range filter is active only for a positive valueChangeRange. A
+                        ' value of 0 or below disables it.
+                        If input.valueChangeRange > 0 Then input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_ValueChangeRange)
+                        If input.timePeriod <> 0 Then
+                            input.WriteCheckList_Numeric.Add(AddressOf WriteActions_CutWriteDate)
+                            input.WriteCheckList_Numeric.Add(AddressOf WriteActions_CutDKDate)
                         End If
-                    End If
-                    input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_SetInCacheWithoutTrigger)
-                    input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_TriggerIfNeeded)
-                    Exit Select
-                Case clsDataKonfig.DataKonfigTyp._String
-                    input.WriteCheckList_String = New List(Of clsDataKonfig.DelegateCheckNoType)
-                    If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_String.Add(AddressOf WriteAction_String_IgnoreValues)
-                    If input.timePeriod <> 0 Then
-                        input.WriteCheckList_String.Add(AddressOf WriteActions_CutWriteDate)
-                        input.WriteCheckList_String.Add(AddressOf WriteActions_CutDKDate)
-                    End If
-                    input.WriteCheckList_String.Add(AddressOf WriteAction_String_CheckForIsNothing)
-                    input.WriteCheckList_String.Add(AddressOf WriteAction_String_PushToWebsocket)
-                    If input.ID > 0 Then
-                        If input.history = 0 OrElse _NoHistory Then
-                            input.WriteCheckList_String.Add(AddressOf WriteAction_String_TryToAddNoHistoryDKToDBStack)
-                        ElseIf input.onlyOnChange = 1 Then
-                            input.WriteCheckList_String.Add(AddressOf WriteAction_String_CheckForOnlyOnChange)
-                            input.WriteCheckList_String.Add(AddressOf WriteAction_String_OnlyOnChangeDBStackAdd)
-                        ElseIf input.Revisionssicher = 1 Then
-                            input.WriteCheckList_String.Add(AddressOf WriteAction_String_NormalDBStackAddRevisionssicher)
-                        Else
-                            input.WriteCheckList_String.Add(AddressOf WriteAction_String_NormalDBStackAdd)
+                        input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_CheckForIsNothing)
+                        input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_PushToWebsocket)
+                        If input.ID > 0 Then
+                            If input.history = 0 OrElse _NoHistory Then
+                                input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_TryToAddNoHistoryDKToDBStack)
+                            ElseIf input.onlyOnChange = 1 Then
+                                input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_CheckForOnlyOnChange)
+                                input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_OnlyOnChangeDBStackAdd)
+                            ElseIf input.Revisionssicher = 1 Then
+                                input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_NormalDBStackAddRevisionssicher)
+                            Else
+                                input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_NormalDBStackAdd)
+                            End If
                         End If
-                    End If
-                    input.WriteCheckList_String.Add(AddressOf WriteAction_String_SetInCacheWithoutTrigger)
-                    input.WriteCheckList_String.Add(AddressOf WriteAction_String_TriggerIfNeeded)
-                    Exit Select
-                Case clsDataKonfig.DataKonfigTyp._XAML
-                    input.WriteCheckList_Blob = New List(Of clsDataKonfig.DelegateCheckNoType)
-                    If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_IgnoreValues)
-                    If input.timePeriod <> 0 Then
-                        input.WriteCheckList_Blob.Add(AddressOf WriteActions_CutWriteDate)
-                        input.WriteCheckList_Blob.Add(AddressOf WriteActions_CutDKDate)
-                    End If
-                    input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_CheckForIsNothing)
-                    input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_PushToWebsocket)
-                    If input.ID > 0 Then
-                        If input.history = 0 OrElse _NoHistory Then
-                            input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_TryToAddNoHistoryDKToDBStack)
-                        ElseIf input.onlyOnChange = 1 Then
-                            input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_CheckForOnlyOnChange)
-                            input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_OnlyOnChangeDBStackAdd)
-                        ElseIf input.Revisionssicher = 1 Then
-                            input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_NormalDBStackAddRevisionssicher)
-                        Else
-                            input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_NormalDBStackAdd)
+                        input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_SetInCacheWithoutTrigger)
+                        input.WriteCheckList_Numeric.Add(AddressOf WriteAction_Numeric_TriggerIfNeeded)
+                        Exit Select
+                    Case clsDataKonfig.DataKonfigTyp._Integer
+                        input.WriteCheckList_Integer = New List(Of clsDataKonfig.DelegateCheckNoType)
+                        If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_IgnoreValues)
+                        If input.maxValue <> 0 OrElse input.minValue <> 0 Then input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_MinMaxValues)
+                        If input.valueChangeRange > 0 Then input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_ValueChangeRange)
+                        If input.timePeriod <> 0 Then
+                            input.WriteCheckList_Integer.Add(AddressOf WriteActions_CutWriteDate)
+                            input.WriteCheckList_Integer.Add(AddressOf WriteActions_CutDKDate)
                         End If
-                    End If
-                    input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_SetInCacheWithoutTrigger)
-                    input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_TriggerIfNeeded)
-                    Exit Select
-            End Select
+                        input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_CheckForIsNothing)
+                        input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_PushToWebsocket)
+                        If input.ID > 0 Then
+                            If input.history = 0 OrElse _NoHistory Then
+                                input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_TryToAddNoHistoryDKToDBStack)
+                            ElseIf input.onlyOnChange = 1 Then
+                                input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_CheckForOnlyOnChange)
+                                input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_OnlyOnChangeDBStackAdd)
+                            ElseIf input.Revisionssicher = 1 Then
+                                input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_NormalDBStackAddRevisionssicher)
+                            Else
+                                input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_NormalDBStackAdd)
+                            End If
+                        End If
+                        input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_SetInCacheWithoutTrigger)
+                        input.WriteCheckList_Integer.Add(AddressOf WriteAction_Integer_TriggerIfNeeded)
+                        Exit Select
+                    Case clsDataKonfig.DataKonfigTyp._String
+                        input.WriteCheckList_String = New List(Of clsDataKonfig.DelegateCheckNoType)
+                        If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_String.Add(AddressOf WriteAction_String_IgnoreValues)
+                        If input.timePeriod <> 0 Then
+                            input.WriteCheckList_String.Add(AddressOf WriteActions_CutWriteDate)
+                            input.WriteCheckList_String.Add(AddressOf WriteActions_CutDKDate)
+                        End If
+                        input.WriteCheckList_String.Add(AddressOf WriteAction_String_CheckForIsNothing)
+                        input.WriteCheckList_String.Add(AddressOf WriteAction_String_PushToWebsocket)
+                        If input.ID > 0 Then
+                            If input.history = 0 OrElse _NoHistory Then
+                                input.WriteCheckList_String.Add(AddressOf WriteAction_String_TryToAddNoHistoryDKToDBStack)
+                            ElseIf input.onlyOnChange = 1 Then
+                                input.WriteCheckList_String.Add(AddressOf WriteAction_String_CheckForOnlyOnChange)
+                                input.WriteCheckList_String.Add(AddressOf WriteAction_String_OnlyOnChangeDBStackAdd)
+                            ElseIf input.Revisionssicher = 1 Then
+                                input.WriteCheckList_String.Add(AddressOf WriteAction_String_NormalDBStackAddRevisionssicher)
+                            Else
+                                input.WriteCheckList_String.Add(AddressOf WriteAction_String_NormalDBStackAdd)
+                            End If
+                        End If
+                        input.WriteCheckList_String.Add(AddressOf WriteAction_String_SetInCacheWithoutTrigger)
+                        input.WriteCheckList_String.Add(AddressOf WriteAction_String_TriggerIfNeeded)
+                        Exit Select
+                    Case clsDataKonfig.DataKonfigTyp._XAML
+                        input.WriteCheckList_Blob = New List(Of clsDataKonfig.DelegateCheckNoType)
+                        If Not IsNothing(input.m_IgnoreValuesList) AndAlso input.m_IgnoreValuesList.Count > 0 Then input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_IgnoreValues)
+                        If input.timePeriod <> 0 Then
+                            input.WriteCheckList_Blob.Add(AddressOf WriteActions_CutWriteDate)
+                            input.WriteCheckList_Blob.Add(AddressOf WriteActions_CutDKDate)
+                        End If
+                        input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_CheckForIsNothing)
+                        input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_PushToWebsocket)
+                        If input.ID > 0 Then
+                            If input.history = 0 OrElse _NoHistory Then
+                                input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_TryToAddNoHistoryDKToDBStack)
+                            ElseIf input.onlyOnChange = 1 Then
+                                input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_CheckForOnlyOnChange)
+                                input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_OnlyOnChangeDBStackAdd)
+                            ElseIf input.Revisionssicher = 1 Then
+                                input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_NormalDBStackAddRevisionssicher)
+                            Else
+                                input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_NormalDBStackAdd)
+                            End If
+                        End If
+                        input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_SetInCacheWithoutTrigger)
+                        input.WriteCheckList_Blob.Add(AddressOf WriteAction_Blob_TriggerIfNeeded)
+                        Exit Select
+                End Select
+            End SyncLock
         Catch ex As Exception
             ' A list left partly filled by an exception is not Nothing. The lazy check at the call
             ' site therefore will not rebuild it.
