@@ -9,15 +9,14 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
 #Region "Websocket Communication Handling"
     ''' <summary>
-    ''' The request value is "name|start|end". Empty segments are removed before indexing, so
-    ''' "name||end" puts end into the start position. Missing dates fall back to MinValue /
-    ''' MaxValue, i.e. the whole history. Parsing stops at the first error, so a failed start parse
-    ''' also leaves end at MaxValue.
+    ''' The request value is "name|start|end", so "name||end" leaves start open. Missing or empty
+    ''' dates fall back to MinValue / MaxValue, i.e. the whole history. A date that does not parse
+    ''' is logged and ends the request.
     ''' </summary>
     Private Sub DataVis_RequestHistoryCount_TimeFrame(ByVal messageArgs As WebsocketMessageArgs)
         Try
             Dim s As String = messageArgs.MyData.GetValue("value").ToString
-            Dim mySplit() As String = s.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
+            Dim mySplit() As String = s.Split(New String() {"|"}, StringSplitOptions.None)
             Dim datakonfigname As String = ""
             Dim startderivative As DateTime = DateTime.MinValue
             Dim endderivative As DateTime = DateTime.MaxValue
@@ -26,14 +25,15 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 If mySplit.Count > 0 Then
                     datakonfigname = mySplit(0)
                 End If
-                If mySplit.Count > 1 Then
+                If mySplit.Count > 1 AndAlso mySplit(1) <> "" Then
                     startderivative = DateTime.Parse(mySplit(1))
                 End If
-                If mySplit.Count > 2 Then
+                If mySplit.Count > 2 AndAlso mySplit(2) <> "" Then
                     endderivative = DateTime.Parse(mySplit(2))
                 End If
             Catch ex As Exception
                 LogError(ex, True)
+                Return
             End Try
 
             Dim tempdk As clsDataKonfig = LoadDataKonfigBySName(datakonfigname)
@@ -56,23 +56,24 @@ Partial Public MustInherit Class SQLDBHandlingBase
     Private Sub DataVis_RequestHistoryValues_Compressed_List(ByVal messageArgs As WebsocketMessageArgs)
         Try
             Dim s As String = messageArgs.MyData.GetValue("value").ToString
-            Dim mySplit() As String = s.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
+            Dim mySplit() As String = s.Split(New String() {"|"}, StringSplitOptions.None)
             Dim startderivative As DateTime = DateTime.MinValue
             Dim endderivative As DateTime = DateTime.MaxValue
 
             Dim result As String = ""
 
-            If mySplit.Count > 0 Then
+            If mySplit.Count > 0 AndAlso mySplit(0) <> "" Then
                 Dim tempdk As clsDataKonfig = LoadDataKonfigBySName(mySplit(0))
                 Try
-                    If mySplit.Count > 1 Then
+                    If mySplit.Count > 1 AndAlso mySplit(1) <> "" Then
                         startderivative = DateTime.Parse(mySplit(1))
                     End If
-                    If mySplit.Count > 2 Then
+                    If mySplit.Count > 2 AndAlso mySplit(2) <> "" Then
                         endderivative = DateTime.Parse(mySplit(2))
                     End If
                 Catch ex As Exception
                     LogError(ex, True)
+                    Return
                 End Try
 
                 Dim dummy As List(Of clsValueDate) = LoadAllWerteByDataKonfigAndREALTime(tempdk.ID, startderivative, endderivative)
@@ -93,23 +94,24 @@ Partial Public MustInherit Class SQLDBHandlingBase
     Private Sub DataVis_RequestHistoryValues_Compressed_CSV(ByVal messageArgs As WebsocketMessageArgs)
         Try
             Dim s As String = messageArgs.MyData.GetValue("value").ToString
-            Dim mySplit() As String = s.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
+            Dim mySplit() As String = s.Split(New String() {"|"}, StringSplitOptions.None)
             Dim startderivative As DateTime = DateTime.MinValue
             Dim endderivative As DateTime = DateTime.MaxValue
 
             Dim result As String = ""
 
-            If mySplit.Count > 0 Then
+            If mySplit.Count > 0 AndAlso mySplit(0) <> "" Then
                 Dim tempdk As clsDataKonfig = LoadDataKonfigBySName(mySplit(0))
                 Try
-                    If mySplit.Count > 1 Then
+                    If mySplit.Count > 1 AndAlso mySplit(1) <> "" Then
                         startderivative = DateTime.Parse(mySplit(1))
                     End If
-                    If mySplit.Count > 2 Then
+                    If mySplit.Count > 2 AndAlso mySplit(2) <> "" Then
                         endderivative = DateTime.Parse(mySplit(2))
                     End If
                 Catch ex As Exception
                     LogError(ex, True)
+                    Return
                 End Try
                 result = GetHistoryValuesSingleString(tempdk.ID, startderivative, endderivative)
             End If

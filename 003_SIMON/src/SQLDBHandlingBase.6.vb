@@ -70,22 +70,23 @@ Partial Public MustInherit Class SQLDBHandlingBase
             ' no answer is sent.
             Dim value = messageArgs.MyData.GetValue("value").ToString
 
-            ' RemoveEmptyEntries drops empty segments, so later fields shift left. In "Tank||<to>"
-            ' the to-date is read as fromDate and toDate stays MaxValue.
-            Dim myDatas As String() = value.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
+            ' Empty segments are kept, so each field stays in its position. In "Tank||<to>"
+            ' fromDate stays MinValue and the to-date is read as toDate.
+            Dim myDatas As String() = value.Split(New String() {"|"}, StringSplitOptions.None)
 
             Dim sName = ""
             Dim fromDate As DateTime = DateTime.MinValue
             Dim toDate As DateTime = DateTime.MaxValue
 
-            ' A missing part keeps its default (MinValue, MaxValue or ""). A parse failure stops
-            ' at that field, so a bad from-date leaves toDate unparsed as well.
+            ' A missing or empty part keeps its default (MinValue, MaxValue or ""). A part that
+            ' does not parse is logged and ends the request, so no history is loaded.
             Try
                 If myDatas.Count > 0 Then sName = myDatas(0)
-                If myDatas.Count > 1 Then fromDate = DateTime.Parse(myDatas(1))
-                If myDatas.Count > 2 Then toDate = DateTime.Parse(myDatas(2))
+                If myDatas.Count > 1 AndAlso myDatas(1) <> "" Then fromDate = DateTime.Parse(myDatas(1))
+                If myDatas.Count > 2 AndAlso myDatas(2) <> "" Then toDate = DateTime.Parse(myDatas(2))
             Catch ex As Exception
                 LogError(ex, True, False)
+                Return
             End Try
 
             Dim DK = LoadDataKonfigBySName(sName)
