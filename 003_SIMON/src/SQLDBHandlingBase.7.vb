@@ -130,7 +130,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         ' plaintext and only the wire carries the encrypted form.
                         sendestring = xNetAES.Encrypt(sendestring)
 
-                        U.Client.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.IpTimeToLive, True)
+                        U.Client.SetSocketOption(Net.Sockets.SocketOptionLevel.IP, Net.Sockets.SocketOptionName.IpTimeToLive, True)
 
                         U.EnableBroadcast = True
                         If String.IsNullOrEmpty(OnlyIP) Then
@@ -159,9 +159,9 @@ Partial Public MustInherit Class SQLDBHandlingBase
                                                 Next
                                             End If
 
-                                            ' Leaving here also ends sending on all remaining
-                                            ' local addresses.
-                                            If IsNothing(SiMonUDPList) Then Exit Sub
+                                            ' Leaving here skips the viewers for this address
+                                            ' only; remaining local addresses are still served.
+                                            If IsNothing(SiMonUDPList) Then Exit Try
 
 
                                             For Each ipadr In From x In SiMonUDPList Where x.InstType = clsSiMonInstanz.InstanzTyp._Viewer And x.online
@@ -185,7 +185,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
                                         End If
 
-                                        If IsNothing(SiMonUDPList) Then Exit Sub
+                                        If IsNothing(SiMonUDPList) Then Exit Try
 
 
                                         For Each ipadr In From x In SiMonUDPList Where x.InstType = clsSiMonInstanz.InstanzTyp._Viewer And x.online
@@ -198,7 +198,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
                                     End If
                                 Case clsSiMonInstanz.InstanzTyp._Viewer
-                                    If IsNothing(CachedIPs) Then Exit Sub
+                                    If IsNothing(CachedIPs) Then Exit Try
 
                                     ' A RemoteViewer sends everything to the host port. Each
                                     ' target has its own Try, so a bad entry in CachedIPs is
@@ -271,6 +271,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                         Console.WriteLine(ex.ToString)
                     Catch ex As Exception
                         AddMessageToCollection("ERROR ON SEND:" & _feld1 & "|" & _feld2 & "|" & _feld3, _SysUDPSend, True)
+                        LogError(ex, True, False)
                     End Try
 
                     Enc = Nothing
