@@ -78,7 +78,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                                             alteredjObject.Item("d") = TNetwork & "." & DK_Name & "|" & _DK_Wert
                                             SendMessageToRouter(alteredjObject.ToString, False, True)
                                         Catch ex As Exception
-
+                                            LogError(ex, True, False)
                                         End Try
 
                                     End If
@@ -90,7 +90,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 End If
 
             Catch ex As Exception
-
+                LogError(ex, True, False)
 
             End Try
         Catch ex As Exception
@@ -106,7 +106,7 @@ Partial Public MustInherit Class SQLDBHandlingBase
                 Try
                     routerClient.Send(input, False)
                 Catch ex As Exception
-
+                    LogError(ex, True, False)
                 End Try
 
             End If
@@ -244,8 +244,10 @@ Partial Public MustInherit Class SQLDBHandlingBase
         If parts.Count > 1 Then
             Dim lastgang As clsLastgang = LastgangCollection.FirstOrDefault(Function(x) x.SName = parts(0))
             Dim count As Integer = CInt(parts(1))
-            Dim values As ObservableCollection(Of clsValueDate) = lastgang.LastgangToValueTimeCollection(count)
-            result = Me.Serialize(Of ObservableCollection(Of clsValueDate))(values)
+            If Not IsNothing(lastgang) Then
+                Dim values As ObservableCollection(Of clsValueDate) = lastgang.LastgangToValueTimeCollection(count)
+                result = Me.Serialize(Of ObservableCollection(Of clsValueDate))(values)
+            End If
         End If
         messageArgs.MyAnswer.Add("value", result)
         messageArgs.MyAnswer.Add("m", messageArgs.MyMethod)
