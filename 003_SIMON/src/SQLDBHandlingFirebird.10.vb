@@ -63,7 +63,7 @@ Partial Public Class SQLDBHandlingFirebird
         Try
             objCommand.Connection = fbConnection
             ' An existing record keeps its ID and any columns not named here.
-            objCommand.CommandText = "UPDATE TDataKonfig SET bez=@bez,Dezimalen=@Dezimalen,Einheit=@Einheit,valuetyp=@valuetyp,timePeriod=@timePeriod,history=@history,MaxHistoryCount=@MaxHistoryCount,FilterOUT=@FilterOUT,onlyOnChange=@onlyOnChange,time2change=@time2change,onlyOnChangeLevel=@onlyOnChangeLevel,minValue=@minValue,maxValue=@maxValue,valueChangeRange=@valueChangeRange,valueChangeTimeRange=@valueChangeTimeRange,RouterTargetNetwork=@RouterTargetNetwork,Revisionssicher=@Revisionssicher,TimeperiodHistory=@TimeperiodHistory,VIEWERVARIABLE=@VIEWERVARIABLE WHERE sName=@sName"
+            objCommand.CommandText = "UPDATE TDataKonfig SET bez=@bez,Dezimalen=@Dezimalen,Einheit=@Einheit,valuetyp=@valuetyp,timePeriod=@timePeriod,history=@history,MaxHistoryCount=@MaxHistoryCount,FilterOUT=@FilterOUT,onlyOnChange=@onlyOnChange,time2change=@time2change,onlyOnChangeLevel=@onlyOnChangeLevel,minValue=@minValue,maxValue=@maxValue,valueChangeRange=@valueChangeRange,valueChangeTimeRange=@valueChangeTimeRange,IgnoreValues=@IgnoreValues,RouterTargetNetwork=@RouterTargetNetwork,Revisionssicher=@Revisionssicher,TimeperiodHistory=@TimeperiodHistory,VIEWERVARIABLE=@VIEWERVARIABLE WHERE sName=@sName"
             objCommand.Parameters.Clear()
             objCommand.Parameters.AddWithValue("@bez", DK.bez)
             objCommand.Parameters.AddWithValue("@Dezimalen", DK.Dezimalen)
@@ -314,7 +314,7 @@ Partial Public Class SQLDBHandlingFirebird
                 objCommand.Parameters.AddWithValue("@Revisionssicher", DK.Revisionssicher)
                 objCommand.Parameters.AddWithValue("@TimeperiodHistory", DK.TimeperiodHistory)
                 objCommand.Parameters.AddWithValue("@VIEWERVARIABLE", DK.ViewerVariable)
-                schreibeDataKonfigBySNameWithoutReload = Convert.ToInt64(objCommand.ExecuteNonQuery())
+                schreibeDataKonfigBySNameWithoutReload = Convert.ToInt64(objCommand.ExecuteScalar())
             End If
         Catch ex As Exception
             LogError(ex, True, False)
