@@ -494,10 +494,10 @@ Partial Public Class SQLDBHandlingFirebird
     Public Overrides Function LoadExports() As ObservableCollection(Of clsExport)
         Dim exports As ObservableCollection(Of clsExport) = New ObservableCollection(Of clsExport)
         Dim cmd As New FirebirdSql.Data.FirebirdClient.FbCommand
+        Dim DataReader As FirebirdSql.Data.FirebirdClient.FbDataReader = Nothing
         Try
             cmd.CommandText = "SELECT * FROM TExport"
             cmd.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
-            Dim DataReader As FirebirdSql.Data.FirebirdClient.FbDataReader
             DataReader = cmd.ExecuteReader()
             While DataReader.Read()
                 Dim e As clsExport = New clsExport
@@ -542,7 +542,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            Me.ReleaseFBObjects(cmd.Connection, cmd, Nothing)
+            Me.ReleaseFBObjects(cmd.Connection, cmd, DataReader)
         End Try
         Return exports
     End Function
