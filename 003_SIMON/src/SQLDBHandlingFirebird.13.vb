@@ -36,13 +36,12 @@ Partial Public Class SQLDBHandlingFirebird
                 If Not IsDBNull(FbR("bez")) Then TmpDoc.Bez = FbR("bez").ToString
                 If Not IsDBNull(FbR("calculations")) Then TmpDoc.Calculations = FbR("calculations").ToString
 
-                ' TryParse writes back even when it fails, so an unparsable value resets the
-                ' property to Date.MinValue. The value passes through ToString in the default
-                ' general format, which drops fractions of a second: 12:00:00.750 comes back
-                ' as 12:00:00.
-                If Not IsDBNull(FbR("lastValueUpdate")) Then Date.TryParse(FbR("lastValueUpdate").ToString, TmpDoc.LastValueUpdate)
-                If Not IsDBNull(FbR("calcIntervalBegin")) Then Date.TryParse(FbR("calcIntervalBegin").ToString, TmpDoc.CalcIntervalBegin)
-                If Not IsDBNull(FbR("calcIntervalEnd")) Then Date.TryParse(FbR("calcIntervalEnd").ToString, TmpDoc.CalcIntervalEnd)
+                ' A value that is not stored as a date is parsed from text, and an unparsable
+                ' one resets the property to Date.MinValue. Stored dates are taken as they
+                ' are, so fractions of a second are kept.
+                If Not IsDBNull(FbR("lastValueUpdate")) Then TmpDoc.LastValueUpdate = ReadFbDate(FbR("lastValueUpdate"))
+                If Not IsDBNull(FbR("calcIntervalBegin")) Then TmpDoc.CalcIntervalBegin = ReadFbDate(FbR("calcIntervalBegin"))
+                If Not IsDBNull(FbR("calcIntervalEnd")) Then TmpDoc.CalcIntervalEnd = ReadFbDate(FbR("calcIntervalEnd"))
 
                 ' The cast does not check that the stored number is a defined member of the
                 ' enum, so an unknown code is kept as its raw value.
@@ -89,9 +88,9 @@ Partial Public Class SQLDBHandlingFirebird
                 If Not IsDBNull(FbR("bez")) Then TmpDoc.Bez = FbR("bez").ToString
                 If Not IsDBNull(FbR("calculations")) Then TmpDoc.Calculations = FbR("calculations").ToString
 
-                If Not IsDBNull(FbR("lastValueUpdate")) Then Date.TryParse(FbR("lastValueUpdate").ToString, TmpDoc.LastValueUpdate)
-                If Not IsDBNull(FbR("calcIntervalBegin")) Then Date.TryParse(FbR("calcIntervalBegin").ToString, TmpDoc.CalcIntervalBegin)
-                If Not IsDBNull(FbR("calcIntervalEnd")) Then Date.TryParse(FbR("calcIntervalEnd").ToString, TmpDoc.CalcIntervalEnd)
+                If Not IsDBNull(FbR("lastValueUpdate")) Then TmpDoc.LastValueUpdate = ReadFbDate(FbR("lastValueUpdate"))
+                If Not IsDBNull(FbR("calcIntervalBegin")) Then TmpDoc.CalcIntervalBegin = ReadFbDate(FbR("calcIntervalBegin"))
+                If Not IsDBNull(FbR("calcIntervalEnd")) Then TmpDoc.CalcIntervalEnd = ReadFbDate(FbR("calcIntervalEnd"))
 
                 If Not IsDBNull(FbR("calcMode")) Then TmpDoc.CalcMode = CType(FbR("calcMode"), clsLastgang.CalculationMode)
                 If Not IsDBNull(FbR("autoCalc")) Then TmpDoc.AutoCalc = CType(FbR("autoCalc"), clsLastgang.AutoCalcType)
@@ -106,6 +105,13 @@ Partial Public Class SQLDBHandlingFirebird
             Call ReleaseFBObjects(FbC.Connection, FbC, FbR)
         End Try
         Return lstDocs.FirstOrDefault()
+    End Function
+
+    Private Shared Function ReadFbDate(ByVal value As Object) As Date
+        If TypeOf value Is Date Then Return CDate(value)
+        Dim d As Date
+        Date.TryParse(value.ToString, d)
+        Return d
     End Function
 #End Region
 #Region "MacroVorlagen"

@@ -152,16 +152,15 @@ Partial Public Class SQLDBHandlingSQLServer
                     lg.Calculations = reader("calculations").ToString
                 End If
                 If Not IsDBNull(reader("lastValueUpdate")) Then
-                    ' ToString and TryParse both use the current culture, so the text normally
-                    ' round-trips. A value that fails to parse sets DateTime.MinValue rather than
-                    ' keeping the previous value.
-                    DateTime.TryParse(reader("lastValueUpdate").ToString, lg.LastValueUpdate)
+                    ' The columns are datetime, so the value is taken as it is and fractions of a
+                    ' second are kept.
+                    lg.LastValueUpdate = CDate(reader("lastValueUpdate"))
                 End If
                 If Not IsDBNull(reader("calcIntervalBegin")) Then
-                    DateTime.TryParse(reader("calcIntervalBegin").ToString, lg.CalcIntervalBegin)
+                    lg.CalcIntervalBegin = CDate(reader("calcIntervalBegin"))
                 End If
                 If Not IsDBNull(reader("calcIntervalEnd")) Then
-                    DateTime.TryParse(reader("calcIntervalEnd").ToString, lg.CalcIntervalEnd)
+                    lg.CalcIntervalEnd = CDate(reader("calcIntervalEnd"))
                 End If
                 If Not IsDBNull(reader("calcMode")) Then
                     ' The column value is converted implicitly at run time. A type that does not
@@ -213,13 +212,13 @@ Partial Public Class SQLDBHandlingSQLServer
                     lg.Calculations = reader("calculations").ToString
                 End If
                 If Not IsDBNull(reader("lastValueUpdate")) Then
-                    DateTime.TryParse(reader("lastValueUpdate").ToString, lg.LastValueUpdate)
+                    lg.LastValueUpdate = CDate(reader("lastValueUpdate"))
                 End If
                 If Not IsDBNull(reader("calcIntervalBegin")) Then
-                    DateTime.TryParse(reader("calcIntervalBegin").ToString, lg.CalcIntervalBegin)
+                    lg.CalcIntervalBegin = CDate(reader("calcIntervalBegin"))
                 End If
                 If Not IsDBNull(reader("calcIntervalEnd")) Then
-                    DateTime.TryParse(reader("calcIntervalEnd").ToString, lg.CalcIntervalEnd)
+                    lg.CalcIntervalEnd = CDate(reader("calcIntervalEnd"))
                 End If
                 If Not IsDBNull(reader("calcMode")) Then
                     lg.CalcMode = reader("calcMode")
