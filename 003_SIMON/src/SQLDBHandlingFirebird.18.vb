@@ -17,9 +17,9 @@ Partial Public Class SQLDBHandlingFirebird
 
             'prüfen ob INSERT oder UPDATE
             If NeuralNet.ID <= 0 Then
-                cmd.CommandText = "INSERT INTO TNeuralNetworkBase (sname, bez, inputdk, inputneurons, neurontypes, hiddencount, learningrate, momentum, epochs, outputmultiplier, weights, stdmeans, stddev, stddistinct, standardize, isactive, trainrowpercent, traininterval, trainintervalamount, trainlastdate, datafunc) VALUES (@sname, @bez, @inputdk, @inputneurons, @neurontypes, @hiddencount, @learningrate, @momentum, @epochs, @outputmultiplier, @weights, @stdmeans, @stddev, @stddistinct, @standardize, @isactive, @trainrowpercent, @traininterval, @trainintervalamount, @trainlastdate) returning ID"
+                cmd.CommandText = "INSERT INTO TNeuralNetworkBase (sname, bez, inputdk, inputneurons, neurontypes, hiddencount, learningrate, momentum, epochs, weights, stdmeans, stddev, stddistinct, standardize, isactive, trainrowpercent, traininterval, trainintervalamount, trainlastdate) VALUES (@sname, @bez, @inputdk, @inputneurons, @neurontypes, @hiddencount, @learningrate, @momentum, @epochs, @weights, @stdmeans, @stddev, @stddistinct, @standardize, @isactive, @trainrowpercent, @traininterval, @trainintervalamount, @trainlastdate) returning ID"
             Else
-                cmd.CommandText = "UPDATE TNeuralNetworkBase SET sname=@sname, bez=@bez, inputdk=@inputdk, inputneurons=@inputneurons, neurontypes=@neurontypes, hiddencount=@hiddencount, learningrate=@learningrate, momentum=@momentum, epochs=@epochs, outputmultiplier=@outputmultiplier, weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct==@stddistinct, standardize=@standardize, isactive=@isactive, trainrowpercent=@trainrowpercent, traininterval=@traininterval, trainintervalamount=@trainintervalamount, trainlastdate=@trainlastdate where name=@name"
+                cmd.CommandText = "UPDATE TNeuralNetworkBase SET sname=@sname, bez=@bez, inputdk=@inputdk, inputneurons=@inputneurons, neurontypes=@neurontypes, hiddencount=@hiddencount, learningrate=@learningrate, momentum=@momentum, epochs=@epochs, weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct=@stddistinct, standardize=@standardize, isactive=@isactive, trainrowpercent=@trainrowpercent, traininterval=@traininterval, trainintervalamount=@trainintervalamount, trainlastdate=@trainlastdate where ID=@ID"
             End If
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sname", NeuralNet.sname)
@@ -47,6 +47,7 @@ Partial Public Class SQLDBHandlingFirebird
                 ' NeuralNet.ID makes a later call on the same object take the UPDATE branch.
                 NeuralNet.ID = Convert.ToInt32(cmd.ExecuteScalar())
             Else
+                cmd.Parameters.AddWithValue("@ID", NeuralNet.ID)
                 cmd.ExecuteNonQuery()
             End If
             Return 1
