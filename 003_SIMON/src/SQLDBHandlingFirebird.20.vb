@@ -228,7 +228,9 @@ Partial Public Class SQLDBHandlingFirebird
             ' earlier item in the same collection has the same refsName and refDK, and then the
             ' later one overwrites that row.
             DoExecuteNonQuery("DELETE FROM TS7WriteConfigs where refsName=@refsName", DBConnectionType.ConfigConnection, New List(Of System.Data.Common.DbParameter) From {New FirebirdSql.Data.FirebirdClient.FbParameter("@refsName", S7Main.sName)})
-            schreibeS7WriteConfig(S7Main.WriteConfigs)
+            If schreibeS7WriteConfig(S7Main.WriteConfigs) = 0 Then
+                Return 0
+            End If
             ' Each delete and each write below runs as its own command. If a later step throws,
             ' the rows deleted so far stay deleted, the error is logged and 0 is returned.
             DoExecuteNonQuery("DELETE FROM TS7ReadBase where refsName=@refsName", DBConnectionType.ConfigConnection, New List(Of System.Data.Common.DbParameter) From {New FirebirdSql.Data.FirebirdClient.FbParameter("@refsName", S7Main.sName)})
@@ -236,7 +238,9 @@ Partial Public Class SQLDBHandlingFirebird
             ' the sub configs of each main config in the same pass. Rows left over from the last
             ' save would be updated instead of replaced.
             DoExecuteNonQuery("DELETE FROM TS7ReadConfigs where refsName=@refsName", DBConnectionType.ConfigConnection, New List(Of System.Data.Common.DbParameter) From {New FirebirdSql.Data.FirebirdClient.FbParameter("@refsName", S7Main.sName)})
-            schreibeS7ReadBase(S7Main.ReadConfigs)
+            If schreibeS7ReadBase(S7Main.ReadConfigs) = 0 Then
+                Return 0
+            End If
 
 
             Return 1
@@ -302,10 +306,11 @@ Partial Public Class SQLDBHandlingFirebird
         Dim myDBCommand As New FirebirdSql.Data.FirebirdClient.FbCommand
         Try
             myDBCommand.Connection = GetNewFBConnection(DBConnectionType.ConfigConnection)
-            ' This UPDATE matches on refsName alone, so it touches every main config row of that
-            ' controller, whatever its dbnumber.
-            Dim myUpdateCommandText = "UPDATE TS7ReadBase SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName"
+            ' This UPDATE matches on refsName and dbnumber, so it touches only the main config row
+            ' of that controller with the same dbnumber.
+            Dim myUpdateCommandText = "UPDATE TS7ReadBase SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName and dbnumber=@dbnumber"
             Dim myInsertCommandText = "INSERT INTO TS7ReadBase (refsName,dbnumber,buffersize,istaktiv) VALUES (@refsName,@dbnumber,@buffersize,@istaktiv)"
+            Dim subFailed As Boolean = False
 
             For Each myConfig As clsConfigS7ReadMainConfig In ReadBase
 
@@ -322,11 +327,16 @@ Partial Public Class SQLDBHandlingFirebird
                 End If
 
                 ' Sub configs are written on their own command, after their main config row
-                ' exists.
-                schreibeS7ReadSub(myConfig.ReadSubConfigs)
+                ' exists. A failure is remembered and the loop goes on, so 0 is returned at the end.
+                If schreibeS7ReadSub(myConfig.ReadSubConfigs) = 0 Then
+                    subFailed = True
+                End If
 
             Next
 
+            If subFailed Then
+                Return 0
+            End If
             Return 1
         Catch ex As Exception
             LogError(ex, True, False)
@@ -453,6 +463,7 @@ Partial Public Class SQLDBHandlingFirebird
             myDBCommand.Parameters.AddWithValue("@Bez", Schema.Bez)
             myDBCommand.Parameters.AddWithValue("@sName", Schema.sName)
             myDBCommand.Parameters.AddWithValue("@bXAML", Schema.bXAML)
+            myDBCommand.Parameters.AddWithValue("@Typ", Schema.Typ)
             myDBCommand.Parameters.AddWithValue("@vergangenheit", Schema.vergangenheit)
             myDBCommand.Parameters.AddWithValue("@zukunft", Schema.zukunft)
             myDBCommand.Parameters.AddWithValue("@refBild", Schema.refBild)

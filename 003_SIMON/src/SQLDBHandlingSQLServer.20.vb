@@ -8,7 +8,7 @@ Partial Public Class SQLDBHandlingSQLServer
     Inherits SQLDBHandlingBase
 
     ''' <summary>
-    ''' Upserts each read base by refsName, then its sub configs. Returns 1 when all are written, or
+    ''' Upserts each read base by refsName and dbnumber, then its sub configs. Returns 1 when all are written, or
     ''' 0 after a logged error. Rows written before the error stay, since no transaction spans the
     ''' loop. An empty collection writes nothing and returns 1.
     ''' </summary>
@@ -19,7 +19,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
 
 
-            Dim updateString As String = "UPDATE TS7ReadBase SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName"
+            Dim updateString As String = "UPDATE TS7ReadBase SET dbnumber=@dbnumber,buffersize=@buffersize,istaktiv=@istaktiv where refsName=@refsName and dbnumber=@dbnumber"
 
 
             Dim insertString As String = "INSERT INTO TS7ReadBase (refsName,dbnumber,buffersize,istaktiv) VALUES (@refsName,@dbnumber,@buffersize,@istaktiv)"
