@@ -42,7 +42,7 @@ Partial Public Class SQLDBHandlingFirebird
                 strabfrage &= "WHERE refID=@ID "
                 ' BETWEEN includes both Von and Bis, so values stamped exactly at either bound are
                 ' summed.
-                strabfrage &= "AND (Datum BETWEEN '" & CStr(Von.ToString) & "' AND '" & CStr(Bis.ToString) & "') "
+                strabfrage &= "AND (Datum BETWEEN '" & CStr(Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture)) & "' AND '" & CStr(Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture)) & "') "
                 strabfrage &= "GROUP BY Wochentag, Stunde "
                 strabfrage &= "ORDER BY Wochentag, Stunde "
 
@@ -59,7 +59,7 @@ Partial Public Class SQLDBHandlingFirebird
                 strabfrage &= "FROM TDataWerteNumeric "
                 strabfrage &= "WHERE refID=@ID "
                 strabfrage &= "AND EXTRACT(WEEKDAY FROM Datum) = 0 "
-                strabfrage &= "AND (Datum BETWEEN '" & CStr(Von.ToString) & "' AND '" & CStr(Bis.ToString) & "') "
+                strabfrage &= "AND (Datum BETWEEN '" & CStr(Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture)) & "' AND '" & CStr(Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture)) & "') "
                 strabfrage &= "GROUP BY Wochentag, Stunde "
                 strabfrage &= "ORDER BY Wochentag, Stunde "
 
@@ -86,7 +86,7 @@ Partial Public Class SQLDBHandlingFirebird
                 strabfrage &= "	        OR EXTRACT(WEEKDAY FROM datum) = 4 "
                 strabfrage &= "	        OR EXTRACT(WEEKDAY FROM datum) = 5 "
                 strabfrage &= "	) "
-                strabfrage &= "	AND (Datum BETWEEN '" & CStr(Von.ToString) & "' AND '" & CStr(Bis.ToString) & "') "
+                strabfrage &= "	AND (Datum BETWEEN '" & CStr(Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture)) & "' AND '" & CStr(Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture)) & "') "
                 strabfrage &= "  GROUP BY Wochentag, Stunde "
                 strabfrage &= "  ORDER BY Wochentag, Stunde "
                 strabfrage &= ") "
@@ -106,7 +106,7 @@ Partial Public Class SQLDBHandlingFirebird
                 strabfrage &= "FROM TDataWerteNumeric "
                 strabfrage &= "WHERE refID=@ID "
                 strabfrage &= "AND EXTRACT(WEEKDAY FROM Datum) = 6 "
-                strabfrage &= "AND (Datum BETWEEN '" & CStr(Von.ToString) & "' AND '" & CStr(Bis.ToString) & "') "
+                strabfrage &= "AND (Datum BETWEEN '" & CStr(Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture)) & "' AND '" & CStr(Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture)) & "') "
                 strabfrage &= "GROUP BY Wochentag, Stunde "
                 strabfrage &= "ORDER BY Wochentag, Stunde "
 
@@ -124,7 +124,7 @@ Partial Public Class SQLDBHandlingFirebird
                 strabfrage &= "Select  SUM(Wert) As Wertsumme, EXTRACT(HOUR FROM Datum) As Stunde "
                 strabfrage &= "From TDataWerteNumeric "
                 strabfrage &= "WHERE refID=@ID "
-                strabfrage &= "AND (Datum BETWEEN '" & CStr(Von.ToString) & "' AND '" & CStr(Bis.ToString) & "') "
+                strabfrage &= "AND (Datum BETWEEN '" & CStr(Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture)) & "' AND '" & CStr(Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture)) & "') "
                 strabfrage &= "Group By Stunde "
                 strabfrage &= "Order By Stunde "
 
@@ -204,15 +204,11 @@ Partial Public Class SQLDBHandlingFirebird
             comm.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             ' Datum is matched exactly, so only values stamped at precisely _datum are applied.
             ' Configurations without such a value keep their loaded last value.
-            comm.CommandText = "SELECT * FROM TDATAWERTENUMERIC WHERE Datum=@Datum AND refid in @IDS"
+            Dim idList As String = String.Join(",", _DataKonfig.Select(Function(x) x.ID))
+            If idList = "" Then idList = "NULL"
+            comm.CommandText = "SELECT * FROM TDATAWERTENUMERIC WHERE Datum=@Datum AND refid in (" & idList & ")"
             comm.Parameters.Clear()
             comm.Parameters.AddWithValue("@Datum", _datum)
-
-            Dim p = New FbParameter()
-            p.FbDbType = FbDbType.Array
-            p.Value = _DataKonfig.Select(Function(x) x.ID).ToArray
-            p.ParameterName = "@IDS"
-            comm.Parameters.Add(p)
 
             ReadFBDB = comm.ExecuteReader()
 
@@ -226,10 +222,11 @@ Partial Public Class SQLDBHandlingFirebird
                 End If
             End While
 
-            ' The command and its @Datum and @IDS parameters are reused for the integer table.
+            ' The command, its @Datum parameter and the ID list are reused for the integer table.
             ' Both tables write into the same lastvaluenumeric, so an ID with rows in both ends
             ' with the integer value.
-            comm.CommandText = "SELECT * FROM TDataWerteInt WHERE Datum=@Datum AND refid in @IDS"
+            ReadFBDB.Close()
+            comm.CommandText = "SELECT * FROM TDataWerteInt WHERE Datum=@Datum AND refid in (" & idList & ")"
             ReadFBDB = comm.ExecuteReader()
 
             While ReadFBDB.Read
