@@ -105,7 +105,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' LIST folds all matching rows into one string: each row becomes date and value joined
             ' by '$', and rows are joined by '#'. With no matching rows LIST yields NULL, so the
             ' result stays "".
-            cmd.CommandText = "SELECT List(datum||'$'||wert, '#') AS ResultString"
+            cmd.CommandText = "SELECT List(datum||'$'||Wert2, '#') AS ResultString FROM (SELECT datum"
             Dim idColumnSelectText As String = ""
             ' An unknown type appends no FROM clause, so the query fails, the error is logged and
             ' "" is returned.
@@ -122,9 +122,11 @@ Partial Public Class SQLDBHandlingFirebird
                     cmd.CommandText &= " " & idColumnSelectText & ",Wert as Wert2 FROM TDataWerteText"
             End Select
 
-            cmd.CommandText &= " WHERE refID=@ID"
+            cmd.CommandText &= " WHERE refID=@ID AND (Datum BETWEEN @von AND @bis)) AS t"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ID", ID)
+            cmd.Parameters.AddWithValue("@von", Von)
+            cmd.Parameters.AddWithValue("@bis", Bis)
 
             cmd.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             dbReader = cmd.ExecuteReader()
