@@ -80,7 +80,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     .Parameters.AddWithValue("@Revisionssicher", DK.Revisionssicher)
                     .Parameters.AddWithValue("@TimeperiodHistory", DK.TimeperiodHistory)
                     .Parameters.AddWithValue("@VIEWERVARIABLE", DK.ViewerVariable)
-                    returnValue = CLng(.ExecuteNonQuery)
+                    returnValue = CLng(.ExecuteScalar)
                 End If
             End With
         Catch ex As Exception
