@@ -228,7 +228,7 @@ Partial Public Class SQLDBHandlingFirebird
             Else
                 ' Both the read and the write address rows are removed before the lists below are
                 ' reinserted, so a save replaces them rather than merging.
-                cmd.CommandText = "DELETE FROM TConfigNModbusMasterReadAddrs where refsname=@sname"
+                cmd.CommandText = "DELETE FROM TConfigNModBusMasterReadAddr where refsname=@sname"
                 cmd.ExecuteNonQuery()
                 cmd.CommandText = "DELETE FROM TConfigNModBusMasterWriteAddr where refsname=@sname"
                 cmd.ExecuteNonQuery()
@@ -237,7 +237,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' Rows are linked by each item's RefSName, which must equal Config.SName for the
             ' delete above to find them on the next save.
             For Each ReadAddr As clsConfigNModBusReadAddr In Config.ReadAddrs
-                cmd.CommandText = "INSERT INTO TConfigNModbusMasterReadAddrs (refsname, dk, functype, regdataformat, " &
+                cmd.CommandText = "INSERT INTO TConfigNModBusMasterReadAddr (refsname, dk, functype, regdataformat, " &
                                             "crossregdataformat, slaveid, datatype, startaddr, points, teiler, cyclesinterval) " &
                                             "VALUES (@refsname, @dk, @functype, @regdataformat, @crossregdataformat, " &
                                             "@slaveid, @datatype, @startaddr, @points, @teiler, @cyclesinterval)"

@@ -105,6 +105,9 @@ Partial Public Class SQLDBHandlingFirebird
                     If Not IsDBNull(myReaderAddr("cyclesinterval")) Then
                         addrItem.Cyclesinterval = Convert.ToInt32(myReaderAddr("cyclesinterval"))
                     End If
+                    If Not IsDBNull(myReaderAddr("teiler")) Then
+                        addrItem.Teiler = Convert.ToInt32(myReaderAddr("teiler"))
+                    End If
                     newObj.ReadAddrs.Add(addrItem)
                 End While
                 ' Close this reader before commRead runs the write-address query.
@@ -149,6 +152,9 @@ Partial Public Class SQLDBHandlingFirebird
                     End If
                     If Not IsDBNull(myReaderAddr("cyclesinterval")) Then
                         addrItem.Cyclesinterval = Convert.ToInt32(myReaderAddr("cyclesinterval"))
+                    End If
+                    If Not IsDBNull(myReaderAddr("teiler")) Then
+                        addrItem.Teiler = Convert.ToInt32(myReaderAddr("teiler"))
                     End If
                     newObj.WriteAddrs.Add(addrItem)
                 End While

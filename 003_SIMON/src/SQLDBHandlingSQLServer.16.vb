@@ -258,7 +258,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 Else
                     ' Both deletes run before the loops, because Parameters.Clear inside the loops
                     ' drops @sname.
-                    .CommandText = $"DELETE FROM TConfigNModbusMasterReadAddrs where refsname=@sname"
+                    .CommandText = $"DELETE FROM TConfigNModBusMasterReadAddr where refsname=@sname"
                     .ExecuteNonQuery()
                     .CommandText = $"DELETE FROM TConfigNModBusMasterWriteAddr where refsname=@sname"
                     .ExecuteNonQuery()
@@ -269,7 +269,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
                     ' Each row's refsname comes from ReadAddr.RefSName. It has to equal
                     ' Config.SName for the deletes on the next save to replace these rows.
-                    .CommandText = $"INSERT INTO TConfigNModbusMasterReadAddrs (refsname, dk, functype, regdataformat, crossregdataformat, slaveid, datatype, startaddr, points, teiler, cyclesinterval) " &
+                    .CommandText = $"INSERT INTO TConfigNModBusMasterReadAddr (refsname, dk, functype, regdataformat, crossregdataformat, slaveid, datatype, startaddr, points, teiler, cyclesinterval) " &
                                    $"VALUES (@refsname, @dk, @functype, @regdataformat, @crossregdataformat, @slaveid, @datatype, @startaddr, @points, @teiler, @cyclesinterval)"
 
                     .Parameters.Clear()
@@ -368,7 +368,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 If Not IsDBNull(datareaderMaster("defregdataformat")) Then masterconfig.RegDataFormat = CType(datareaderMaster("defregdataformat"), ModbusDataFormat)
                 If Not IsDBNull(datareaderMaster("defcrossregdataformat")) Then masterconfig.CrossRegDataFormat = CType(datareaderMaster("defcrossregdataformat"), ModbusDataFormat)
 
-                'TConfigNModbusMasterReadAddrs
+                'TConfigNModBusMasterReadAddr
                 commandMasterAddrs.CommandText = "SELECT * FROM TConfigNModBusMasterReadAddr WHERE refsname = @sname ORDER BY SLAVEID"
                 ' The parameter is cleared and bound again each time, because one command serves
                 ' every master and both address tables.
@@ -395,6 +395,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     If Not IsDBNull(datareaderAddr("startaddr")) Then ReadAddrs.StartAddress = Convert.ToInt32(datareaderAddr("startaddr"))
                     If Not IsDBNull(datareaderAddr("points")) Then ReadAddrs.NumberOfPoints = Convert.ToInt32(datareaderAddr("points"))
                     If Not IsDBNull(datareaderAddr("cyclesinterval")) Then ReadAddrs.Cyclesinterval = Convert.ToInt32(datareaderAddr("cyclesinterval"))
+                    If Not IsDBNull(datareaderAddr("teiler")) Then ReadAddrs.Teiler = Convert.ToInt32(datareaderAddr("teiler"))
                     masterconfig.ReadAddrs.Add(ReadAddrs)
 
                 End While
@@ -424,6 +425,7 @@ Partial Public Class SQLDBHandlingSQLServer
                     If Not IsDBNull(datareaderAddr("startaddr")) Then writeAddrs.StartAddress = Convert.ToInt32(datareaderAddr("startaddr"))
                     If Not IsDBNull(datareaderAddr("points")) Then writeAddrs.NumberOfPoints = Convert.ToInt32(datareaderAddr("points"))
                     If Not IsDBNull(datareaderAddr("cyclesinterval")) Then writeAddrs.Cyclesinterval = Convert.ToInt32(datareaderAddr("cyclesinterval"))
+                    If Not IsDBNull(datareaderAddr("teiler")) Then writeAddrs.Teiler = Convert.ToInt32(datareaderAddr("teiler"))
                     masterconfig.WriteAddrs.Add(writeAddrs)
 
                 End While
