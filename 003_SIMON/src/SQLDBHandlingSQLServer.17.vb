@@ -259,15 +259,15 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.Connection = GetNewSqlConnection(DBConnectionType.ConfigConnection)
             If NeuralNet.ID <= 0 Then
                 cmd.CommandText = "INSERT INTO TNeuralNetworkBase (sname, bez, inputdk, inputneurons, neurontypes, " &
-                "hiddencount, learningrate, momentum, epochs, outputmultiplier, weights, stdmeans, stddev, stddistinct, standardize, " &
-                "isactive, trainrowpercent, traininterval, trainintervalamount, trainlastdate, datafunc) " & "OUTPUT Inserted.ID VALUES (@sname, @bez, @inputdk, @inputneurons, @neurontypes, " &
-                "@hiddencount, @learningrate, @momentum, @epochs, @outputmultiplier, @weights, @stdmeans, @stddev, @stddistinct, @standardize, " &
+                "hiddencount, learningrate, momentum, epochs, weights, stdmeans, stddev, stddistinct, standardize, " &
+                "isactive, trainrowpercent, traininterval, trainintervalamount, trainlastdate) " & "OUTPUT Inserted.ID VALUES (@sname, @bez, @inputdk, @inputneurons, @neurontypes, " &
+                "@hiddencount, @learningrate, @momentum, @epochs, @weights, @stdmeans, @stddev, @stddistinct, @standardize, " &
                 "@isactive, @trainrowpercent, @traininterval, @trainintervalamount, @trainlastdate)"
             Else
                 cmd.CommandText = "UPDATE TNeuralNetworkBase SET sname=@sname, bez=@bez, inputdk=@inputdk, " &
-                 "inputneurons=@inputneurons, neurontypes=@neurontypes, hiddencount=@hiddencount, learningrate=@learningrate, momentum=@momentum, epochs=@epochs, outputmultiplier=@outputmultiplier, " &
-                 "weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct==@stddistinct, standardize=@standardize, isactive=@isactive, " &
-                "trainrowpercent=@trainrowpercent, traininterval=@traininterval, trainintervalamount=@trainintervalamount, trainlastdate=@trainlastdate where name=@name"
+                 "inputneurons=@inputneurons, neurontypes=@neurontypes, hiddencount=@hiddencount, learningrate=@learningrate, momentum=@momentum, epochs=@epochs, " &
+                 "weights=@weights, stdmeans=@stdmeans, stddev=@stddev, stddistinct=@stddistinct, standardize=@standardize, isactive=@isactive, " &
+                "trainrowpercent=@trainrowpercent, traininterval=@traininterval, trainintervalamount=@trainintervalamount, trainlastdate=@trainlastdate where ID=@ID"
             End If
             cmd.Parameters.Clear()
             ' SqlClient treats a parameter whose value is Nothing as not supplied and fails the
@@ -294,6 +294,7 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.Parameters.AddWithValue("@traininterval", NeuralNet.TrainInterval)
             cmd.Parameters.AddWithValue("@trainintervalamount", NeuralNet.TrainIntervalAmount)
             cmd.Parameters.AddWithValue("@trainlastdate", NeuralNet.TrainLastDate)
+            cmd.Parameters.AddWithValue("@ID", NeuralNet.ID)
 
             ' ExecuteScalar yields the OUTPUT Inserted.ID value of the new row. The ID is set only
             ' after the insert succeeds, so after a failure it stays 0 or less and the next call
