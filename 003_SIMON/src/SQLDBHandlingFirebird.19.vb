@@ -229,7 +229,7 @@ Partial Public Class SQLDBHandlingFirebird
         Dim comm As New FbCommand
         Try
             ' Details and results are deleted first, each through its own connection. Those calls
-            ' log their own errors, so a failure there does not stop the TREGEL delete.
+            ' log their own errors; the TREGEL row is deleted only when no child rows remain.
             LoescheRegelDetail(sName)
             LoescheRegelErg(sName)
 
@@ -237,7 +237,9 @@ Partial Public Class SQLDBHandlingFirebird
 
             comm.Parameters.Clear()
             comm.Parameters.AddWithValue("@sName", sName)
-            comm.CommandText = "DELETE FROM TREGEL WHERE sName=@sName"
+            comm.CommandText = "DELETE FROM TREGEL WHERE sName=@sName" &
+                               " AND NOT EXISTS (SELECT 1 FROM TREGELDETAIL WHERE refsName=@sName)" &
+                               " AND NOT EXISTS (SELECT 1 FROM TREGELERG WHERE refsName=@sName)"
             comm.ExecuteNonQuery()
 
 

@@ -509,7 +509,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
         Try
             ' Both child deletes log their own errors and do not throw, so the TREGEL row is
-            ' removed even when a child delete failed; nothing ties the three statements into one
+            ' removed only when no child rows remain; nothing ties the three statements into one
             ' transaction.
             LoescheRegelDetail(sName)
             LoescheRegelErg(sName)
@@ -518,7 +518,9 @@ Partial Public Class SQLDBHandlingSQLServer
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@sName", sName)
 
-            cmd.CommandText = "DELETE FROM TREGEL WHERE sName=@sName"
+            cmd.CommandText = "DELETE FROM TREGEL WHERE sName=@sName" +
+                              " AND NOT EXISTS (SELECT 1 FROM TREGELDETAIL WHERE refsName=@sName)" +
+                              " AND NOT EXISTS (SELECT 1 FROM TREGELERG WHERE refsName=@sName)"
             cmd.ExecuteNonQuery()
 
         Catch ex As Exception
