@@ -424,11 +424,11 @@ Partial Public Class SQLDBHandlingSQLServer
 
             ' Child rows are deleted and then rewritten from the in-memory lists, so the tables
             ' end up holding exactly those lists. The rewrite methods catch and log their own
-            ' errors and return 0, so this method still returns 1 when a rewrite failed after the
-            ' delete.
+            ' errors and return 0, and this method then returns 0 as well; rows deleted before a
+            ' failed rewrite are not restored.
             comm.CommandText = "DELETE FROM TS7WriteConfigs where refsName=@sName"
             comm.ExecuteNonQuery()
-            schreibeS7WriteConfig(S7Main.WriteConfigs)
+            If schreibeS7WriteConfig(S7Main.WriteConfigs) = 0 Then Return 0
 
             comm.CommandText = "DELETE FROM TS7ReadBase where refsName=@sName"
             comm.ExecuteNonQuery()
@@ -436,7 +436,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' the read bases are written again.
             comm.CommandText = "DELETE FROM TS7ReadConfigs where refsName=@sName"
             comm.ExecuteNonQuery()
-            schreibeS7ReadBase(S7Main.ReadConfigs)
+            If schreibeS7ReadBase(S7Main.ReadConfigs) = 0 Then Return 0
 
             Return 1
 
