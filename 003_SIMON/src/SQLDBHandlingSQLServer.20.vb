@@ -23,6 +23,7 @@ Partial Public Class SQLDBHandlingSQLServer
 
 
             Dim insertString As String = "INSERT INTO TS7ReadBase (refsName,dbnumber,buffersize,istaktiv) VALUES (@refsName,@dbnumber,@buffersize,@istaktiv)"
+            Dim subFailed As Boolean = False
             For Each Base As clsConfigS7ReadMainConfig In ReadBase
 
 
@@ -41,9 +42,10 @@ Partial Public Class SQLDBHandlingSQLServer
                     cmd.ExecuteNonQuery()
                 End If
                 ' The sub configs are written on their own connection. That method logs its own
-                ' errors and returns 0, so this loop goes on with the next base either way.
-                schreibeS7ReadSub(Base.ReadSubConfigs)
+                ' errors and returns 0, so this loop goes on with the next base and 0 is returned at the end.
+                If schreibeS7ReadSub(Base.ReadSubConfigs) = 0 Then subFailed = True
             Next Base
+            If subFailed Then Return 0
             Return 1
         Catch ex As Exception
             LogError(ex, True, False)
@@ -404,7 +406,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseSQLObjects(cmd.Connection, cmd, Nothing)
+            ReleaseSQLObjects(cmd.Connection, cmd, rdr)
 
         End Try
         Return SchemataXAMLCollection
