@@ -207,7 +207,7 @@ Partial Public Class SQLDBHandlingFirebird
             LogError(ex, True, False)
         Finally
 
-            Call ReleaseFBObjects(fbCommand.Connection, fbCommand, Nothing)
+            Call ReleaseFBObjects(fbCommand.Connection, fbCommand, fbReader)
         End Try
         Return Schemata
 
@@ -268,7 +268,7 @@ Partial Public Class SQLDBHandlingFirebird
 
                 'Suchen des ersten Vorkommens von include Schema...
                 ix = _XAML.IndexOf("<SimonVis:simonInclude")
-                Do While ix > 0
+                Do While ix >= 0
                     Dim ReplArr() As String
                     Dim _ix As Integer
 
@@ -291,9 +291,10 @@ Partial Public Class SQLDBHandlingFirebird
                         _ix = includeStart.IndexOf("""", ix + 15)
                         includeIsName = includeStart.Substring(ix + 15, _ix - ix - 15)
                         ' Including a schema calls this method again, so includes inside it are
-                        ' expanded first. Because _titel is passed ByRef, the caller ends up with
-                        ' the title of the last included schema loaded, not of the outer one.
-                        includeIsXAML = LoadSchemaXAMLBySName(includeIsName, _titel)
+                        ' expanded first. The included schema's title goes into a local, so the
+                        ' caller's _titel keeps the outer schema's title.
+                        Dim includeTitel As String = ""
+                        includeIsXAML = LoadSchemaXAMLBySName(includeIsName, includeTitel)
                         'Replacements ?
                         ix = includeStart.IndexOf("ReplaceTag=""")
                         If ix > 0 Then
@@ -372,7 +373,7 @@ Partial Public Class SQLDBHandlingFirebird
                     'Suchen des ersten Vorkommens von include Schema...
                     ix = _Schema.bXAML.IndexOf("<SimonVis:simonInclude")
                     Dim ReplArr() As String
-                    Do While ix > 0
+                    Do While ix >= 0
                         Dim _ix As Integer
 
                         _ix = _Schema.bXAML.IndexOf(">", ix + 1)

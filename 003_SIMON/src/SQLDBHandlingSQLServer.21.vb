@@ -27,8 +27,8 @@ Partial Public Class SQLDBHandlingSQLServer
                 Dim ersetze As String = ""
 
                 indBegin = LoadSchemaXAMLBySName.IndexOf("<SimonVis:simonInclude")
-                ' IndexOf returns -1 when nothing is found. A match at index 0 also ends the loop.
-                Do While indBegin > 0
+                ' IndexOf returns -1 when nothing is found, which ends the loop.
+                Do While indBegin >= 0
                     indEnd = LoadSchemaXAMLBySName.IndexOf(">", indBegin + 1)
                     ' If the first '>' is not preceded by '/', the tag is taken to be an open tag.
                     ' The next '>' then ends its closing tag, so the element must have no child
@@ -47,10 +47,10 @@ Partial Public Class SQLDBHandlingSQLServer
                         indEnd = xaml.IndexOf("""", indBegin + 15)
                         mSchem = xaml.Substring(indBegin + 15, indEnd - indBegin - 15)
                         ' The outer reader and connection stay open during this recursive call, so
-                        ' a chain of n nested includes holds n connections at once. Because _titel
-                        ' is passed on, it ends up holding the bez of the last include that was
-                        ' found, not the outer schema's.
-                        newMockup = LoadSchemaXAMLBySName(mSchem, _titel)
+                        ' a chain of n nested includes holds n connections at once. The included
+                        ' schema's bez goes into a local, so _titel keeps the outer schema's.
+                        Dim incTitel As String = ""
+                        newMockup = LoadSchemaXAMLBySName(mSchem, incTitel)
                         indBegin = xaml.IndexOf("ReplaceTag=""")
                         If indBegin > 0 Then
                             indEnd = xaml.IndexOf("""", indBegin + 12)
@@ -116,7 +116,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 Dim ersetze As String = ""
 
                 indBegin = LoadSchemaXAMLBySNameAsClass.bXAML.IndexOf("<SimonVis:simonInclude")
-                Do While indBegin > 0
+                Do While indBegin >= 0
                     indEnd = LoadSchemaXAMLBySNameAsClass.bXAML.IndexOf(">", indBegin + 1)
                     If LoadSchemaXAMLBySNameAsClass.bXAML.Substring(indEnd - 1, 2) = "/>" Then
                         xaml = LoadSchemaXAMLBySNameAsClass.bXAML.Substring(indBegin, indEnd - indBegin + 1)
