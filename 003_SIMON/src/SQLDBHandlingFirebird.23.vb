@@ -71,7 +71,7 @@ Partial Public Class SQLDBHandlingFirebird
 
             LogError(ex)
         Finally
-            ReleaseFBObjects(cmd.Connection, cmd, Nothing)
+            ReleaseFBObjects(cmd.Connection, cmd, dtrReader)
         End Try
         Return MyCollection
     End Function

@@ -147,7 +147,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseSQLObjects(Cmd.Connection, Cmd, Nothing)
+            ReleaseSQLObjects(Cmd.Connection, Cmd, rdr)
         End Try
         Return (retVal)
     End Function
