@@ -10,8 +10,8 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
     ''' CreateTable drops each table first, so any history already stored in them is lost.
     ''' </summary>
     Public Overrides Sub alleTabellenInHistoryDBanlegenNew()
+        Dim cmd As New FbCommand
         Try
-            Dim cmd As New FbCommand
             cmd.Connection = GetNewFBConnection(DBConnectionType.HistoryConnection)
             ' There is one value table per value type, each with REFID, WERT and DATUM columns.
             ' ExecuteDBStackItem picks the table by DKType.
@@ -27,7 +27,11 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
             ' trigger that fills ID.
             CreateTable(cmd, getXNSystemNameByConnType(DBConnectionType.HistoryConnection), $"ID int not null, BEZ {varchar255Function}, WERTNR int, WERTTEXT BLOB SUB_TYPE TEXT", "id", DBConnectionType.HistoryConnection)
 
-            ' The version row is written only after the XN system table exists.
+            For Each tabname As String In {"TDATAWERTEBOOL", "TDATAWERTEINT", "TDATAWERTENUMERIC", "TDATAWERTETEXT", getXNSystemNameByConnType(DBConnectionType.HistoryConnection)}
+                If GibtsTabelleNew(tabname, DBConnectionType.HistoryConnection) <> 0 Then Exit Sub
+            Next
+
+            ' The version row is written only after all five tables above exist.
             schreibeXNSystem(New clsXNSystem() With {.BEZ = "version", .WERTTEXT = "10.5"}, DBConnectionType.HistoryConnection)
 
             ' CreateTable releases cmd.Connection in its Finally, so the index statements need a
@@ -48,6 +52,8 @@ Partial Public Class SQLDBHandlingFirebird : Inherits SQLDBHandlingBase
 
         Catch ex As Exception
             LogError(ex, True, True)
+        Finally
+            ReleaseFBObjects(cmd.Connection, cmd, Nothing)
         End Try
     End Sub
 

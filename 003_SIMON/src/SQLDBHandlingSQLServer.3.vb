@@ -4,8 +4,8 @@ Partial Public Class SQLDBHandlingSQLServer
     Inherits SQLDBHandlingBase
 
     Public Overrides Sub alleTabellenInHistoryDBanlegenNew()
+        Dim mycmd As New SqlClient.SqlCommand
         Try
-            Dim mycmd As New SqlClient.SqlCommand
             mycmd.Connection = Me.GetNewSqlConnection(DBConnectionType.HistoryConnection)
 
             ' The four history tables share the REFID, WERT and DATUM layout. Only the type of
@@ -15,6 +15,10 @@ Partial Public Class SQLDBHandlingSQLServer
             Me.CreateTable(mycmd, "TDATAWERTENUMERIC", String.Format("REFID int not null, WERT {0}, DATUM {1}", numeric18_6Function, timestampFunction), DBConnectionType.HistoryConnection)
             Me.CreateTable(mycmd, "TDATAWERTETEXT", String.Format("REFID int not null, WERT {0}, DATUM {1}", varcharMaxFunction, timestampFunction), DBConnectionType.HistoryConnection)
             Me.CreateTable(mycmd, getXNSystemNameByConnType(DBConnectionType.HistoryConnection), String.Format("ID {0}, BEZ {1}, WERTNR int, WERTTEXT {2}", autoincText, varchar255Function, BlobTextFunction), DBConnectionType.HistoryConnection)
+
+            For Each tabname As String In {"TDATAWERTEBOOL", "TDATAWERTEINT", "TDATAWERTENUMERIC", "TDATAWERTETEXT", getXNSystemNameByConnType(DBConnectionType.HistoryConnection)}
+                If Me.GibtsTabelleNew(tabname, DBConnectionType.HistoryConnection) <> 0 Then Exit Sub
+            Next
 
             ' The version entry is written only after all tables above have been created.
             Dim neuxnsystem As New clsXNSystem
@@ -40,6 +44,8 @@ Partial Public Class SQLDBHandlingSQLServer
             ' Errors are logged, not rethrown. A failure stops the remaining steps, such as the
             ' indexes, without the caller being told.
             LogError(ex, True, True)
+        Finally
+            Me.ReleaseSQLObjects(mycmd.Connection, mycmd, Nothing)
         End Try
     End Sub
 
