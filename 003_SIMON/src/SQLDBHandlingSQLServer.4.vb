@@ -20,8 +20,8 @@ Partial Public Class SQLDBHandlingSQLServer
                 Case DBStackStructType.unknown
                     Return -1
                 Case DBStackStructType.doLastValue
-                    ' The called sub logs and swallows its own exceptions, so this case
-                    ' returns 0 even when the write fails.
+                    ' The called sub logs its own exceptions and rethrows them, so a failed
+                    ' write reaches the outer handler and returns -99.
                     schreibeDataKonfigLastValueBySName(myItem.sName, myItem.Wert, myItem.Datum, connConfig, GenerateExOutput)
                 Case DBStackStructType.pwritewerte
                     Dim SQLConnC As SqlConnection
@@ -309,9 +309,9 @@ Partial Public Class SQLDBHandlingSQLServer
             myDKx = Nothing
             Return
         Catch ex As Exception
-            ' Errors are always logged and never rethrown, whatever GenerateExOutput holds.
+            ' Errors are always logged and then rethrown, whatever GenerateExOutput holds.
             LogError(ex, True, False)
-            Return
+            Throw
         Finally
             ReleaseSQLObjects(Nothing, mycmd, Nothing)
         End Try

@@ -143,6 +143,7 @@ Partial Public Class SQLDBHandlingFirebird
             If GenerateExOutput Then
                 LogExOutputFromDBStackExecute(ex, sName, wert, datum, DBStackStructType.doLastValue)
             End If
+            Throw
         Finally
             Dim fbconn As FbConnection = Nothing
             Dim readcommand As FbCommand = Nothing, readreader As FbDataReader = Nothing
