@@ -226,9 +226,9 @@ Partial Public Class SQLDBHandlingFirebird
                     Return dtAll
             End Select
             objFBCommand.CommandText += " WHERE refID=@ID"
-            ' The bounds are inserted as text from DateTime.ToString(), so they take the current
-            ' culture's format.
-            objFBCommand.CommandText += " AND (Datum BETWEEN '" & Von.ToString() & "' AND '" & Bis.ToString() & "') ORDER BY DATUM ASC"
+            ' The bounds are inserted as text in an invariant format, so the current culture does
+            ' not change how they are read.
+            objFBCommand.CommandText += " AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture) & "') ORDER BY DATUM ASC"
 
             objFBCommand.Parameters.Clear()
             objFBCommand.Parameters.AddWithValue("@ID", ID)
@@ -278,16 +278,16 @@ Partial Public Class SQLDBHandlingFirebird
                 Case clsDataKonfig.DataKonfigTyp._Integer
                     ' The decimal point becomes a comma in the text output. With Wert 12345 and
                     ' getDez 2, the line ends in "123,450000".
-                    objFBcommand.CommandText += " " & lppre & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',') AS Wert) as Txt FROM TDataWerteInt"
+                    objFBcommand.CommandText += " " & lppre & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',')) as Txt FROM TDataWerteInt"
                 Case clsDataKonfig.DataKonfigTyp._Bool
-                    objFBcommand.CommandText += " " & lppre & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',') AS Wert) as Txt  FROM TDataWerteBool"
+                    objFBcommand.CommandText += " " & lppre & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',')) as Txt  FROM TDataWerteBool"
                 Case clsDataKonfig.DataKonfigTyp._Numeric
                     objFBcommand.CommandText += " " & lppre & "REPLACE(Wert,'.',',') as Txt  FROM TDataWerteNumeric"
                 Case clsDataKonfig.DataKonfigTyp._String
                     objFBcommand.CommandText += " " & lppre & "Wert as Txt FROM TDataWerteText"
             End Select
             objFBcommand.CommandText += " WHERE refID=@ID"
-            objFBcommand.CommandText += " AND (Datum BETWEEN '" & Von.ToString() & "' AND '" & Bis.ToString() & "') ORDER BY DATUM ASC"
+            objFBcommand.CommandText += " AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture) & "') ORDER BY DATUM ASC"
 
             objFBcommand.Parameters.Clear()
             objFBcommand.Parameters.AddWithValue("@ID", ID)
@@ -441,7 +441,7 @@ Partial Public Class SQLDBHandlingFirebird
                     ' non-NULL and every line keeps the same number of columns.
                     lppre &= "||';'||REPLACE(COALESCE(Wert" & j & ",' '),'.',',')"
                     lpfcte &= ", T" & j & ".Datum as Datum" & j & ", T" & j & ".Wert as Wert" & j & ""
-                    lpfctefrom &= " FULL OUTER JOIN (SELECT * FROM " & lptable & " WHERE refID=" & id & " AND (Datum BETWEEN '" & Von.ToString() & "' AND '" & Bis.ToString() & "') ORDER BY Datum asc) T" & j & ""
+                    lpfctefrom &= " FULL OUTER JOIN (SELECT * FROM " & lptable & " WHERE refID=" & id & " AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture) & "') ORDER BY Datum asc) T" & j & ""
                     lpfctewhere &= " ON T0.Datum=T" & j & ".Datum"
                     ' First throws when no cached entry has this ID. The error is caught and
                     ' logged, and the header built so far is returned without data.
@@ -449,7 +449,7 @@ Partial Public Class SQLDBHandlingFirebird
                 Else
                     lppre &= lsConvDatum & "||';'||REPLACE(COALESCE(Wert" & j & ",' '),'.',',')"
                     lpfcte &= "T" & j & ".Datum as Datum" & j & ", T" & j & ".Wert as Wert" & j & ""
-                    lpfctefrom &= "(SELECT * FROM " & lptable & " WHERE refID=" & id & " AND (Datum BETWEEN '" & Von.ToString() & "' AND '" & Bis.ToString() & "') ORDER BY Datum asc) T" & j
+                    lpfctefrom &= "(SELECT * FROM " & lptable & " WHERE refID=" & id & " AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture) & "') ORDER BY Datum asc) T" & j
                     ret = "Datum;" & _newDataConfigCache.Values.First(Function(x) x.ID = id).sName
                 End If
 

@@ -297,7 +297,7 @@ Partial Public Class SQLDBHandlingSQLServer
             pCommand.CommandText = "SELECT"
 
             If TOP > 0 Then
-                pCommand.CommandText += " FIRST @TOPN"
+                pCommand.CommandText += " TOP (@TOPN)"
             End If
 
             Select Case getValueTypDataKonfigFromID(ID)
@@ -366,6 +366,8 @@ Partial Public Class SQLDBHandlingSQLServer
             LogError(ex, True, False)
         End Try
 
+        ReleaseSQLObjects(pCommand.Connection, pCommand, pReader)
+
         If Not IsNothing(pCommand) Then
             pCommand.Dispose()
             pCommand = Nothing
@@ -396,7 +398,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 Case clsDataKonfig.DataKonfigTyp._Integer
                     ' Wert2 is the stored integer divided by 10 to the power getDez(ID), cast to
                     ' numeric(18,6). The exponent is written into the statement text.
-                    pCommand.CommandText += " " & selectString & ",CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
+                    pCommand.CommandText += " " & selectString & ",CAST(Wert / POWER(CAST(10 AS float), " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
                 Case clsDataKonfig.DataKonfigTyp._Bool
                     pCommand.CommandText += " " & selectString & ",CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
                 Case clsDataKonfig.DataKonfigTyp._Numeric
@@ -487,15 +489,15 @@ Partial Public Class SQLDBHandlingSQLServer
         Try
             pCommand.CommandText = "SELECT"
 
-            selectString = "refID||';'||DATUM||';'||"
+            selectString = "CAST(refID AS varchar(20))+';'+CONVERT(varchar(23),DATUM,121)+';'+"
 
             ' Each line is refID, Datum and value joined by semicolons, with the decimal point in
             ' numeric values replaced by a comma.
             Select Case getValueTypDataKonfigFromID(ID)
                 Case clsDataKonfig.DataKonfigTyp._Integer
-                    pCommand.CommandText += " " & selectString & "(REPLACE(CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)),'.',',') AS Wert) as Txt FROM TDataWerteInt"
+                    pCommand.CommandText += " " & selectString & "(REPLACE(CAST(Wert / POWER(CAST(10 AS float), " & getDez(ID) & ") as numeric(18,6)),'.',',')) as Txt FROM TDataWerteInt"
                 Case clsDataKonfig.DataKonfigTyp._Bool
-                    pCommand.CommandText += " " & selectString & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',') AS Wert) as Txt  FROM TDataWerteBool"
+                    pCommand.CommandText += " " & selectString & "(REPLACE(CAST(Wert as numeric(18,6)),'.',',')) as Txt  FROM TDataWerteBool"
                 Case clsDataKonfig.DataKonfigTyp._Numeric
                     pCommand.CommandText += " " & selectString & "REPLACE(Wert,'.',',') as Txt  FROM TDataWerteNumeric"
                 Case clsDataKonfig.DataKonfigTyp._String

@@ -25,10 +25,10 @@ Partial Class SQLDBHandlingSQLServer
 			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.HistoryConnection)
 			SQLcmd.CommandText = "SELECT"
 
-			' The FIRST clause and the @TOPN parameter are added under the same condition, so the
+			' The TOP clause and the @TOPN parameter are added under the same condition, so the
 			' command never has one without the other.
 			If TOP > 0 Then
-				SQLcmd.CommandText &= " FIRST @TOPN"
+				SQLcmd.CommandText &= " TOP (@TOPN)"
 			End If
 
 			Select Case TypeOfvalue
@@ -115,14 +115,14 @@ Partial Class SQLDBHandlingSQLServer
 
 			Dim timestring As String = ""
 
-			' Builds COALESCE(Datum0,Datum1,...,' '). This gives a row a date even when only a
-			' joined table has a value at that time.
+			' Builds COALESCE(Datum0,Datum1,...,' '), each Datum converted to text (style 121). This
+			' gives a row a date even when only a joined table has a value at that time.
 			For Each ID As Long In IDs
 				index += 1
 				If timestring = "" Then
-					timestring = "COALESCE(Datum" & index & ""
+					timestring = "COALESCE(CONVERT(varchar(23),Datum" & index & ",121)"
 				Else
-					timestring &= ",Datum" & index & ""
+					timestring &= ",CONVERT(varchar(23),Datum" & index & ",121)"
 				End If
 			Next
 
@@ -147,17 +147,17 @@ Partial Class SQLDBHandlingSQLServer
 				' Index 0 is the base table and starts the header. Every other index adds a FULL
 				' OUTER JOIN and appends its name to the header.
 				If index <> 0 Then
-					selectString &= "||';'||REPLACE(COALESCE(Wert" & index & ",' '),'.',',')"
+					selectString &= "+';'+REPLACE(COALESCE(Wert" & index & ",' '),'.',',')"
 					joinString &= ", T" & index & ".Datum as Datum" & index & ", T" & index & ".Wert as Wert" & index & ""
-					joinStringEnd &= " FULL OUTER JOIN (SELECT * FROM " & tableName & " WHERE refID=" & ID & " AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') ORDER BY Datum asc) T" & index & ""
+					joinStringEnd &= " FULL OUTER JOIN (SELECT * FROM " & tableName & " WHERE refID=" & ID & " AND (Datum BETWEEN @Von AND @Bis) ORDER BY Datum asc) T" & index & ""
 					onString &= " ON T0.Datum=T" & index & ".Datum"
 					' First throws when the ID is not in the cache. The Catch then logs the error
 					' and returns the text built so far.
 					LoadAllWerteByDataKonfigAndREALTimeIntoDataTable &= ";" & _newDataConfigCache.Values.First(Function(x) x.ID = ID).sName & ""
 				Else
-					selectString &= timestring & "||';'||REPLACE(COALESCE(Wert" & index & ",' '),'.',',')"
+					selectString &= timestring & "+';'+REPLACE(COALESCE(Wert" & index & ",' '),'.',',')"
 					joinString &= "T" & index & ".Datum as Datum" & index & ", T" & index & ".Wert as Wert" & index & ""
-					joinStringEnd &= "(SELECT * FROM " & tableName & " WHERE refID=" & ID & " AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') ORDER BY Datum asc) T" & index
+					joinStringEnd &= "(SELECT * FROM " & tableName & " WHERE refID=" & ID & " AND (Datum BETWEEN @Von AND @Bis) ORDER BY Datum asc) T" & index
 					LoadAllWerteByDataKonfigAndREALTimeIntoDataTable = "Datum;" & _newDataConfigCache.Values.First(Function(x) x.ID = ID).sName & ""
 				End If
 			Next
@@ -168,6 +168,8 @@ Partial Class SQLDBHandlingSQLServer
 			orderStringEnd &= ")"
 
 			SQLcmd.CommandText = selectString & joinString & joinStringEnd & onString & orderStringEnd
+			SQLcmd.Parameters.Add("@Von", SqlDbType.DateTime2).Value = Von
+			SQLcmd.Parameters.Add("@Bis", SqlDbType.DateTime2).Value = Bis
 
 			_DataReader = SQLcmd.ExecuteReader
 
@@ -203,7 +205,7 @@ Partial Class SQLDBHandlingSQLServer
 				sqlCmd &= "SELECT SUM(Wert) as Wertsumme, EXTRACT(HOUR FROM Datum) AS Stunde, EXTRACT(WEEKDAY FROM Datum) AS Wochentag "
 				sqlCmd &= "FROM TDataWerteNumeric "
 				sqlCmd &= "WHERE refID=@ID "
-				sqlCmd &= "AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+				sqlCmd &= "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd'T'HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd'T'HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "') "
 				sqlCmd &= "GROUP BY Wochentag, Stunde "
 				sqlCmd &= "ORDER BY Wochentag, Stunde "
 
@@ -218,7 +220,7 @@ Partial Class SQLDBHandlingSQLServer
 				' WEEKDAY 0 is Sunday and 6 is Saturday. These results are tagged 0 for Sunday, 1
 				' for Monday to Friday, and 2 for Saturday.
 				sqlCmd &= "AND EXTRACT(WEEKDAY FROM Datum) = 0 "
-				sqlCmd &= "AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+				sqlCmd &= "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd'T'HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd'T'HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "') "
 				sqlCmd &= "GROUP BY Wochentag, Stunde "
 				sqlCmd &= "ORDER BY Wochentag, Stunde "
 
@@ -266,7 +268,7 @@ Partial Class SQLDBHandlingSQLServer
 				sqlCmd &= "FROM TDataWerteNumeric "
 				sqlCmd &= "WHERE refID=@ID "
 				sqlCmd &= "AND EXTRACT(WEEKDAY FROM Datum) = 6 "
-				sqlCmd &= "AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+				sqlCmd &= "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd'T'HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd'T'HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "') "
 				sqlCmd &= "GROUP BY Wochentag, Stunde "
 				sqlCmd &= "ORDER BY Wochentag, Stunde "
 
@@ -286,7 +288,7 @@ Partial Class SQLDBHandlingSQLServer
 				sqlCmd &= "Select  SUM(Wert) As Wertsumme, EXTRACT(HOUR FROM Datum) As Stunde "
 				sqlCmd &= "From TDataWerteNumeric "
 				sqlCmd &= "WHERE refID=@ID "
-				sqlCmd &= "AND (Datum BETWEEN '" & Von.ToString & "' AND '" & Bis.ToString & "') "
+				sqlCmd &= "AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd'T'HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd'T'HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "') "
 				sqlCmd &= "Group By Stunde "
 				sqlCmd &= "Order By Stunde "
 
@@ -349,14 +351,11 @@ Partial Class SQLDBHandlingSQLServer
 			LoadDataKonfigByDatum = From x In LoadDataKonfig().Values Where x.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Or x.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
 
 			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.HistoryConnection)
-			SQLcmd.CommandText = "SELECT * FROM TDATAWERTENUMERIC WHERE Datum=@Datum AND refid in @IDS"
+			Dim idList As String = String.Join(",", LoadDataKonfigByDatum.Select(Function(x) x.ID))
+			If idList = "" Then idList = "NULL"
+			SQLcmd.CommandText = "SELECT * FROM TDATAWERTENUMERIC WHERE Datum=@Datum AND refid in (" & idList & ")"
 			SQLcmd.Parameters.Clear()
 			SQLcmd.Parameters.AddWithValue("@Datum", _datum)
-			Dim myParam As New FirebirdSql.Data.FirebirdClient.FbParameter
-			myParam.FbDbType = FirebirdSql.Data.FirebirdClient.FbDbType.Array
-			myParam.Value = LoadDataKonfigByDatum.Select(Function(x) x.ID).ToArray
-			myParam.ParameterName = "@IDS"
-			SQLcmd.Parameters.Add(myParam)
 
 			_DataReader1 = SQLcmd.ExecuteReader
 
@@ -369,8 +368,9 @@ Partial Class SQLDBHandlingSQLServer
 				End If
 			Loop
 
-			' The command and its parameters are reused; only the table changes.
-			SQLcmd.CommandText = "SELECT * FROM TDataWerteInt WHERE Datum=@Datum AND refid in @IDS"
+			' The command, its @Datum parameter and the ID list are reused; only the table changes.
+			_DataReader1.Close()
+			SQLcmd.CommandText = "SELECT * FROM TDataWerteInt WHERE Datum=@Datum AND refid in (" & idList & ")"
 
 			_DataReader1 = SQLcmd.ExecuteReader
 
