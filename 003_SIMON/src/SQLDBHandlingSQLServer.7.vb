@@ -355,6 +355,7 @@ Partial Public Class SQLDBHandlingSQLServer
         ' A fresh list is assigned before reading, so an instance with no block rows ends up with
         ' an empty list rather than Nothing.
         mycnf.ReadBlock = New List(Of clsConfigBeckhoffBlock)
+        myReader.Close()
         myCMD.CommandText = "SELECT * FROM TConfigBeckhoffRBlocks WHERE refsname=@refsname"
         myCMD.Parameters.Clear()
         myCMD.Parameters.AddWithValue("@refsname", mycnf.sName)
@@ -369,6 +370,7 @@ Partial Public Class SQLDBHandlingSQLServer
         End While
 
         mycnf.WriteBlock = New List(Of clsConfigBeckhoffBlock)
+        myReader.Close()
         myCMD.CommandText = "SELECT * FROM TConfigBeckhoffWBlocks WHERE refsname=@refsname"
         myCMD.Parameters.Clear()
         myCMD.Parameters.AddWithValue("@refsname", mycnf.sName)
