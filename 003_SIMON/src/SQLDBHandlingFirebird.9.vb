@@ -91,7 +91,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmd.Parameters.Add("@bez", FbDbType.VarChar)
             cmd.Parameters.Add("@sName", FbDbType.VarChar)
             cmd.Parameters.Add("@Dezimalen", FbDbType.Integer)
-            cmd.Parameters.Add("@Einheit", FbDbType.Integer)
+            cmd.Parameters.Add("@Einheit", FbDbType.VarChar)
             cmd.Parameters.Add("@valuetyp", FbDbType.Integer)
             cmd.Parameters.Add("@history", FbDbType.Integer)
             cmd.Parameters.Add("@MaxHistoryCount", FbDbType.Integer)
@@ -168,7 +168,7 @@ Partial Public Class SQLDBHandlingFirebird
             cmd.Parameters.Add("@bez", FbDbType.VarChar)
             cmd.Parameters.Add("@sName", FbDbType.VarChar)
             cmd.Parameters.Add("@Dezimalen", FbDbType.Integer)
-            cmd.Parameters.Add("@Einheit", FbDbType.Integer)
+            cmd.Parameters.Add("@Einheit", FbDbType.VarChar)
             cmd.Parameters.Add("@valuetyp", FbDbType.Integer)
             cmd.Parameters.Add("@lastvaluebool", FbDbType.Integer)
             cmd.Parameters.Add("@lastvalueint", FbDbType.Integer)
@@ -193,7 +193,7 @@ Partial Public Class SQLDBHandlingFirebird
                 If dk.ID = 0 Then
                     cmd.CommandText = "INSERT INTO TDataKonfig (bez,sName,Dezimalen,Einheit,valuetyp,lastvaluebool,lastvalueint,lastvaluenumeric,lastvaluetext,lastvalueupdate,history,MaxHistoryCount,FilterOUT,onlyOnChange,time2change,onlyOnChangeLevel,IgnoreValues,RouterTargetNetwork,Revisionssicher,TimeperiodHistory,VIEWERVARIABLE) VALUES (@bez,@sName,@Dezimalen,@Einheit,@valuetyp,@lastvaluebool,@lastvalueint,@lastvaluenumeric,@lastvaluetext,@lastvalueupdate,@history,@MaxHistoryCount,@FilterOUT,@onlyOnChange,@time2change,@onlyOnChangeLevel,@IgnoreValues,@RouterTargetNetwork,@Revisionssicher,@TimeperiodHistory,@VIEWERVARIABLE)"        'Create Record
                 Else
-                    cmd.CommandText = "UPDATE TDataKonfig SET bez=@bez,sName=@sName,Dezimalen=@Dezimalen,Einheit=@Einheit,valuetyp=@valuetyp,lastvaluebool=@lastvaluebool,lastvalueint=@lastvalueint,lastvaluenumeric=@lastvaluenumeric,lastvaluetext=@lastvaluetext,lastvalueupdate=@lastvalueupdate,history=@history,MaxHistoryCount=@MaxHistoryCount,FilterOUT=@FilterOUT,onlyOnChange=@onlyOnChange,time2change=@time2change,onlyOnChangeLevel=@onlyOnChangeLevel,RouterTargetNetwork=@RouterTargetNetwork,Revisionssicher=@Revisionssicher,TimeperiodHistory=@TimeperiodHistory,VIEWERVARIABLE=@VIEWERVARIABLE WHERE sName=@sName"        'Update Record
+                    cmd.CommandText = "UPDATE TDataKonfig SET bez=@bez,sName=@sName,Dezimalen=@Dezimalen,Einheit=@Einheit,valuetyp=@valuetyp,lastvaluebool=@lastvaluebool,lastvalueint=@lastvalueint,lastvaluenumeric=@lastvaluenumeric,lastvaluetext=@lastvaluetext,lastvalueupdate=@lastvalueupdate,history=@history,MaxHistoryCount=@MaxHistoryCount,FilterOUT=@FilterOUT,onlyOnChange=@onlyOnChange,time2change=@time2change,onlyOnChangeLevel=@onlyOnChangeLevel,IgnoreValues=@IgnoreValues,RouterTargetNetwork=@RouterTargetNetwork,Revisionssicher=@Revisionssicher,TimeperiodHistory=@TimeperiodHistory,VIEWERVARIABLE=@VIEWERVARIABLE WHERE sName=@sName"        'Update Record
                 End If
 
                 cmd.Parameters("@bez").Value = dk.bez

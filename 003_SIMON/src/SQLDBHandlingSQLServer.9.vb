@@ -179,19 +179,19 @@ Partial Public Class SQLDBHandlingSQLServer
             ' Each parameter is declared once with a fixed type. Only its Value changes per entry.
             With sqlcmd
                 .Parameters.Clear()
-                .Parameters.Add("@bez", SqlDbType.SmallInt)
-                .Parameters.Add("@sName", SqlDbType.SmallInt)
+                .Parameters.Add("@bez", SqlDbType.NVarChar)
+                .Parameters.Add("@sName", SqlDbType.NVarChar)
                 .Parameters.Add("@Dezimalen", SqlDbType.NChar)
                 .Parameters.Add("@Einheit", SqlDbType.NChar)
                 .Parameters.Add("@valuetyp", SqlDbType.NChar)
                 .Parameters.Add("@history", SqlDbType.NChar)
                 .Parameters.Add("@MaxHistoryCount", SqlDbType.NChar)
-                .Parameters.Add("@IgnoreValues", SqlDbType.SmallInt)
-                .Parameters.Add("@RouterTargetNetwork", SqlDbType.SmallInt)
+                .Parameters.Add("@IgnoreValues", SqlDbType.NVarChar)
+                .Parameters.Add("@RouterTargetNetwork", SqlDbType.NVarChar)
                 .Parameters.Add("@Revisionssicher", SqlDbType.NChar)
                 .Parameters.Add("@TimeperiodHistory", SqlDbType.NChar)
                 .Parameters.Add("@VIEWERVARIABLE", SqlDbType.NChar)
-                .Parameters.Add("@ID", SqlDbType.Binary)
+                .Parameters.Add("@ID", SqlDbType.Int)
             End With
 
             For Each DK In DKList
@@ -262,15 +262,15 @@ Partial Public Class SQLDBHandlingSQLServer
 
             With sqlcmd
                 .Parameters.Clear()
-                .Parameters.Add("@bez", SqlDbType.SmallInt)
-                .Parameters.Add("@sName", SqlDbType.SmallInt)
+                .Parameters.Add("@bez", SqlDbType.NVarChar)
+                .Parameters.Add("@sName", SqlDbType.NVarChar)
                 .Parameters.Add("@Dezimalen", SqlDbType.NChar)
                 .Parameters.Add("@Einheit", SqlDbType.NChar)
                 .Parameters.Add("@valuetyp", SqlDbType.NChar)
                 .Parameters.Add("@lastvaluebool", SqlDbType.NChar)
                 .Parameters.Add("@lastvalueint", SqlDbType.NChar)
-                .Parameters.Add("@lastvaluenumeric", SqlDbType.Image)
-                .Parameters.Add("@lastvaluetext", SqlDbType.SmallInt)
+                .Parameters.Add("@lastvaluenumeric", SqlDbType.Float)
+                .Parameters.Add("@lastvaluetext", SqlDbType.NVarChar)
                 .Parameters.Add("@lastvalueupdate", SqlDbType.SmallDateTime)
                 .Parameters.Add("@history", SqlDbType.NChar)
                 .Parameters.Add("@MaxHistoryCount", SqlDbType.NChar)
@@ -278,12 +278,12 @@ Partial Public Class SQLDBHandlingSQLServer
                 .Parameters.Add("@onlyOnChange", SqlDbType.NChar)
                 .Parameters.Add("@time2change", SqlDbType.NChar)
                 .Parameters.Add("@onlyOnChangeLevel", SqlDbType.NChar)
-                .Parameters.Add("@IgnoreValues", SqlDbType.SmallInt)
-                .Parameters.Add("@RouterTargetNetwork", SqlDbType.SmallInt)
+                .Parameters.Add("@IgnoreValues", SqlDbType.NVarChar)
+                .Parameters.Add("@RouterTargetNetwork", SqlDbType.NVarChar)
                 .Parameters.Add("@Revisionssicher", SqlDbType.NChar)
                 .Parameters.Add("@TimeperiodHistory", SqlDbType.NChar)
                 .Parameters.Add("@VIEWERVARIABLE", SqlDbType.NChar)
-                .Parameters.Add("@ID", SqlDbType.Binary)
+                .Parameters.Add("@ID", SqlDbType.Int)
             End With
 
             For Each DK In DKList
@@ -292,7 +292,7 @@ Partial Public Class SQLDBHandlingSQLServer
                 Else
                     ' Rows are matched on sName, so every row with that name is overwritten. The
                     ' ID is not part of the condition.
-                    sqlcmd.CommandText = "UPDATE TDataKonfig SET bez=@bez,sName=@sName,Dezimalen=@Dezimalen,Einheit=@Einheit,valuetyp=@valuetyp,lastvaluebool=@lastvaluebool,lastvalueint=@lastvalueint,lastvaluenumeric=@lastvaluenumeric,lastvaluetext=@lastvaluetext,lastvalueupdate=@lastvalueupdate,history=@history,MaxHistoryCount=@MaxHistoryCount,FilterOUT=@FilterOUT,onlyOnChange=@onlyOnChange,time2change=@time2change,onlyOnChangeLevel=@onlyOnChangeLevel,RouterTargetNetwork=@RouterTargetNetwork,Revisionssicher=@Revisionssicher,TimeperiodHistory=@TimeperiodHistory,VIEWERVARIABLE=@VIEWERVARIABLE WHERE sName=@sName"
+                    sqlcmd.CommandText = "UPDATE TDataKonfig SET bez=@bez,sName=@sName,Dezimalen=@Dezimalen,Einheit=@Einheit,valuetyp=@valuetyp,lastvaluebool=@lastvaluebool,lastvalueint=@lastvalueint,lastvaluenumeric=@lastvaluenumeric,lastvaluetext=@lastvaluetext,lastvalueupdate=@lastvalueupdate,history=@history,MaxHistoryCount=@MaxHistoryCount,FilterOUT=@FilterOUT,onlyOnChange=@onlyOnChange,time2change=@time2change,onlyOnChangeLevel=@onlyOnChangeLevel,IgnoreValues=@IgnoreValues,RouterTargetNetwork=@RouterTargetNetwork,Revisionssicher=@Revisionssicher,TimeperiodHistory=@TimeperiodHistory,VIEWERVARIABLE=@VIEWERVARIABLE WHERE sName=@sName"
                 End If
 
                 sqlcmd.Parameters("@bez").Value = DK.bez
