@@ -120,14 +120,14 @@ Partial Public Class SQLDBHandlingSQLServer
         Dim SQLcmd As New SqlCommand
         Dim Reader As SqlDataReader = Nothing
         Try
-            SQLcmd.CommandText = "SELECT List(datum||'$'||wert, '#') AS ResultString"
+            SQLcmd.CommandText = "SELECT STRING_AGG(CONVERT(varchar(24),CAST(datum AS datetime2(4)),121)+'$'+CONVERT(varchar(max),Wert2),'#') AS ResultString FROM (SELECT datum"
             Dim repairStr As String = ""
 
             Select Case getValueTypDataKonfigFromID(ID)
                 Case clsDataKonfig.DataKonfigTyp._Integer
                     ' INT values are stored scaled by 10^getDez; Wert 1234 with 2 decimals gives
                     ' 12.34.
-                    SQLcmd.CommandText &= " " & repairStr & ",CAST(Wert / POWER(10, " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
+                    SQLcmd.CommandText &= " " & repairStr & ",CAST(Wert / POWER(CAST(10 AS float), " & getDez(ID) & ") as numeric(18,6)) AS Wert2 FROM TDataWerteInt"
                 Case clsDataKonfig.DataKonfigTyp._Bool
                     SQLcmd.CommandText &= " " & repairStr & ",CAST(Wert as numeric(18,6)) AS Wert2 FROM TDataWerteBool"
                 Case clsDataKonfig.DataKonfigTyp._Numeric
@@ -136,9 +136,12 @@ Partial Public Class SQLDBHandlingSQLServer
                     SQLcmd.CommandText &= " " & repairStr & ",Wert as Wert2 FROM TDataWerteText"
             End Select
             SQLcmd.CommandText &= " WHERE refID=@ID"
+            SQLcmd.CommandText &= " AND (Datum BETWEEN @von AND @bis)) AS t"
 
             SQLcmd.Parameters.Clear()
             SQLcmd.Parameters.AddWithValue("@ID", ID)
+            SQLcmd.Parameters.Add("@von", SqlDbType.DateTime2).Value = Von
+            SQLcmd.Parameters.Add("@bis", SqlDbType.DateTime2).Value = Bis
             SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.HistoryConnection)
             Reader = SQLcmd.ExecuteReader
             getValueTypDataKonfigFromID(ID)
