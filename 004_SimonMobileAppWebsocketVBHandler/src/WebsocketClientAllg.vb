@@ -301,7 +301,7 @@ Public MustInherit Class WebsocketClientAllg
             ' "lostConnectionwith". That reason passes its filter even though sender is Nothing.
             WebsocketClient_ConnectionClose(Nothing, New WebSockets.Events.ConnectionCloseEventArgs(WebSockets.Common.WebSocketCloseCode.GoingAway, "lostConnectionwithoutex"))
         Catch ex As Exception
-            LogError(New Exception("After OpenBlocking with error"))
+            LogError(New Exception("After OpenBlocking with error", ex))
             WebsocketClient_ConnectionClose(Nothing, New WebSockets.Events.ConnectionCloseEventArgs(WebSockets.Common.WebSocketCloseCode.GoingAway, "lostConnectionwithex"))
         End Try
 

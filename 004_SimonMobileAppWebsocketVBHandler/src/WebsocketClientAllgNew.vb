@@ -181,7 +181,7 @@ Public MustInherit Class WebsocketClientAllgNew
             AddHandler MyClient.ConnectionClosed, AddressOf WebsocketClient_ConnectionClosed
             MyClient.OpenBlocking(targetUri, _Network, _IsHost, False, "", "", "*")
         Catch ex As Exception
-            LogError(New Exception("After OpenBlocking with error"))
+            LogError(New Exception("After OpenBlocking with error", ex))
         End Try
     End Sub
 
