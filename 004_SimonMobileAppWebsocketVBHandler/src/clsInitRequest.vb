@@ -105,8 +105,8 @@ Public Class clsInitRequest
     End Sub
 
     Private Sub WebsocketReceivedHandler(sender As Object, e As WebSockets.Events.TextFrameEventArgs)
-        _WebsocketAnswerText = DirectCast(e, WebSockets.Events.TextFrameEventArgs).Text
-        Dim aResult As JObject = JsonConvert.DeserializeObject(_WebsocketAnswerText)
+        Dim aText As String = DirectCast(e, WebSockets.Events.TextFrameEventArgs).Text
+        Dim aResult As JObject = JsonConvert.DeserializeObject(aText)
         Dim aMessageValue = aResult.GetValue("m")
         ' Frames without an "m" field are ignored.
         If aMessageValue Is Nothing Then
@@ -125,6 +125,7 @@ Public Class clsInitRequest
         SyncLock _RequestLock
             If _TimeoutHasHappened Then Return
             If _Token.IsCancellationRequested Then Return
+            _WebsocketAnswerText = aText
             _WebsocketAnswerItem = aResult
             _WebsocketAnswerWasReceived = True
             _ResetEvent.Set()
@@ -154,6 +155,7 @@ Public Class clsInitRequest
         If _Progress IsNot Nothing Then
             _Progress.Report(message)
         End If
+        RaiseEvent StatusMessage(Me, message)
     End Sub
     Public Sub LogError(ex As Exception)
         _Logger?.LogError(ex)
