@@ -408,14 +408,14 @@ Public MustInherit Class clsWebsocketHandlerBase
     ''' <remarks></remarks>
     Private Shared Sub SetLastValueUpdate(outDK As clsDataKonfig, splittedValues() As String)
 
-        ' The timestamp is read only from index 2. If it is missing or does not convert, the
+        ' The timestamp is read only from the last element. If it is missing or does not convert, the
         ' current time is used.
         Dim hasDate As Boolean = splittedValues IsNot Nothing AndAlso splittedValues.Length >= 3
         Dim hasDateErrors As Boolean = False
         Dim outDate As Date?
 
         If hasDate Then
-            outDate = modExtensions.FromWebsocketToDateTime(splittedValues(2))
+            outDate = modExtensions.FromWebsocketToDateTime(splittedValues(splittedValues.Length - 1))
             If outDate Is Nothing Then hasDateErrors = True
 
         End If
