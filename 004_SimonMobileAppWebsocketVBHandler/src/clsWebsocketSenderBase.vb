@@ -127,58 +127,62 @@ Public MustInherit Class clsWebsocketSenderBase
                 ' TokenSignaled is set only by the timeout. An answer arriving after that is
                 ' ignored, so it can neither mark success nor fill binaries once the wait has
                 ' ended.
-                If TokenSignaled = True Then Exit Sub
-                Select Case args.PropertyName
-                    Case "ReturnValue"
-                        ' On cancellation the wait is released but wasSuccessful stays False.
-                        If token.IsCancellationRequested Then
-                            progress?.Report("Received answer, but operation was cancelled")
-                            manualReset.Set()
-                            Exit Sub
-                        End If
-                        progress?.Report("Received answer")
-                        ' This is set before the type check below, so an answer that is Nothing or
-                        ' not a List(Of clsBilder) still returns True without copying any
-                        ' binaries.
-                        wasSuccessful = True
-                        Try
-                            Dim workingobject As Object = cb.ReturnValue
-                            If workingobject Is Nothing OrElse TypeOf workingobject IsNot List(Of clsBilder) Then
+                SyncLock os
+                    If TokenSignaled = True Then Exit Sub
+                    Select Case args.PropertyName
+                        Case "ReturnValue"
+                            ' On cancellation the wait is released but wasSuccessful stays False.
+                            If token.IsCancellationRequested Then
+                                progress?.Report("Received answer, but operation was cancelled")
+                                manualReset.Set()
                                 Exit Sub
                             End If
-                            Dim bilderlist As List(Of clsBilder) = workingobject
-                            For Each bild In bilderlist
-                                ' Returned images are matched by ID. Unknown IDs are skipped, and
-                                ' if images holds duplicate IDs only the first match gets the
-                                ' binary.
-                                Dim curbild As clsBilder = (From x As clsBilder In images
-                                                            Where x.ID = bild.ID).FirstOrDefault
-                                If curbild IsNot Nothing Then
-                                    curbild.Binary = bild.Binary
+                            progress?.Report("Received answer")
+                            ' This is set before the type check below, so an answer that is Nothing or
+                            ' not a List(Of clsBilder) still returns True without copying any
+                            ' binaries.
+                            wasSuccessful = True
+                            Try
+                                Dim workingobject As Object = cb.ReturnValue
+                                If workingobject Is Nothing OrElse TypeOf workingobject IsNot List(Of clsBilder) Then
+                                    Exit Sub
                                 End If
-                            Next
-                        Finally
-                            ' The wait is released even when the answer is rejected or copying
-                            ' throws.
-                            manualReset.Set()
-                        End Try
-                End Select
+                                Dim bilderlist As List(Of clsBilder) = workingobject
+                                For Each bild In bilderlist
+                                    ' Returned images are matched by ID. Unknown IDs are skipped, and
+                                    ' if images holds duplicate IDs only the first match gets the
+                                    ' binary.
+                                    Dim curbild As clsBilder = (From x As clsBilder In images
+                                                                Where x.ID = bild.ID).FirstOrDefault
+                                    If curbild IsNot Nothing Then
+                                        curbild.Binary = bild.Binary
+                                    End If
+                                Next
+                            Finally
+                                ' The wait is released even when the answer is rejected or copying
+                                ' throws.
+                                manualReset.Set()
+                            End Try
+                    End Select
+                End SyncLock
             End Sub
 
         Dim TimerEventHandler As ElapsedEventHandler = _
             Sub(sender, e)
                 ' Once the answer has arrived, timer ticks do nothing.
-                If wasSuccessful Then Exit Sub
-                If token.IsCancellationRequested Then
-                    progress?.Report("Operation has been cancelled")
-                    manualReset.Set()
-                    Exit Sub
-                End If
-                If e.SignalTime >= WaitUntil Then
-                    TokenSignaled = True
-                    progress?.Report("Operation timed out")
-                    manualReset.Set()
-                End If
+                SyncLock os
+                    If wasSuccessful Then Exit Sub
+                    If token.IsCancellationRequested Then
+                        progress?.Report("Operation has been cancelled")
+                        manualReset.Set()
+                        Exit Sub
+                    End If
+                    If e.SignalTime >= WaitUntil Then
+                        TokenSignaled = True
+                        progress?.Report("Operation timed out")
+                        manualReset.Set()
+                    End If
+                End SyncLock
             End Sub
 
         Try

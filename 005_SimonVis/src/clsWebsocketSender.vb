@@ -60,65 +60,69 @@ Public Class clsWebsocketSender
             Sub(sender As Object, e As PropertyChangedEventArgs)
                 ' Once the timer has declared a timeout, a late answer is ignored and result stays
                 ' as it is.
-                If Not timedout Then
-                    ' Every early Exit Sub below still passes through the Finally block, so any
-                    ' ReturnValue change releases the waiting thread, even when the answer carries
-                    ' no data.
-                    Try
-                        If e.PropertyName.Equals("ReturnValue") Then
-                            cbFinished = True
+                SyncLock manualEvent
+                    If Not timedout Then
+                        ' Every early Exit Sub below still passes through the Finally block, so any
+                        ' ReturnValue change releases the waiting thread, even when the answer carries
+                        ' no data.
+                        Try
+                            If e.PropertyName.Equals("ReturnValue") Then
+                                cbFinished = True
 
-                            ' unregister myself
-                            RemoveHandler myCB.PropertyChanged, propertyChanged
-                            ' The handler unregisters itself on the first answer, so only one
-                            ' answer is ever taken into result.
-                            Dim removedCB As clsCallBackHandler = Nothing
-                            _Cache.CachedCallBacks.TryRemove(myCBID, removedCB)
+                                ' unregister myself
+                                RemoveHandler myCB.PropertyChanged, propertyChanged
+                                ' The handler unregisters itself on the first answer, so only one
+                                ' answer is ever taken into result.
+                                Dim removedCB As clsCallBackHandler = Nothing
+                                _Cache.CachedCallBacks.TryRemove(myCBID, removedCB)
 
-                            ' An empty Info ends the wait with an empty result.
-                            If String.IsNullOrWhiteSpace(myCB.Info) Then Exit Sub
+                                ' An empty Info ends the wait with an empty result.
+                                If String.IsNullOrWhiteSpace(myCB.Info) Then Exit Sub
 
-                            Dim infoString = String.Format(SiMon_Languages.Resources.received_answer_for_request, seriesDK, myCB.CallBackID)
-                            If _DebuggerVersion Then Logging.LogInfo(infoString)
+                                Dim infoString = String.Format(SiMon_Languages.Resources.received_answer_for_request, seriesDK, myCB.CallBackID)
+                                If _DebuggerVersion Then Logging.LogInfo(infoString)
 
-                            Dim entr As Object = myCB.ReturnValue
-                            ' Anything other than a ConcurrentQueue(Of clsValueDate) is treated as
-                            ' "no data" rather than an error.
-                            If entr Is Nothing OrElse Not TypeOf (entr) Is ConcurrentQueue(Of clsValueDate) Then Exit Sub
+                                Dim entr As Object = myCB.ReturnValue
+                                ' Anything other than a ConcurrentQueue(Of clsValueDate) is treated as
+                                ' "no data" rather than an error.
+                                If entr Is Nothing OrElse Not TypeOf (entr) Is ConcurrentQueue(Of clsValueDate) Then Exit Sub
 
-                            Dim values As ConcurrentQueue(Of clsValueDate) = DirectCast(myCB.ReturnValue, ConcurrentQueue(Of clsValueDate))
-                            If values Is Nothing OrElse values.IsEmpty Then
-                                Dim text = String.Format(SiMon_Languages.Resources.answer_for_request_of_dk, seriesDK)
-                                If _DebuggerVersion Then Logging.LogInfo(text)
-                                Exit Sub
+                                Dim values As ConcurrentQueue(Of clsValueDate) = DirectCast(myCB.ReturnValue, ConcurrentQueue(Of clsValueDate))
+                                If values Is Nothing OrElse values.IsEmpty Then
+                                    Dim text = String.Format(SiMon_Languages.Resources.answer_for_request_of_dk, seriesDK)
+                                    If _DebuggerVersion Then Logging.LogInfo(text)
+                                    Exit Sub
+                                End If
+                                result.AddRange(values)
                             End If
-                            result.AddRange(values)
-                        End If
-                    Finally
-                        ' trigger manual reset event
-                        manualEvent.Set()
-                    End Try
-                End If
+                        Finally
+                            ' trigger manual reset event
+                            manualEvent.Set()
+                        End Try
+                    End If
+                End SyncLock
             End Sub)
 
         'define timer for control of request timeout
         Dim elapsedHandler = New ElapsedEventHandler(
             Sub(sender As Object, e As ElapsedEventArgs)
                 'do checks here whether overall time is not exceeded and data is received. If not trigger event with error
-                If Not cbFinished Then
-                    ' Cancellation is only noticed here, on a timer tick, because the Wait below
-                    ' takes no token. It ends the wait within about a second without setting
-                    ' timedout.
-                    If token.IsCancellationRequested Then
-                        manualEvent.Set()
-                        Exit Sub
+                SyncLock manualEvent
+                    If Not cbFinished Then
+                        ' Cancellation is only noticed here, on a timer tick, because the Wait below
+                        ' takes no token. It ends the wait within about a second without setting
+                        ' timedout.
+                        If token.IsCancellationRequested Then
+                            manualEvent.Set()
+                            Exit Sub
+                        End If
+                        If Date.Compare(e.SignalTime, finishTime) >= 0 Then
+                            'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
+                            timedout = True
+                            manualEvent.Set()
+                        End If
                     End If
-                    If Date.Compare(e.SignalTime, finishTime) >= 0 Then
-                        'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
-                        timedout = True
-                        manualEvent.Set()
-                    End If
-                End If
+                End SyncLock
             End Sub)
 
         ' Ticks every 1000 ms on a thread-pool thread, which sets the granularity of both the
@@ -196,48 +200,52 @@ Public Class clsWebsocketSender
         propertyChanged = New PropertyChangedEventHandler(
             Sub(sender As Object, e As PropertyChangedEventArgs)
                 ' Late answers after a timeout are dropped, so result stays Nothing.
-                If Not timedout Then
-                    If e.PropertyName.Equals("ReturnValue") Then
-                        Try
-                            cbFinished = True
-                            If _DebuggerVersion Then Logging.LogInfo(SiMon_Languages.Resources.logging_some_information)
+                SyncLock manualEvent
+                    If Not timedout Then
+                        If e.PropertyName.Equals("ReturnValue") Then
+                            Try
+                                cbFinished = True
+                                If _DebuggerVersion Then Logging.LogInfo(SiMon_Languages.Resources.logging_some_information)
 
-                            Dim returnValueObject As Object = myCB.ReturnValue
-                            If returnValueObject Is Nothing OrElse Not TypeOf (returnValueObject) Is String Then Exit Sub
+                                Dim returnValueObject As Object = myCB.ReturnValue
+                                If returnValueObject Is Nothing OrElse Not TypeOf (returnValueObject) Is String Then Exit Sub
 
-                            Dim returnValue As String = CStr(returnValueObject)
-                            ' ignore the request if null or "nothing" was send from mobile app
-                            If String.IsNullOrWhiteSpace(returnValue) OrElse returnValue.Equals("nothing") Then Exit Sub
+                                Dim returnValue As String = CStr(returnValueObject)
+                                ' ignore the request if null or "nothing" was send from mobile app
+                                If String.IsNullOrWhiteSpace(returnValue) OrElse returnValue.Equals("nothing") Then Exit Sub
 
-                            result = returnValue
-                        Finally
-                            ' trigger manual reset event
-                            manualEvent.Set()
-                        End Try
+                                result = returnValue
+                            Finally
+                                ' trigger manual reset event
+                                manualEvent.Set()
+                            End Try
+                        End If
                     End If
-                End If
+                End SyncLock
             End Sub)
 
         'define timer for control of request timeout
         elapsedHandler = New ElapsedEventHandler(
         Sub(sender As Object, e As ElapsedEventArgs)
             'do checks here whether overall time is not exceeded and data is received. If not trigger event with error
-            If Not cbFinished Then
-                ' A tick that sees cancellation releases the wait. Wait(token) can also end it
-                ' directly.
-                If token.IsCancellationRequested Then
-                    manualEvent.Set()
-                    Exit Sub
-                End If
-                ' Deadline check. With the one-second timer, the real wait can exceed
-                ' waitingInterval by up to about a second.
-                If Date.Compare(e.SignalTime, finishTime) >= 0 Then
-                    'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
-                    timedout = True
-                    manualEvent.Set()
-                End If
+            SyncLock manualEvent
+                If Not cbFinished Then
+                    ' A tick that sees cancellation releases the wait. Wait(token) can also end it
+                    ' directly.
+                    If token.IsCancellationRequested Then
+                        manualEvent.Set()
+                        Exit Sub
+                    End If
+                    ' Deadline check. With the one-second timer, the real wait can exceed
+                    ' waitingInterval by up to about a second.
+                    If Date.Compare(e.SignalTime, finishTime) >= 0 Then
+                        'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
+                        timedout = True
+                        manualEvent.Set()
+                    End If
 
-            End If
+                End If
+            End SyncLock
         End Sub)
 
         Dim myTimer As New System.Timers.Timer(1000)
@@ -295,44 +303,48 @@ Public Class clsWebsocketSender
         ' Late answers after a timeout are dropped, so result stays Nothing.
         propertyChanged = New PropertyChangedEventHandler(
             Sub(sender As Object, e As PropertyChangedEventArgs)
-                If Not timedout Then
-                    If e.PropertyName.Equals("ReturnValue") Then
-                        Try
-                            cbFinished = True
-                            If _DebuggerVersion Then Logging.LogInfo(SiMon_Languages.Resources.logging_some_information)
+                SyncLock manualEvent
+                    If Not timedout Then
+                        If e.PropertyName.Equals("ReturnValue") Then
+                            Try
+                                cbFinished = True
+                                If _DebuggerVersion Then Logging.LogInfo(SiMon_Languages.Resources.logging_some_information)
 
-                            Dim returnValueObject As Object = myCB.ReturnValue
-                            If returnValueObject Is Nothing OrElse Not TypeOf (returnValueObject) Is String Then Exit Sub
+                                Dim returnValueObject As Object = myCB.ReturnValue
+                                If returnValueObject Is Nothing OrElse Not TypeOf (returnValueObject) Is String Then Exit Sub
 
-                            Dim returnValue As String = CStr(returnValueObject)
-                            ' ignore the request if null or "nothing" was send from mobile app
-                            If String.IsNullOrWhiteSpace(returnValue) OrElse returnValue.Equals("nothing") Then Exit Sub
+                                Dim returnValue As String = CStr(returnValueObject)
+                                ' ignore the request if null or "nothing" was send from mobile app
+                                If String.IsNullOrWhiteSpace(returnValue) OrElse returnValue.Equals("nothing") Then Exit Sub
 
-                            result = returnValue
-                        Finally
-                            ' trigger manual reset event
-                            manualEvent.Set()
-                        End Try
+                                result = returnValue
+                            Finally
+                                ' trigger manual reset event
+                                manualEvent.Set()
+                            End Try
+                        End If
                     End If
-                End If
+                End SyncLock
             End Sub)
 
         'define timer for control of request timeout
         elapsedHandler = New ElapsedEventHandler(
         Sub(sender As Object, e As ElapsedEventArgs)
             'do checks here whether overall time is not exceeded and data is received. If not trigger event with error
-            If Not cbFinished Then
-                If token.IsCancellationRequested Then
-                    manualEvent.Set()
-                    Exit Sub
-                End If
-                If Date.Compare(e.SignalTime, finishTime) >= 0 Then
-                    'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
-                    timedout = True
-                    manualEvent.Set()
-                End If
+            SyncLock manualEvent
+                If Not cbFinished Then
+                    If token.IsCancellationRequested Then
+                        manualEvent.Set()
+                        Exit Sub
+                    End If
+                    If Date.Compare(e.SignalTime, finishTime) >= 0 Then
+                        'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
+                        timedout = True
+                        manualEvent.Set()
+                    End If
 
-            End If
+                End If
+            End SyncLock
         End Sub)
 
         Dim myTimer As New System.Timers.Timer(1000)
@@ -391,45 +403,49 @@ Public Class clsWebsocketSender
 
         propertyChanged = New PropertyChangedEventHandler(
             Sub(sender As Object, e As PropertyChangedEventArgs)
-                If Not timedout Then
-                    If e.PropertyName.Equals("ReturnValue") Then
-                        Try
-                            cbFinished = True
-                            If _DebuggerVersion Then Logging.LogInfo(SiMon_Languages.Resources.log_information)
+                SyncLock manualEvent
+                    If Not timedout Then
+                        If e.PropertyName.Equals("ReturnValue") Then
+                            Try
+                                cbFinished = True
+                                If _DebuggerVersion Then Logging.LogInfo(SiMon_Languages.Resources.log_information)
 
-                            Dim returnValueObject As Object = myCB.ReturnValue
-                            ' Any enumerable of clsWertMig is accepted, not only one concrete
-                            ' collection type.
-                            If returnValueObject Is Nothing OrElse Not TypeOf (returnValueObject) Is IEnumerable(Of clsWertMig) Then Exit Sub
+                                Dim returnValueObject As Object = myCB.ReturnValue
+                                ' Any enumerable of clsWertMig is accepted, not only one concrete
+                                ' collection type.
+                                If returnValueObject Is Nothing OrElse Not TypeOf (returnValueObject) Is IEnumerable(Of clsWertMig) Then Exit Sub
 
-                            Dim returnValue As IEnumerable(Of clsWertMig) = DirectCast(returnValueObject, IEnumerable(Of clsWertMig))
-                            ' Appends the answer's items to result. A second answer would add to
-                            ' the same list, because this handler does not unregister itself.
-                            result.AddRange(returnValue)
-                        Finally
-                            ' trigger manual reset event
-                            manualEvent.Set()
-                        End Try
+                                Dim returnValue As IEnumerable(Of clsWertMig) = DirectCast(returnValueObject, IEnumerable(Of clsWertMig))
+                                ' Appends the answer's items to result. A second answer would add to
+                                ' the same list, because this handler does not unregister itself.
+                                result.AddRange(returnValue)
+                            Finally
+                                ' trigger manual reset event
+                                manualEvent.Set()
+                            End Try
+                        End If
                     End If
-                End If
+                End SyncLock
             End Sub)
 
         'define timer for control of request timeout
         elapsedHandler = New ElapsedEventHandler(
             Sub(sender As Object, e As ElapsedEventArgs)
                 'do checks here whether overall time is not exceeded and data is received. If not trigger event with error
-                If Not cbFinished Then
-                    If token.IsCancellationRequested Then
-                        manualEvent.Set()
-                        Exit Sub
-                    End If
-                    If Date.Compare(e.SignalTime, finishTime) >= 0 Then
-                        'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
-                        timedout = True
-                        manualEvent.Set()
-                    End If
+                SyncLock manualEvent
+                    If Not cbFinished Then
+                        If token.IsCancellationRequested Then
+                            manualEvent.Set()
+                            Exit Sub
+                        End If
+                        If Date.Compare(e.SignalTime, finishTime) >= 0 Then
+                            'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
+                            timedout = True
+                            manualEvent.Set()
+                        End If
 
-                End If
+                    End If
+                End SyncLock
             End Sub)
 
         Dim myTimer As New System.Timers.Timer(1000)
@@ -492,43 +508,47 @@ Public Class clsWebsocketSender
 
         propertyChanged = New PropertyChangedEventHandler(
             Sub(sender As Object, e As PropertyChangedEventArgs)
-                If Not timedout Then
-                    If e.PropertyName.Equals("ReturnValue") Then
-                        Try
-                            cbFinished = True
-                            If _DebuggerVersion Then Logging.LogInfo(SiMon_Languages.Resources.log_information)
+                SyncLock manualEvent
+                    If Not timedout Then
+                        If e.PropertyName.Equals("ReturnValue") Then
+                            Try
+                                cbFinished = True
+                                If _DebuggerVersion Then Logging.LogInfo(SiMon_Languages.Resources.log_information)
 
-                            Dim returnValueObject As Object = myCB.ReturnValue
-                            ' Only a boxed Integer counts; other numeric types or strings leave
-                            ' result at 0.
-                            If returnValueObject Is Nothing OrElse Not TypeOf (returnValueObject) Is Integer Then Exit Sub
+                                Dim returnValueObject As Object = myCB.ReturnValue
+                                ' Only a boxed Integer counts; other numeric types or strings leave
+                                ' result at 0.
+                                If returnValueObject Is Nothing OrElse Not TypeOf (returnValueObject) Is Integer Then Exit Sub
 
-                            Dim returnValue As Integer = CInt(returnValueObject)
-                            result = returnValue
-                        Finally
-                            ' trigger manual reset event
-                            manualEvent.Set()
-                        End Try
+                                Dim returnValue As Integer = CInt(returnValueObject)
+                                result = returnValue
+                            Finally
+                                ' trigger manual reset event
+                                manualEvent.Set()
+                            End Try
+                        End If
                     End If
-                End If
+                End SyncLock
             End Sub)
 
         'define timer for control of request timeout
         elapsedHandler = New ElapsedEventHandler(
             Sub(sender As Object, e As ElapsedEventArgs)
                 'do checks here whether overall time is not exceeded and data is received. If not trigger event with error
-                If Not cbFinished Then
-                    If token.IsCancellationRequested Then
-                        manualEvent.Set()
-                        Exit Sub
-                    End If
-                    If Date.Compare(e.SignalTime, finishTime) >= 0 Then
-                        'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
-                        timedout = True
-                        manualEvent.Set()
-                    End If
+                SyncLock manualEvent
+                    If Not cbFinished Then
+                        If token.IsCancellationRequested Then
+                            manualEvent.Set()
+                            Exit Sub
+                        End If
+                        If Date.Compare(e.SignalTime, finishTime) >= 0 Then
+                            'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
+                            timedout = True
+                            manualEvent.Set()
+                        End If
 
-                End If
+                    End If
+                End SyncLock
             End Sub)
 
         Dim myTimer As New System.Timers.Timer(1000)
@@ -639,37 +659,41 @@ Public Class clsWebsocketSender
 
         propertyChanged = New PropertyChangedEventHandler(
             Sub(sender As Object, e As PropertyChangedEventArgs)
-                If Not timedout Then
-                    If e.PropertyName.Equals("ReturnValue") Then
-                        Try
-                            cbFinished = True
-                            If _DebuggerVersion Then Logging.LogInfo(SiMon_Languages.Resources.log_information)
+                SyncLock manualEvent
+                    If Not timedout Then
+                        If e.PropertyName.Equals("ReturnValue") Then
+                            Try
+                                cbFinished = True
+                                If _DebuggerVersion Then Logging.LogInfo(SiMon_Languages.Resources.log_information)
 
-                            Dim returnValueObject As Object = myCB.ReturnValue
-                        Finally
-                            ' trigger manual reset event
-                            manualEvent.Set()
-                        End Try
+                                Dim returnValueObject As Object = myCB.ReturnValue
+                            Finally
+                                ' trigger manual reset event
+                                manualEvent.Set()
+                            End Try
+                        End If
                     End If
-                End If
+                End SyncLock
             End Sub)
 
         'define timer for control of request timeout
         elapsedHandler = New ElapsedEventHandler(
             Sub(sender As Object, e As ElapsedEventArgs)
                 'do checks here whether overall time is not exceeded and data is received. If not trigger event with error
-                If Not cbFinished Then
-                    If token.IsCancellationRequested Then
-                        manualEvent.Set()
-                        Exit Sub
-                    End If
-                    If Date.Compare(e.SignalTime, finishTime) >= 0 Then
-                        'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
-                        timedout = True
-                        manualEvent.Set()
-                    End If
+                SyncLock manualEvent
+                    If Not cbFinished Then
+                        If token.IsCancellationRequested Then
+                            manualEvent.Set()
+                            Exit Sub
+                        End If
+                        If Date.Compare(e.SignalTime, finishTime) >= 0 Then
+                            'all is cancelled: simply trigger event, proper error handling has to be added, as soon as we know what to do with this result
+                            timedout = True
+                            manualEvent.Set()
+                        End If
 
-                End If
+                    End If
+                End SyncLock
             End Sub)
 
         Dim myTimer As New System.Timers.Timer(1000)
