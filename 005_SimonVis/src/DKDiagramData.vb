@@ -106,8 +106,8 @@ Public Class clsDKDiagramData
     SyncLock _DataLock
       Dim diagramHash As Integer = diagram.DiagramSettings.SettingsHash
       If DiagramHashData.ContainsKey(diagramHash) Then
-        ' This returns the stored list itself, so later additions show up in it.
-        Return DiagramHashData(diagramHash).Data
+        ' This returns a copy of the stored list, so later additions do not show up in it.
+        Return New List(Of clsValueDate)(DiagramHashData(diagramHash).Data)
       End If
       Return New List(Of clsValueDate)
     End SyncLock
