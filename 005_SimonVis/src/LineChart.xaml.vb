@@ -464,7 +464,7 @@ Partial Public Class LineChart
             ' is cancelled on release.
             _SelectionStartPoint = firstClickPos
             _SelectionEndPoint = firstClickPos
-            SelectionGrid.Margin = New Thickness(firstClickPos.X, 0, 0, 0)
+            SelectionGrid.Margin = New Thickness(firstClickPos.X, 20, 0, 20)
             SelectionGrid.Width = 0
             SelectionGrid.Fill = ColorParser.ParseStringColorToBrush("LimeGreen", 128)
             SelectionGrid.Visibility = Visibility.Visible
@@ -498,9 +498,10 @@ Partial Public Class LineChart
                 'Update size of selection rectangle according to how far mouse has moved from starting point
                 If currPoint.X > _SelectionStartPoint.X Then
                     Dim offsetX = currPoint.X - _SelectionStartPoint.X
+                    SelectionGrid.Margin = New Thickness(_SelectionStartPoint.X, 20, 0, 20)
                     SelectionGrid.Width = offsetX
                 ElseIf currPoint.X < _SelectionStartPoint.X Then
-                    SelectionGrid.Margin = New Thickness(currPoint.X, 0, 0, 0)
+                    SelectionGrid.Margin = New Thickness(currPoint.X, 20, 0, 20)
                     SelectionGrid.Width = _SelectionStartPoint.X - currPoint.X
                 End If
                 _SelectionEndPoint = currPoint  ' Store user's current selection endpoint
