@@ -12,7 +12,7 @@ Public Class MathLabel
     ''' </summary>
     Public Shared ReadOnly ValueProperty As DependencyProperty =
         DependencyProperty.Register("MathString", GetType(String),
-                                    GetType(MathLabel), New PropertyMetadata(""))
+                                    GetType(MathLabel), New PropertyMetadata("", AddressOf OnMathStringChanged))
 
     ''' <summary>
     ''' The string to display, an underline notation is expected (e.g. D23_(S2)
@@ -23,9 +23,12 @@ Public Class MathLabel
         End Get
         Set(value As String)
             SetValue(ValueProperty, value)
-            DisplayAsLabelWithSub()
         End Set
     End Property
+
+    Private Shared Sub OnMathStringChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        DirectCast(d, MathLabel).DisplayAsLabelWithSub()
+    End Sub
 
     Private Sub DisplayAsLabelWithSub()
 
@@ -43,6 +46,7 @@ Public Class MathLabel
             If valString.Length > Iterator + 1 Then
 
                 If valString(Iterator + 1) = "_"c Then
+                    tb.Inlines.Add(New Run With {.Text = valString(Iterator), .FontFamily = FontFamily})
                     run.BaselineAlignment = BaselineAlignment.Subscript
                     ' Subscripts use 70% of the label's FontSize, e.g. 14 gives 9.8.
                     run.FontSize = 0.7 * FontSize
@@ -72,7 +76,7 @@ Public Class MathLabel
                         Continue For
 
                     Else
-                        Iterator += 1 'Set iterator one higher so that next run is at the position after '_'
+                        Iterator += If(valString.Length > Iterator + 2, 2, 1) 'Set iterator two higher so that next run is at the position after '_'
                         run = New Run With {.Text = valString(Iterator),
                                             .FontFamily = FontFamily,
                                             .BaselineAlignment = BaselineAlignment.Subscript,
