@@ -67,7 +67,9 @@ Public Class PieChart
         DiagramSeries.Add(dksname, seriesWrapper)
 
         ' The config object is the key, so adding the same config twice throws.
-        _PieSliceCollection.Add(diagdk, slice)
+        SyncLock _PieSliceCollectionLock
+            _PieSliceCollection.Add(diagdk, slice)
+        End SyncLock
 
         ' Later changes go through UpdateSlice and Redraw, which rebuild the slice list.
         _PieSeries.Slices.Add(slice)
@@ -126,7 +128,9 @@ Public Class PieChart
         If slice Is Nothing Then Return
 
         ' The slice is replaced, not edited, so Redraw picks up new colour and value.
-        _PieSliceCollection(diagdk) = slice
+        SyncLock _PieSliceCollectionLock
+            _PieSliceCollection(diagdk) = slice
+        End SyncLock
 
         Dim p = DiagramSeries(dksname)
 
