@@ -672,7 +672,7 @@ Public Class ViewerControl
 			End If
 
 		Catch ex As Exception
-
+			Call LogError(ex)
 		End Try
 
 	End Sub
