@@ -175,7 +175,7 @@ Partial Public Class clsCache
                 If _DebuggerVersion Then Logging.LogInfo(SiMon_Languages.Resources.dictionary_not_successfully_parsed)
             End If
         Catch ex As Exception
-
+            Logging.LogError(ex)
         End Try
     End Sub
 
@@ -424,12 +424,12 @@ Partial Public Class clsCache
     Public Overrides Sub DoActivityLogDKChange(_DKName As String, _fromValue As String, _toValue As String, Optional _CustomDate As String = "")
         If TempUserName = "None" Then
             If UserName = "None" Then
-                DoActivityLog("U: " & "Autostart" & " Dp: " & _DKName & " " & _fromValue & " -> " & _toValue)
+                DoActivityLog("U: " & "Autostart" & " Dp: " & _DKName & " " & _fromValue & " -> " & _toValue, _CustomDate)
             Else
-                DoActivityLog("U: " & UserName & " Dp: " & _DKName & " " & _fromValue & " -> " & _toValue)
+                DoActivityLog("U: " & UserName & " Dp: " & _DKName & " " & _fromValue & " -> " & _toValue, _CustomDate)
             End If
         Else
-            DoActivityLog("TempU: " & TempUserName & " Dp: " & _DKName & " " & _fromValue & " -> " & _toValue)
+            DoActivityLog("TempU: " & TempUserName & " Dp: " & _DKName & " " & _fromValue & " -> " & _toValue, _CustomDate)
         End If
     End Sub
 #End Region
