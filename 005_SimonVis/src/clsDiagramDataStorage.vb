@@ -275,6 +275,9 @@ Public Class clsDiagramDataStorage
             Dim settingsHash = diagramSettings.SettingsHash
             If _SubscribedDiagrams.Contains(diagram) Then
                 _SubscribedDiagrams.Remove(diagram)
+                SyncLock _RefreshingDiagramsLock
+                    _RefreshingDiagrams.Remove(diagram)
+                End SyncLock
                 'Remove the diagram from the DK dictionary
                 For Each diagramDK In diagramSettings.DatakonfigCollection
                     Dim dksName = diagramDK.DKSName
@@ -589,10 +592,14 @@ Public Class clsDiagramDataStorage
             Exit Sub
         End If
         ' Only All starts an update; every other behaviour does nothing.
-        Select Case refreshBehaviour
-            Case RefreshBehaviour.All
-                Await UpdateAllDiagramValuesAsync(diagram, settings)
-        End Select
+        Try
+            Select Case refreshBehaviour
+                Case RefreshBehaviour.All
+                    Await UpdateAllDiagramValuesAsync(diagram, settings)
+            End Select
+        Catch ex As Exception
+            LogError(ex)
+        End Try
         Exit Sub
     End Sub
     Public Async Sub SubscribeWithDiagram(diagram As simonDiagramm2)
@@ -665,7 +672,11 @@ Public Class clsDiagramDataStorage
         'Only request data again, if the data could not be loaded from cache
         If requestHostData Then
             Console.WriteLine(SiMon_Languages.Resources.request_host_data)
-            Await UpdateAllDiagramValuesAsync(diagram, diagramSettings)
+            Try
+                Await UpdateAllDiagramValuesAsync(diagram, diagramSettings)
+            Catch ex As Exception
+                LogError(ex)
+            End Try
         Else 'Load data already from cache, if possible and present
             Console.WriteLine(SiMon_Languages.Resources.reuse_existing_data)
             UpdateDiagramControl(diagram, diagramData)
@@ -689,7 +700,11 @@ Public Class clsDiagramDataStorage
                 Dim toDate As DateTime = e.UpdateToDate
                 ' A range request uses the dates from the event, not the FromDate and ToDate
                 ' in the settings.
-                Await UpdateAllDiagramValuesAsync(diagram, diagramSettings, fromDate, toDate)
+                Try
+                    Await UpdateAllDiagramValuesAsync(diagram, diagramSettings, fromDate, toDate)
+                Catch ex As Exception
+                    LogError(ex)
+                End Try
             Case DiagramDataUpdateBehaviour.DataAndBehaviour
         End Select
     End Sub
