@@ -96,6 +96,11 @@ Public Class clsSiMonButtonLogin
 	End Function
 	Private Shared Async Function OpenNumpadPasswordDialog(LoginInfo As clsSiMonLoginData, Optional showNumpadPassword As Boolean = False) As Task(Of String)
 
+		If LoginInfo.DialogService Is Nothing Then
+			Trace.WriteLine("DialogService was null")
+			Return Nothing
+		End If
+
 		Dim result As String = Await LoginInfo.DialogService.SendNumpadPasswordRequest(showNumpadPassword)
 
 		If result Is Nothing Then
