@@ -228,7 +228,7 @@ Public Class clsWebsocketHandler
 
         Dim values = TryReadDataDecompressAndDeserialize(Of ObservableCollection(Of clsValueDate))(data, "value")
         ' The queue keeps the order in which the host delivered the points.
-        Dim valueDates As ConcurrentQueue(Of clsValueDate) = New ConcurrentQueue(Of clsValueDate)(values)
+        Dim valueDates As ConcurrentQueue(Of clsValueDate) = If(values Is Nothing, New ConcurrentQueue(Of clsValueDate)(), New ConcurrentQueue(Of clsValueDate)(values))
 
 
         'fertige Liste für Anzeige
