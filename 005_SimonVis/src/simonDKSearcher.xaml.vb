@@ -93,6 +93,7 @@ Partial Public Class simonDKSearcher
         End Get
         Set(value As Boolean)
             _ShowSystemDKs = value
+            UpdateFilter()
             RaisePropertyChanged()
         End Set
     End Property
@@ -105,6 +106,7 @@ Partial Public Class simonDKSearcher
         Set(value As Boolean)
             _EnableRegex = value
             UpdateRegexStatus()
+            UpdateFilter()
             RaisePropertyChanged()
         End Set
     End Property
