@@ -161,6 +161,7 @@ Public Class simonDiagramDataExport
             IO.File.WriteAllText(location, dataString)
         Catch ex As Exception
             Logging.LogError(ex)
+            Throw
         End Try
     End Sub
 
@@ -325,7 +326,7 @@ Public Class simonDiagramDataExport
     Private Function GetTimestampedFileName(filename As String) As String
         Dim resultingFilename As String = filename
         If Me.AppendTimestamp Then
-            Dim timestamp As String = DateTime.Now.ToString("yyyyMMdd_hhmmss")
+            Dim timestamp As String = DateTime.Now.ToString("yyyyMMdd_HHmmss")
             resultingFilename = $"{timestamp}_{filename}"
         End If
         Return resultingFilename
@@ -361,11 +362,17 @@ Public Class simonDiagramDataExport
                 Exit Sub
             End If
             Me.RaiseBusy(True, SiMon_Languages.Resources.wait_exporting)
-            Await Task.Run(Sub()
-                               Dim dataString As String = Me.GetExportData(Me.Diagram)
-                               Me.SaveData(filepath, dataString)
-                           End Sub)
-            Me.RaiseToastNotification(SiMon_Languages.Resources.succesfully_exported)
+            Dim exported As Boolean = Await Task.Run(Function()
+                                                         Dim dataString As String = Me.GetExportData(Me.Diagram)
+                                                         If dataString Is Nothing Then
+                                                             Return False
+                                                         End If
+                                                         Me.SaveData(filepath, dataString)
+                                                         Return True
+                                                     End Function)
+            If exported Then
+                Me.RaiseToastNotification(SiMon_Languages.Resources.succesfully_exported)
+            End If
         Catch ex As Exception
             Logging.LogError(ex)
         Finally
