@@ -7,6 +7,7 @@ Imports System.Windows.Controls
 Imports System.Collections.Generic
 Imports System.ComponentModel
 Imports System.Diagnostics.CodeAnalysis
+Imports System.Globalization
 
 
 Partial Public Class simonDiagramDev
@@ -93,8 +94,8 @@ Partial Public Class simonDiagramDev
             'Child1
             Dim dkTemplate = $"<{NameOf(SimonVis)}:{NameOf(clsDiagramDataKonfig)} {{0}}/>"
 
-            ' Each key/value pair is inserted as is, e.g. LineThickness and 2 give
-            ' LineThickness="2".
+            ' Each key/value pair is inserted with the value XML-escaped, e.g. LineThickness
+            ' and 2 give LineThickness="2".
             Dim attributeTemplate = "{0}=""{1}"""
 
             ' Pairs are separated by a single space. An empty dictionary gives an empty
@@ -102,7 +103,7 @@ Partial Public Class simonDiagramDev
             Dim buildAttributeString = Function(dict As Dictionary(Of String, String))
 
                                            Return String.Join(" ",
-                                                              dict.Select(Function(x) String.Format(attributeTemplate, x.Key, x.Value)))
+                                                              dict.Select(Function(x) String.Format(attributeTemplate, x.Key, System.Security.SecurityElement.Escape(x.Value))))
 
                                        End Function '/buildAttributeString
 
@@ -131,7 +132,7 @@ Partial Public Class simonDiagramDev
                     ' CStr on a Boolean gives "True" or "False", which XAML parses back to a
                     ' Boolean.
                     dkDict.Add(NameOf(clsDiagramDataKonfig.IsHidden), CStr(konfig.IsHidden))
-                    dkDict.Add(NameOf(clsDiagramDataKonfig.LineThickness), CStr(konfig.LineThickness))
+                    dkDict.Add(NameOf(clsDiagramDataKonfig.LineThickness), Convert.ToString(konfig.LineThickness, CultureInfo.InvariantCulture))
 
                     Dim attributeString = buildAttributeString(dkDict)
                     Dim dkString = String.Format(dkTemplate, attributeString)
@@ -175,7 +176,7 @@ Partial Public Class simonDiagramDev
             attDict.Add("LegendBackgroundColor", settings.LegendBackgroundColorString)
             attDict.Add("LegendFontColor", settings.LegendFontColorString)
             attDict.Add(NameOf(clsDiagramSettings.LegendPlacement), settings.LegendPlacement.ToString)
-            attDict.Add(NameOf(clsDiagramSettings.LegendWidth), CStr(settings.LegendWidth))
+            attDict.Add(NameOf(clsDiagramSettings.LegendWidth), Convert.ToString(settings.LegendWidth, CultureInfo.InvariantCulture))
 
             If settings.MaxDataLimitHasBeenSet Then attDict.Add("MaxDataCount", settings.MaxDataLimit.ToString)
 
@@ -188,8 +189,8 @@ Partial Public Class simonDiagramDev
             attDict.Add(NameOf(clsDiagramSettings.ShowZoomBar), CStr(settings.ShowZoomBar))
 
             ' Y-axis limits are written only when set, so an unset limit stays automatic.
-            If settings.MaxYAxisLimitSet Then attDict.Add("StaticYAxis_Max", CStr(settings.MaxYAxisLimit))
-            If settings.MinYAxisLimitSet Then attDict.Add("StaticYAxis_Min", CStr(settings.MinYAxisLimit))
+            If settings.MaxYAxisLimitSet Then attDict.Add("StaticYAxis_Max", Convert.ToString(settings.MaxYAxisLimit, CultureInfo.InvariantCulture))
+            If settings.MinYAxisLimitSet Then attDict.Add("StaticYAxis_Min", Convert.ToString(settings.MinYAxisLimit, CultureInfo.InvariantCulture))
 
             Dim attString = buildAttributeString(attDict)
 
