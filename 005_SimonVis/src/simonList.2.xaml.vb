@@ -68,7 +68,7 @@ Public Class simonList
 
             lstMain.View = mainview
 
-            Dim DataKonfigs As String() = TargetDataKonfigs.Split("|")
+            Dim DataKonfigs As String() = If(String.IsNullOrEmpty(TargetDataKonfigs), New String() {}, TargetDataKonfigs.Split("|"))
 
             ' Each key gets its own row, and a key listed twice gives two rows.
             For Each TargetDataKonfig As String In DataKonfigs
