@@ -35,6 +35,7 @@ Public Class simonMacroManager
 
 #Region "Properties for internal Data"
     Dim Macro As clsMacro = Nothing
+    Dim LoadedVorlage As UIElement = Nothing
 #End Region
 
 #Region "Mouse Handling"
@@ -66,11 +67,12 @@ Public Class simonMacroManager
                         pc.XmlnsDictionary.Add("SimonVis", "clr-namespace:SimonVis;assembly=SiMon_ViewerLibrary")
                         Dim StreamXaml As Stream = New MemoryStream(System.Text.Encoding.UTF8.GetBytes(MacroVorlage.MacroXAML))
 
-                        gdMacManMain.Children.Add(System.Windows.Markup.XamlReader.Load(StreamXaml, pc))
-                        ' The template's root must be a Grid and must become the grid's first
-                        ' child, or this cast throws and is logged. Bindings then edit the same
-                        ' object that saving sends.
-                        CType(gdMacManMain.Children(0), Grid).DataContext = Macro
+                        If LoadedVorlage IsNot Nothing Then gdMacManMain.Children.Remove(LoadedVorlage)
+                        LoadedVorlage = CType(System.Windows.Markup.XamlReader.Load(StreamXaml, pc), UIElement)
+                        gdMacManMain.Children.Add(LoadedVorlage)
+                        ' The template's root must be a Grid, or this cast throws and is logged.
+                        ' Bindings then edit the same object that saving sends.
+                        CType(LoadedVorlage, Grid).DataContext = Macro
                         Exit For
                     End If
                 Next
