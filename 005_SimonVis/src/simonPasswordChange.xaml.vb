@@ -70,8 +70,8 @@ Public Class simonPasswordChange
             Dim tcache = CacheInstance
             Dim mySender = tcache.WebsocketSender
             Dim msg = ""
-            ' Two empty boxes count as matching.
-            If tbNewPw.Password = tbNewPwRepeat.Password Then
+            ' Two empty boxes do not count as matching.
+            If tbNewPw.Password = tbNewPwRepeat.Password AndAlso Not String.IsNullOrEmpty(tbNewPw.Password) Then
                 'save everything
                 'Eigenes Fenster beim holen des Status sperren
                 IsEnabled = False
