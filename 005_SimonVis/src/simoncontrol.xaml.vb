@@ -209,7 +209,7 @@ DefaultValue:=0, Flags:=FrameworkPropertyMetadataOptions.AffectsRender, property
                     If CacheInstance.NewDKCacheDictionary.TryGetValue(MasterDK, myMasterDK) = False Then
                         Exit Try
                     End If
-                    Dim MasterValue As Decimal = myMasterDK.LastValue
+                    Dim MasterValue As Object = myMasterDK.LastValue
                     For Each dK In TargetDKs
                         Dim myDK As clsDataKonfig = Nothing
                         If CacheInstance.NewDKCacheDictionary.TryGetValue(dK, myDK) = False Then
@@ -232,7 +232,7 @@ DefaultValue:=0, Flags:=FrameworkPropertyMetadataOptions.AffectsRender, property
                                 ' range of exactly 0 to 0 cannot be enforced. The string-to-number
                                 ' comparison relies on VB late conversion; if it fails, the Catch
                                 ' below ends the click.
-                                If MinValue <> 0 Or MaxValue <> 0 Then
+                                If (MinValue <> "" AndAlso MinValue <> 0) Or (MaxValue <> "" AndAlso MaxValue <> 0) Then
                                     If MinValue <> "" Then
                                         If PortingFromFramework.IsNumeric(MinValue) Then
                                             ' The limits are inclusive and reached by replacement
@@ -318,7 +318,7 @@ DefaultValue:=0, Flags:=FrameworkPropertyMetadataOptions.AffectsRender, property
                             Decimal.TryParse(userControl.GetValue(ValueStepProperty), changeAmount)  'I.e. + / - 1, 0.5, etc. 
                             If PortingFromFramework.IsNumeric(myDK.LastValue) Then
                                 NewValue = Decimal.Add(CDec(myDK.LastValue), changeAmount).ToString
-                                If MinValue <> 0 Or MaxValue <> 0 Then
+                                If (MinValue <> "" AndAlso MinValue <> 0) Or (MaxValue <> "" AndAlso MaxValue <> 0) Then
                                     If MinValue <> "" Then
                                         If PortingFromFramework.IsNumeric(MinValue) Then
                                             If CDec(NewValue) <= CDec(MinValue) Then NewValue = MinValue
