@@ -202,6 +202,7 @@ Public Class ucPasswordNumpad
         Try
             'The timer has ended, reset display color
             displayColor = Brushes.Black
+            StopDispatcherTimer()
         Catch myException As Exception
             LogError(myException)
         End Try
