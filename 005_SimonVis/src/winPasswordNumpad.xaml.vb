@@ -22,8 +22,11 @@ Public Class winPasswordNumpad
 
     Private Sub ucpwnumpad_done(wasSuccessful As Boolean)
         Try
-
-            Me.Close()
+            Try
+                Me.DialogResult = wasSuccessful
+            Catch notModal As InvalidOperationException
+                Me.Close()
+            End Try
         Catch ex As Exception
             LogError(ex)
         End Try
