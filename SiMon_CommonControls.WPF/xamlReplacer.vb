@@ -369,12 +369,13 @@ Public Class XamlReplacer
             '    <!-- @VIEWERVERSION >1.0.1 --> Some other container here <!-- @VIEWERVERSION ELSE --> Some other container here <!-- @VIEWERVERSION END -->
             '    <!-- @VIEWERVERSION >=1.0.0! if false  --> Some other container here <!-- @VIEWERVERSION ELSE --> Some other container here<!-- @VIEWERVERSION END -->
 
-            Dim regexFindVersion As New Regex("(\<\!--\s*\@VIEWERVERSION ([<>!=]=?)?(\d+\.\d+(\.\d+)?)(!)?\s*([\s\S]*?)@VIEWERVERSION\s*-->(([\S\s]*)<!-- @VIEWERVERSION ELSE -->)?)")
+            Dim regexFindVersion As New Regex("(\<\!--\s*\@VIEWERVERSION ([<>!=]=?)?\s*(\d+\.\d+(\.\d+)?)(!)?\s*(?:(?:(?!@VIEWERVERSION)[^\r\n>])*?-->)?((?:(?!<!--\s*@VIEWERVERSION)[\s\S])*?)(?:@VIEWERVERSION\s*-->(?<7>(?<8>(?:(?!<!--\s*@VIEWERVERSION)[\s\S])*?)<!--\s*@VIEWERVERSION\s+ELSE\s*-->)?|<!--\s*@VIEWERVERSION\s+END\s*-->|(?<7><!--\s*@VIEWERVERSION\s+ELSE\s*-->(?<8>(?:(?!<!--\s*@VIEWERVERSION)[\s\S])*?))<!--\s*@VIEWERVERSION\s+END\s*-->))")
 
             ' Groups: 2 operator, 3 version, 4 optional third component, 5 '!', 6 content up to
-            ' the first "@VIEWERVERSION -->", 7 optional else block, 8 else text. Group 8 is
-            ' greedy and runs to the last ELSE marker in the input. The END marker is outside the
-            ' match and stays in the output as a comment.
+            ' "@VIEWERVERSION -->" or the ELSE or END marker, 7 optional else block, 8 else text.
+            ' Two else forms: "... @VIEWERVERSION -->else<!-- @VIEWERVERSION ELSE -->" and
+            ' "--> content <!-- @VIEWERVERSION ELSE -->else<!-- @VIEWERVERSION END -->"; 7 and 8 are
+            ' numbered explicitly so both fill them. No group runs into another @VIEWERVERSION comment.
             Dim matchVersionEvaluator As MatchEvaluator = Function(match As Match)
 
                                                               Dim groups As GroupCollection = match.Groups
