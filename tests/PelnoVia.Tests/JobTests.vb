@@ -100,6 +100,10 @@ Public Class JobTests
         Assert.True(p.HasValidMetaData())
         Assert.Equal("ID7", p.GetFullMetaData().ID)
         Assert.Equal({"Result = 1", "Result += 2"}, p.GetMacroCodeLines().Skip(1))
+        ' rewriting the code again keeps the ID its meta line holds
+        Assert.True(New clsFormulaMetaDataGenerator(p).TryGenerateFullFormulaCode(code))
+        f.formel = code
+        Assert.Equal("ID7", New clsFormulaMetaDataParser(f).GetFullMetaData().ID)
     End Sub
 
     <Fact>

@@ -131,10 +131,10 @@ Public Class RuleTests
         Assert.Equal(clsUser.BasicSaltLength, u.HashSalt.Length)
     End Sub
 
-    ' Only the exact text "1" marks an online (router) profile.
     <Fact>
-    Public Sub VersionOperator_BlankGivesNothing_AndMissingBuildCountsLess()
+    Public Sub VersionOperator_BlankOrUnknownGivesNothing_AndMissingBuildCountsLess()
         Assert.Null(GetVersionCompareOperator(" "))
+        Assert.Null(GetVersionCompareOperator("=>"))
         Assert.True(New Version(1, 2).IsLessThan(New Version(1, 2, 0), 3))
         Assert.True(New Version(1, 2).IsEqualTo(New Version(1, 2, 0), 2))
     End Sub
@@ -171,6 +171,11 @@ Public Class RuleTests
         lg.CalculatedValues = New Double(,) {{1, 2}}
         Assert.Empty(lg.LastgangToValueTimeQueue(1))
         Assert.Empty(lg.LastgangToValueTimeCollection(-1))
+    End Sub
+
+    <Fact>
+    Public Sub DateDiff_MonthsCountAcrossTheYearEnd()
+        Assert.Equal(1L, DateDiff(DateInterval.Month, New Date(2023, 12, 15), New Date(2024, 1, 10)))
     End Sub
 
 End Class

@@ -52,6 +52,12 @@ Public Class DBJobTests
         Assert.True(back.ID > 0)
         Assert.Equal(clsDataKonfig.DataKonfigTyp._Integer, back.valuetyp)
         Assert.Equal(1, back.history)
+        ' saving it again keeps changed ignore values; a new one gives its new ID back
+        back.IgnoreValuesString = "5"
+        db.schreibeDataKonfigBySNameWithoutReloadWithLastValue(back)
+        Assert.Equal("5", db.LoadDataKonfigBySName(dk.sName).IgnoreValuesString)
+        Dim fresh As New clsDataKonfig With {.sName = dk.sName & ".new", .bez = "new", .valuetyp = clsDataKonfig.DataKonfigTyp._Integer}
+        Assert.Equal(CLng(db.schreibeDataKonfigBySNameWithoutReload(fresh)), CLng(db.LoadDataKonfigBySName(fresh.sName).ID))
     End Sub
 
     <Fact>
@@ -64,6 +70,10 @@ Public Class DBJobTests
         Dim values = db.LoadAllWerteByDataKonfigAndREALTime(dk.ID, t.AddSeconds(-1), t.AddSeconds(30))
         Assert.Equal({21.5}, values.Select(Function(v) v.WertNumeric))
         Assert.Equal(22.5, db.LoadDataKonfigBySName(dk.sName).lastvaluenumeric)
+        ' the same range as one "date$value" text
+        Dim text = db.GetHistoryValuesSingleString(dk.ID, t.AddSeconds(-1), t.AddSeconds(30))
+        Assert.Single(text.Split("#"c))
+        Assert.Contains("$21.5", text)
     End Sub
 
     <Fact>

@@ -62,6 +62,7 @@ Public Class TestViewer
             {"realtimedk", AddressOf RealTimeDK},
             {"requestimagebinaries", Sub(a) ToCallback(a, TryReadDataDecompressAndDeserialize(Of List(Of clsBilder))(a.DataItem, "bilder"))},
             {"requestdiagrammcomp", Sub(a) ToCallback(a, TryReadDataDecompressAndDeserialize(Of ObservableCollection(Of clsValueDate))(a.DataItem, "value"))},
+            {"requesthistoryvalues_comp_async", Sub(a) ToCallback(a, TryReadDataDecompressAndDeserialize(Of List(Of clsValueDate))(a.DataItem, "d"))},
             {"exportanswercomp", Sub(a) ToCallback(a, DecompressString(a.DataItem("value").ToString()))}}
     End Function
 
@@ -135,9 +136,9 @@ Public Class ServerJobTests
         Return viewer
     End Function
 
-    Private Function NewDK(Optional suffix As String = "") As clsDataKonfig
+    Private Function NewDK(Optional suffix As String = "", Optional typ As clsDataKonfig.DataKonfigTyp = clsDataKonfig.DataKonfigTyp._Numeric) As clsDataKonfig
         Dim name = "Server.Test." & tag & suffix
-        Assert.Equal(1, db.schreibeDataKonfig(New clsDataKonfig With {.sName = name, .bez = name, .valuetyp = clsDataKonfig.DataKonfigTyp._Numeric, .history = 1}, True))
+        Assert.Equal(1, db.schreibeDataKonfig(New clsDataKonfig With {.sName = name, .bez = name, .valuetyp = typ, .history = 1}, True))
         Return db._newDataConfigCache(name)
     End Function
 
@@ -206,6 +207,9 @@ Public Class ServerJobTests
         Dim values As ObservableCollection(Of clsValueDate) = Connect().Ask(clsCacheBase.WebsocketMessageType.viewerrequestdiagrammcomp,
                                                                              $"{dk.sName}|{t.AddSeconds(-1).ToWebsocketString()}|{t.AddSeconds(30).ToWebsocketString()}")
         Assert.Equal({(t, 21.5)}, values.Select(Function(v) (v.Datum, v.WertNumeric)))
+        ' an empty from-date leaves the start open
+        Dim open As List(Of clsValueDate) = Connect().Ask(clsCacheBase.WebsocketMessageType.apirequest_history_compasync, $"{dk.sName}||{t.AddSeconds(30).ToWebsocketString()}")
+        Assert.Equal({(t, 21.5)}, open.Select(Function(v) (v.Datum, v.WertNumeric)))
     End Sub
 
     <Fact>
@@ -218,11 +222,11 @@ Public Class ServerJobTests
 
     <Fact>
     Public Sub ExportByName_TwoDataPoints_ComesBackAsOneCsvFileWithThePostedValues()
-        Dim first = NewDK(".1"), second = NewDK(".2")
+        Dim first = NewDK(".1"), second = NewDK(".2", clsDataKonfig.DataKonfigTyp._Integer)
         Dim viewer = Connect()
         viewer.Sender.PostDKToWebsocket(first.sName, 21.5)
-        viewer.Sender.PostDKToWebsocket(second.sName, 22.5)
-        Assert.True(WaitFor(Function() db.CountOfDBStack = 0 AndAlso db.LoadDataKonfigBySName(second.sName).lastvaluenumeric = 22.5))
+        viewer.Sender.PostDKToWebsocket(second.sName, 22)
+        Assert.True(WaitFor(Function() db.CountOfDBStack = 0 AndAlso db.LoadDataKonfigBySName(second.sName).lastvalueint = 22))
         Dim export As New clsExport With {.sName = "export" & tag, .singleFile = 1, .von = Date.Now.AddHours(-1).ToWebsocketString(), .bis = Date.Now.AddHours(1).ToWebsocketString()}
         export.TargetDataKonfigs.Add(New clsExportDataKonfigs With {.sName = first.sName, .refExport = export.sName})
         export.TargetDataKonfigs.Add(New clsExportDataKonfigs With {.sName = second.sName, .refExport = export.sName})
@@ -234,7 +238,14 @@ Public Class ServerJobTests
         Dim file = Text.Encoding.UTF8.GetString(Convert.FromBase64String(tokens(0)))
         Assert.StartsWith($"Datum;{first.sName};{second.sName}", file)
         Assert.Contains("21,5", file)
-        Assert.Contains("22,5", file)
+        Assert.Contains(";22", file)
+
+        ' one file per data point
+        export.singleFile = 0
+        viewer.Sender.SendWebsocketRequest(clsCacheBase.WebsocketMessageType.configsave_exportscomp, CompressString(Serialize(New ObservableCollection(Of clsExport) From {export})))
+        tokens = CStr(viewer.Ask(clsCacheBase.WebsocketMessageType.viewerrequestexportbyname, export.sName)).Split("|simonsplit|")
+        Assert.Equal(3, tokens.Length)
+        Assert.Contains(";22,0", Text.Encoding.UTF8.GetString(Convert.FromBase64String(tokens(1))))
     End Sub
 
     <Fact>
