@@ -209,7 +209,6 @@ DefaultValue:=0, Flags:=FrameworkPropertyMetadataOptions.AffectsRender, property
                     If CacheInstance.NewDKCacheDictionary.TryGetValue(MasterDK, myMasterDK) = False Then
                         Exit Try
                     End If
-                    Dim MasterValue As Object = myMasterDK.LastValue
                     For Each dK In TargetDKs
                         Dim myDK As clsDataKonfig = Nothing
                         If CacheInstance.NewDKCacheDictionary.TryGetValue(dK, myDK) = False Then
