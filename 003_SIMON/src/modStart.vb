@@ -99,7 +99,7 @@ Public Module modStart
     ''' "|simonsplit|" with the extension last, compressed. No export, no known data point or a von or
     ''' bis that is no date answers "nothing". The events hand over a viewer's own connection to this
     ''' server only: a request through the router or a punch-through link stops at the handler's cast
-    ''' to SimonWebSocketService (SQLDBHandlingBase.9.vb) and gets no answer.
+    ''' to SimonWebSocketService (SQLDBHandlingBase.DataRequests.vb) and gets no answer.
     ''' </summary>
     Private Sub SendExport(db As SQLDBHandlingBase, export As clsExport, answerSocket As SimonWebSocketService, callbackID As String)
         Dim answer As String = "nothing"
