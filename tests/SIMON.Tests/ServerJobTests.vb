@@ -222,11 +222,11 @@ Public Class ServerJobTests
 
     <Fact>
     Public Sub ExportByName_TwoDataPoints_ComesBackAsOneCsvFileWithThePostedValues()
-        Dim first = NewDK(".1"), second = NewDK(".2", clsDataKonfig.DataKonfigTyp._Integer)
+        Dim first = NewDK(".1"), second = NewDK(".2")
         Dim viewer = Connect()
         viewer.Sender.PostDKToWebsocket(first.sName, 21.5)
-        viewer.Sender.PostDKToWebsocket(second.sName, 22)
-        Assert.True(WaitFor(Function() db.CountOfDBStack = 0 AndAlso db.LoadDataKonfigBySName(second.sName).lastvalueint = 22))
+        viewer.Sender.PostDKToWebsocket(second.sName, 22.5)
+        Assert.True(WaitFor(Function() db.CountOfDBStack = 0 AndAlso db.LoadDataKonfigBySName(second.sName).lastvaluenumeric = 22.5))
         Dim export As New clsExport With {.sName = "export" & tag, .singleFile = 1, .von = Date.Now.AddHours(-1).ToWebsocketString(), .bis = Date.Now.AddHours(1).ToWebsocketString()}
         export.TargetDataKonfigs.Add(New clsExportDataKonfigs With {.sName = first.sName, .refExport = export.sName})
         export.TargetDataKonfigs.Add(New clsExportDataKonfigs With {.sName = second.sName, .refExport = export.sName})
@@ -238,14 +238,18 @@ Public Class ServerJobTests
         Dim file = Text.Encoding.UTF8.GetString(Convert.FromBase64String(tokens(0)))
         Assert.StartsWith($"Datum;{first.sName};{second.sName}", file)
         Assert.Contains("21,5", file)
-        Assert.Contains(";22", file)
+        Assert.Contains("22,5", file)
 
-        ' one file per data point
+        ' one file per data point, an integer one among them
+        Dim third = NewDK(".3", clsDataKonfig.DataKonfigTyp._Integer)
+        viewer.Sender.PostDKToWebsocket(third.sName, 23)
+        Assert.True(WaitFor(Function() db.CountOfDBStack = 0 AndAlso db.LoadDataKonfigBySName(third.sName).lastvalueint = 23))
         export.singleFile = 0
+        export.TargetDataKonfigs.Add(New clsExportDataKonfigs With {.sName = third.sName, .refExport = export.sName})
         viewer.Sender.SendWebsocketRequest(clsCacheBase.WebsocketMessageType.configsave_exportscomp, CompressString(Serialize(New ObservableCollection(Of clsExport) From {export})))
         tokens = CStr(viewer.Ask(clsCacheBase.WebsocketMessageType.viewerrequestexportbyname, export.sName)).Split("|simonsplit|")
-        Assert.Equal(3, tokens.Length)
-        Assert.Contains(";22,0", Text.Encoding.UTF8.GetString(Convert.FromBase64String(tokens(1))))
+        Assert.Equal(4, tokens.Length)
+        Assert.Contains(tokens, Function(t) t <> "csv" AndAlso Text.Encoding.UTF8.GetString(Convert.FromBase64String(t)).Contains(";23,0"))
     End Sub
 
     <Fact>
