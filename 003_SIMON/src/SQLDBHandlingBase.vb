@@ -507,6 +507,11 @@ Partial Public MustInherit Class SQLDBHandlingBase
 
     Public MustOverride Function LoadSchemataXAML(Optional BackUP As Boolean = False, Optional ByVal isOnline As Boolean = False) As ObservableCollection(Of clsSchemaXAML)
     Public MustOverride Function schreibeSchemaXAML(ByVal SchemaXAML As clsSchemaXAML) As Integer
+    ''' <summary>
+    ''' The schemas whose includes this thread is filling in. An include naming one of them, so a
+    ''' schema that includes itself directly or through another, is left empty.
+    ''' </summary>
+    <ThreadStatic> Protected Shared _SchemaIncludeChain As HashSet(Of String)
     Public MustOverride Function LoadSchemaXAMLBySName(ByVal sName As String, ByRef _titel As String) As String
     Public MustOverride Function LoadSchemaXAMLBySNameAsClass(ByVal sName As String) As clsSchemaXAML
     Public MustOverride Function LoadAllSchemaXAML() As ObservableCollection(Of clsSchemaXAML)

@@ -28,20 +28,20 @@ Partial Public Class SQLDBHandlingFirebird
                     "@NumericParam01,@NumericParam02,@NumericParam03,@NumericParam04,@NumericParam05,@NumericParam06,@NumericParam07,@NumericParam08,@NumericParam09,@NumericParam10," &
                     "@IntParam01,@IntParam02,@IntParam03,@IntParam04,@IntParam05,@IntParam06,@IntParam07,@IntParam08,@IntParam09,@IntParam10) returning ID"
             Else
-                ' The update is keyed on sName, not on ID, and sName itself is never changed. A
-                ' macro whose sName has no row is left unwritten, and the method still returns 1
-                ' because the affected row count is not checked.
-                _FBCommand.CommandText = "UPDATE TMacros Set refMacroVorlage=@refMacroVorlage,istAktiv=@istAktiv,MacroText=@MacroText,paramName01=@paramName01,paramName02=@paramName02,paramName03=@paramName03,paramName04=@paramName04,paramName05=@paramName05,paramName06=@paramName06,paramName07=@paramName07,paramName08=@paramName08,paramName09=@paramName09,paramName10=@paramName10," &
+                ' The update is keyed on ID, so a renamed macro keeps its row and takes the new
+                ' sName.
+                _FBCommand.CommandText = "UPDATE TMacros Set sName=@sName,refMacroVorlage=@refMacroVorlage,istAktiv=@istAktiv,MacroText=@MacroText,paramName01=@paramName01,paramName02=@paramName02,paramName03=@paramName03,paramName04=@paramName04,paramName05=@paramName05,paramName06=@paramName06,paramName07=@paramName07,paramName08=@paramName08,paramName09=@paramName09,paramName10=@paramName10," &
                     "StringParam01=@StringParam01,StringParam02=@StringParam02,StringParam03=@StringParam03,StringParam04=@StringParam04,StringParam05=@StringParam05,StringParam06=@StringParam06,StringParam07=@StringParam07,StringParam08=@StringParam08,StringParam09=@StringParam09,StringParam10=@StringParam10,StringParam11=@StringParam11,StringParam12=@StringParam12,StringParam13=@StringParam13,StringParam14=@StringParam14,StringParam15=@StringParam15,StringParam16=@StringParam16,StringParam17=@StringParam17,StringParam18=@StringParam18,StringParam19=@StringParam19,StringParam20=@StringParam20,StringParam21=@StringParam21,StringParam22=@StringParam22,StringParam23=@StringParam23,StringParam24=@StringParam24,StringParam25=@StringParam25," &
                     "NumericParam01=@NumericParam01,NumericParam02=@NumericParam02,NumericParam03=@NumericParam03,NumericParam04=@NumericParam04,NumericParam05=@NumericParam05,NumericParam06=@NumericParam06,NumericParam07=@NumericParam07,NumericParam08=@NumericParam08,NumericParam09=@NumericParam09,NumericParam10=@NumericParam10," &
                     "IntParam01=@IntParam01,IntParam02=@IntParam02,IntParam03=@IntParam03,IntParam04=@IntParam04,IntParam05=@IntParam05,IntParam06=@IntParam06,IntParam07=@IntParam07,IntParam08=@IntParam08,IntParam09=@IntParam09,IntParam10=@IntParam10" &
-                    " where sName=@sName"
+                    " where ID=@ID"
             End If
 
             ' The command is new, so this clears nothing. Every name used in either statement
             ' above must be added below, or execution fails with a missing parameter.
             _FBCommand.Parameters.Clear()
             _FBCommand.Parameters.AddWithValue("@sName", Macro.sName)
+            If Macro.ID > 0 Then _FBCommand.Parameters.AddWithValue("@ID", Macro.ID)
             _FBCommand.Parameters.AddWithValue("@refMacroVorlage", Macro.refMacroVorlage)
             _FBCommand.Parameters.AddWithValue("@istAktiv", Macro.istAktiv)
             _FBCommand.Parameters.AddWithValue("@MacroText", Macro.MacroText)
@@ -276,8 +276,8 @@ Partial Public Class SQLDBHandlingFirebird
                 End If
                 _FBCommand.CommandText = "INSERT INTO TMailing (sName,Server,Username,Passwort,SSL,Port) VALUES (@sName,@Server,@Username,@Passwort,@SSL,@Port) returning ID"
             Else
-                ' This is keyed on sName, as in SchreibeMacro. A positive ID whose sName has no
-                ' row updates nothing and still returns 1.
+                ' This is keyed on sName, as in schreibeMacroForImport. A positive ID whose
+                ' sName has no row updates nothing and still returns 1.
                 _FBCommand.CommandText = "UPDATE TMailing Set Server=@Server,Username=@Username,Passwort=@Passwort,SSL=@SSL,Port=@Port where sName=@sName"
             End If
 

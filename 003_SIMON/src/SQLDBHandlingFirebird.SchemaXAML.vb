@@ -294,7 +294,9 @@ Partial Public Class SQLDBHandlingFirebird
                         ' expanded first. The included schema's title goes into a local, so the
                         ' caller's _titel keeps the outer schema's title.
                         Dim includeTitel As String = ""
-                        includeIsXAML = LoadSchemaXAMLBySName(includeIsName, includeTitel)
+                        If _SchemaIncludeChain Is Nothing Then _SchemaIncludeChain = New HashSet(Of String)
+                        _SchemaIncludeChain.Add(sName)
+                        If Not _SchemaIncludeChain.Contains(includeIsName) Then includeIsXAML = LoadSchemaXAMLBySName(includeIsName, includeTitel)
                         'Replacements ?
                         ix = includeStart.IndexOf("ReplaceTag=""")
                         If ix > 0 Then
@@ -318,8 +320,9 @@ Partial Public Class SQLDBHandlingFirebird
                     End If
 
                     ' Every identical copy of the tag is replaced, and the search then restarts
-                    ' from the top. A tag without IncludeSchema, or one naming a missing schema,
-                    ' is replaced by an empty string, so each pass removes at least that tag.
+                    ' from the top. A tag without IncludeSchema, or one naming a missing schema
+                    ' or one in _SchemaIncludeChain, is replaced by an empty string, so each pass
+                    ' removes at least that tag.
                     _XAML = _XAML.Replace(includeStart, includeIsXAML)
                     ix = _XAML.IndexOf("<SimonVis:simonInclude")
                 Loop
@@ -328,7 +331,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-
+            _SchemaIncludeChain?.Remove(sName)
             Call ReleaseFBObjects(fbCommand.Connection, fbCommand, fbReader)
         End Try
         Return _XAML
@@ -392,7 +395,9 @@ Partial Public Class SQLDBHandlingFirebird
                             ' The nested call has already filled in the data values of the
                             ' included part. ReplaceTag pairs therefore act on the substituted
                             ' values, not on the $DK$ placeholders.
-                            includeIsXAML = LoadSchemaXAMLBySNameAsClass(includeIsName).bXAML
+                            If _SchemaIncludeChain Is Nothing Then _SchemaIncludeChain = New HashSet(Of String)
+                            _SchemaIncludeChain.Add(sName)
+                            If Not _SchemaIncludeChain.Contains(includeIsName) Then includeIsXAML = LoadSchemaXAMLBySNameAsClass(includeIsName).bXAML
                             'Replacements ?
                             ix = includeStart.IndexOf("ReplaceTag=""")
                             If ix > 0 Then
@@ -441,6 +446,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
+            _SchemaIncludeChain?.Remove(sName)
             Call ReleaseFBObjects(fbCommand.Connection, fbCommand, fbReader)
         End Try
         Return _Schema

@@ -50,7 +50,9 @@ Partial Public Class SQLDBHandlingSQLServer
                         ' a chain of n nested includes holds n connections at once. The included
                         ' schema's bez goes into a local, so _titel keeps the outer schema's.
                         Dim incTitel As String = ""
-                        newMockup = LoadSchemaXAMLBySName(mSchem, incTitel)
+                        If _SchemaIncludeChain Is Nothing Then _SchemaIncludeChain = New HashSet(Of String)
+                        _SchemaIncludeChain.Add(sName)
+                        If Not _SchemaIncludeChain.Contains(mSchem) Then newMockup = LoadSchemaXAMLBySName(mSchem, incTitel)
                         indBegin = xaml.IndexOf("ReplaceTag=""")
                         If indBegin > 0 Then
                             indEnd = xaml.IndexOf("""", indBegin + 12)
@@ -84,6 +86,7 @@ Partial Public Class SQLDBHandlingSQLServer
             ' a '>' or closing quote is missing.
             LogError(ex, True, False)
         Finally
+            _SchemaIncludeChain?.Remove(sName)
             ReleaseSQLObjects(comm.Connection, comm, dbReader)
         End Try
 
@@ -132,7 +135,9 @@ Partial Public Class SQLDBHandlingSQLServer
                         ' The recursive call also replaces the included schema's $DK$ placeholders
                         ' with live values before ReplaceTag runs, so ReplaceTag pairs cannot
                         ' rename $DK$ names inside an include.
-                        newMockup = LoadSchemaXAMLBySNameAsClass(mSchem).bXAML
+                        If _SchemaIncludeChain Is Nothing Then _SchemaIncludeChain = New HashSet(Of String)
+                        _SchemaIncludeChain.Add(sName)
+                        If Not _SchemaIncludeChain.Contains(mSchem) Then newMockup = LoadSchemaXAMLBySNameAsClass(mSchem).bXAML
                         indBegin = xaml.IndexOf("ReplaceTag=""")
                         If indBegin > 0 Then
                             indEnd = xaml.IndexOf("""", indBegin + 12)
@@ -178,6 +183,7 @@ Partial Public Class SQLDBHandlingSQLServer
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
+            _SchemaIncludeChain?.Remove(sName)
             ReleaseSQLObjects(comm.Connection, comm, dbReader)
         End Try
 

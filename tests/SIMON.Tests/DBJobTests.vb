@@ -83,7 +83,21 @@ Public Class DBJobTests
         Assert.Equal(New Byte() {1, 2, 3}, bild.Binary)
 
         Assert.Equal(1, db.SchreibeMacro(New clsMacro With {.sName = "macro" & tag, .MacroText = "x = 1", .istAktiv = 1}))
-        Assert.Equal("x = 1", db.LoadMacros(True).Single(Function(m) m.sName = "macro" & tag).MacroText)
+        Dim macro = db.LoadMacros(True).Single(Function(m) m.sName = "macro" & tag)
+        Assert.Equal("x = 1", macro.MacroText)
+        ' renamed and saved again: the same row takes the new name
+        macro.sName = "renamed" & tag
+        Assert.Equal(1, db.SchreibeMacro(macro))
+        Assert.Equal(macro.ID, db.LoadMacros(True).Single(Function(m) m.sName = "renamed" & tag).ID)
+    End Sub
+
+    <Fact>
+    Public Sub SchemaXAML_IncludeFilledIn_ACycleLeftEmpty()
+        Assert.Equal(1, db.schreibeSchemaXAML(New clsSchemaXAML With {.sName = "part" & tag, .bez = "Part", .bXAML = $"<P/><SimonVis:simonInclude IncludeSchema=""main{tag}""/>"}))
+        Assert.Equal(1, db.schreibeSchemaXAML(New clsSchemaXAML With {.sName = "main" & tag, .bez = "Main", .bXAML = $"<M/><SimonVis:simonInclude IncludeSchema=""part{tag}""/>"}))
+        Dim titel = ""
+        Assert.Equal("<M/><P/>", db.LoadSchemaXAMLBySName("main" & tag, titel))
+        Assert.Equal("Main", titel)
     End Sub
 
     <Fact>
