@@ -185,6 +185,7 @@ Partial Public Class SQLDBHandlingFirebird
             LogError(ex, True, False)
         End Try
 
+        ReleaseFBObjects(objFBCommand.Connection, objFBCommand, objFBreader)
         If Not IsNothing(objFBCommand) Then
             objFBCommand.Dispose()
             objFBCommand = Nothing
@@ -442,7 +443,7 @@ Partial Public Class SQLDBHandlingFirebird
                     lppre &= "||';'||REPLACE(COALESCE(Wert" & j & ",' '),'.',',')"
                     lpfcte &= ", T" & j & ".Datum as Datum" & j & ", T" & j & ".Wert as Wert" & j & ""
                     lpfctefrom &= " FULL OUTER JOIN (SELECT * FROM " & lptable & " WHERE refID=" & id & " AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd HH:mm:ss.ffff", System.Globalization.CultureInfo.InvariantCulture) & "') ORDER BY Datum asc) T" & j & ""
-                    lpfctewhere &= " ON T0.Datum=T" & j & ".Datum"
+                    lpfctefrom &= " ON T0.Datum=T" & j & ".Datum"
                     ' First throws when no cached entry has this ID. The error is caught and
                     ' logged, and the header built so far is returned without data.
                     ret &= ";" & _newDataConfigCache.Values.First(Function(x) x.ID = id).sName

@@ -150,7 +150,7 @@ Partial Class SQLDBHandlingSQLServer
 					selectString &= "+';'+REPLACE(COALESCE(Wert" & index & ",' '),'.',',')"
 					joinString &= ", T" & index & ".Datum as Datum" & index & ", T" & index & ".Wert as Wert" & index & ""
 					joinStringEnd &= " FULL OUTER JOIN (SELECT * FROM " & tableName & " WHERE refID=" & ID & " AND (Datum BETWEEN @Von AND @Bis) ORDER BY Datum asc) T" & index & ""
-					onString &= " ON T0.Datum=T" & index & ".Datum"
+					joinStringEnd &= " ON T0.Datum=T" & index & ".Datum"
 					' First throws when the ID is not in the cache. The Catch then logs the error
 					' and returns the text built so far.
 					LoadAllWerteByDataKonfigAndREALTimeIntoDataTable &= ";" & _newDataConfigCache.Values.First(Function(x) x.ID = ID).sName & ""
@@ -249,6 +249,7 @@ Partial Class SQLDBHandlingSQLServer
 				sqlCmd &= "	        OR EXTRACT(WEEKDAY FROM datum) = 4 "
 				sqlCmd &= "	        OR EXTRACT(WEEKDAY FROM datum) = 5 "
 				sqlCmd &= "	) "
+				sqlCmd &= "	AND (Datum BETWEEN '" & Von.ToString("yyyy-MM-dd'T'HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "' AND '" & Bis.ToString("yyyy-MM-dd'T'HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "') "
 				sqlCmd &= "  GROUP BY Wochentag, Stunde "
 				sqlCmd &= "  ORDER BY Wochentag, Stunde "
 				sqlCmd &= ") "
@@ -348,7 +349,7 @@ Partial Class SQLDBHandlingSQLServer
 		Try
 			' Only integer and numeric data points are filled with the value stored at exactly
 			' _datum.
-			LoadDataKonfigByDatum = From x In LoadDataKonfig().Values Where x.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Or x.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
+			LoadDataKonfigByDatum = New Concurrent.BlockingCollection(Of clsDataKonfig)(New Concurrent.ConcurrentQueue(Of clsDataKonfig)(From x In LoadDataKonfig().Values Where x.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Or x.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric))
 
 			SQLcmd.Connection = GetNewSqlConnection(DBConnectionType.HistoryConnection)
 			Dim idList As String = String.Join(",", LoadDataKonfigByDatum.Select(Function(x) x.ID))

@@ -57,7 +57,7 @@ Public Class clsLogin
                 _LoginWasSuccessful = True
 
                 SendMessage("Login successful")
-                Return New clsHostLoginResultArgs(socket, _StartupSchema, _UserXamlTag)
+                Return New clsHostLoginResultArgs(socket, Nothing, Nothing)
             End If
 
             ' Both handlers are attached and the timer is started before the request is sent,
@@ -103,7 +103,7 @@ Public Class clsLogin
                 _LoginWasSuccessful = True
 
                 SendMessage("Login successful")
-                Return New clsHostLoginResultArgs(socket, _StartupSchema, _UserXamlTag)
+                Return New clsHostLoginResultArgs(socket, Nothing, Nothing)
             End If
 
             AddHandler _TimeoutTimer.Elapsed, AddressOf TimeoutTimerElapsedHandler

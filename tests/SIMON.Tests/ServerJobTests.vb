@@ -171,6 +171,11 @@ Public Class ServerJobTests
         Assert.False(New clsLogin(socket).SendAndWaitForLoginRequest("viewer" & tag, "falsch").WasSuccessful)
         Assert.True(answers.TryTake(d, 5000))
         Assert.Equal("False", d)
+
+        ' the local administrator login takes nothing over from the user logged in before
+        Dim login As New clsLogin(socket, CryptWithSalt.ConvertToSecureString("admin"), CryptWithSalt.ConvertToSecureString("pw"))
+        Assert.Equal("start", login.SendAndWaitForLoginRequest("viewer" & tag, "geheim").StartupSchema)
+        Assert.Null(login.SendAndWaitForLoginRequest(socket, "admin", "pw").StartupSchema)
     End Sub
 
     <Fact>
@@ -250,6 +255,13 @@ Public Class ServerJobTests
         tokens = CStr(viewer.Ask(clsCacheBase.WebsocketMessageType.viewerrequestexportbyname, export.sName)).Split("|simonsplit|")
         Assert.Equal(4, tokens.Length)
         Assert.Contains(tokens, Function(t) t <> "csv" AndAlso Text.Encoding.UTF8.GetString(Convert.FromBase64String(t)).Contains(";23,0"))
+
+        ' three data points in one file
+        export.singleFile = 1
+        viewer.Sender.SendWebsocketRequest(clsCacheBase.WebsocketMessageType.configsave_exportscomp, CompressString(Serialize(New ObservableCollection(Of clsExport) From {export})))
+        file = Text.Encoding.UTF8.GetString(Convert.FromBase64String(CStr(viewer.Ask(clsCacheBase.WebsocketMessageType.viewerrequestexportbyname, export.sName)).Split("|simonsplit|")(0)))
+        Assert.StartsWith($"Datum;{first.sName};{second.sName};{third.sName}", file)
+        Assert.Contains(";23", file)
     End Sub
 
     <Fact>
