@@ -263,7 +263,7 @@ Partial Public Class SQLDBHandlingFirebird
             If Not _newDataConfigCache.TryGetValue(sName, dkitem) Then
                 dkitem = Nothing
                 If Not PortingFromFramework.IsNothing(cmd) Then
-                    CType(cmd, IDisposable).Dispose()
+                    ReleaseFBObjects(cmd.Connection, cmd, Nothing)
                     cmd = Nothing
                 End If
                 Exit Sub
@@ -286,14 +286,14 @@ Partial Public Class SQLDBHandlingFirebird
                     'blobs auslagern!
                     schreibeDataKonfigBlobLastValueBySName(sName, wert, datum)
                     If Not PortingFromFramework.IsNothing(cmd) Then
-                        CType(cmd, IDisposable).Dispose()
+                        ReleaseFBObjects(cmd.Connection, cmd, Nothing)
                         cmd = Nothing
                     End If
                     Exit Sub
                 ' Entries without a defined type get no value written.
                 Case clsDataKonfig.DataKonfigTyp._nix
                     If Not PortingFromFramework.IsNothing(cmd) Then
-                        CType(cmd, IDisposable).Dispose()
+                        ReleaseFBObjects(cmd.Connection, cmd, Nothing)
                         cmd = Nothing
                     End If
                     Exit Sub
@@ -310,7 +310,7 @@ Partial Public Class SQLDBHandlingFirebird
         Catch ex As Exception
             LogError(ex, True, False)
         Finally
-            ReleaseFBObjects(cmd.Connection, cmd, Nothing)
+            If cmd IsNot Nothing Then ReleaseFBObjects(cmd.Connection, cmd, Nothing)
 
         End Try
     End Sub

@@ -66,9 +66,9 @@ Partial Public Class SQLDBHandlingFirebird
                 ' @sname must be removed before it is added again.
                 commRead.Parameters.Clear()
                 commRead.Parameters.AddWithValue("@sname", newObj.SName)
-                ' Each master gets a new connection for its read addresses, and the write query
-                ' below runs on that same connection.
-                commRead.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
+                ' The first master opens the connection for the address reads; every later
+                ' master and the write query below run on that same connection.
+                If commRead.Connection Is Nothing Then commRead.Connection = Me.GetNewFBConnection(DBConnectionType.ConfigConnection)
                 myReaderAddr = commRead.ExecuteReader()
                 While myReaderAddr.Read
                     Dim addrItem As New clsConfigNModBusReadAddr()
@@ -168,6 +168,7 @@ Partial Public Class SQLDBHandlingFirebird
             ' On failure the masters finished before the error are still returned, and the one
             ' being built is dropped.
             LogError(ex)
+        Finally
             Me.ReleaseFBObjects(comm.Connection, comm, myReader)
             Me.ReleaseFBObjects(commRead.Connection, commRead, myReaderAddr)
         End Try
