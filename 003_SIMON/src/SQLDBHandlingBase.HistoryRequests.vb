@@ -275,12 +275,15 @@ Partial Public MustInherit Class SQLDBHandlingBase
     End Function
 
     ''' <summary>
-    ''' With useDT, only variables whose last update is later than t1, the moment this call began,
-    ''' are returned. Each entry reads "sName|LastValue|lastvalueupdate".
+    ''' With useDT, only variables whose last update is later than t1, the moment the previous
+    ''' call began, are returned; the first call returns all. Each entry reads
+    ''' "sName|LastValue|lastvalueupdate".
     ''' </summary>
     Function WWWReceiveDK(Optional useDT As Boolean = True) As List(Of String)
         WWWReceiveDK = New List(Of String)
-        Dim t1 = DateTime.Now
+        Static lastCallBegan As DateTime
+        Dim t1 = lastCallBegan
+        lastCallBegan = DateTime.Now
         Try
             Dim allDKs = LoadDataKonfig()
 
