@@ -256,6 +256,7 @@ Public MustInherit Class WebsocketClientAllg
             TimerAlreadyRunning = False
         Catch ex As Exception
             LogError(ex)
+            TimerAlreadyRunning = False
         End Try
     End Sub
 
@@ -284,6 +285,7 @@ Public MustInherit Class WebsocketClientAllg
             End If
             Dim targetUri = CType(state, String)
             MyClient = New WebSocketClient(True, _logger)
+            Dim thisClient = MyClient
             Dim uri As New Uri(targetUri)
 
             AddHandler MyClient.TextFrame, AddressOf ReceivedTextframe
@@ -297,9 +299,11 @@ Public MustInherit Class WebsocketClientAllg
             LogError(New Exception("After OpenBlocking"))
             Console.WriteLine("AFTER OPENBLOCKINGTIME: " & dateBeforeOpenBlocking.ToString)
 
-            ' However OpenBlocking ends, the handler is called with a reason starting with
-            ' "lostConnectionwith". That reason passes its filter even though sender is Nothing.
-            WebsocketClient_ConnectionClose(Nothing, New WebSockets.Events.ConnectionCloseEventArgs(WebSockets.Common.WebSocketCloseCode.GoingAway, "lostConnectionwithoutex"))
+            ' When OpenBlocking returns, the handler is called with a reason starting with
+            ' "lostConnectionwith", which passes its filter even though sender is Nothing. A close
+            ' event that the handler already took for this client has replaced MyClient, and is not
+            ' handled twice.
+            If MyClient Is thisClient Then WebsocketClient_ConnectionClose(Nothing, New WebSockets.Events.ConnectionCloseEventArgs(WebSockets.Common.WebSocketCloseCode.GoingAway, "lostConnectionwithoutex"))
         Catch ex As Exception
             LogError(New Exception("After OpenBlocking with error", ex))
             WebsocketClient_ConnectionClose(Nothing, New WebSockets.Events.ConnectionCloseEventArgs(WebSockets.Common.WebSocketCloseCode.GoingAway, "lostConnectionwithex"))
