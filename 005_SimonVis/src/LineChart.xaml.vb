@@ -255,10 +255,14 @@ Partial Public Class LineChart
     End Sub
 
     Public Overrides Sub UpdateData(Optional dksname As String = Nothing, Optional data As List(Of clsValueDate) = Nothing, Optional appendData As Boolean = False)
-        MyBase.UpdateData(dksname, data)
+        MyBase.UpdateData(dksname, data, appendData)
         If Not dksname Is Nothing AndAlso DiagramSeries.ContainsKey(dksname) AndAlso Not data Is Nothing Then
             Dim myseries As OxyPlot.Series.Series = DiagramSeries(dksname).Series
             If Not myseries Is Nothing AndAlso TypeOf myseries Is ItemsSeries Then
+                ' With appendData the points shown so far come first, so the new samples add to
+                ' them and the range below spans both.
+                Dim shown = TryCast(CType(myseries, ItemsSeries).ItemsSource, IEnumerable(Of DataPoint))
+                If appendData AndAlso shown IsNot Nothing Then data = shown.Select(Function(p) New clsValueDate With {.Datum = DateTimeAxis.ToDateTime(p.X), .WertNumeric = p.Y}).Concat(data).ToList()
 
                 ' Replaces the series' points; highlights still refer to the old points and are
                 ' removed.

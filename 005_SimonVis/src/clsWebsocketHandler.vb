@@ -177,7 +177,7 @@ Public Class clsWebsocketHandler
 
                     Select Case oDKViewer.valuetyp
                         Case clsDataKonfig.DataKonfigTyp._Bool
-                            oDKViewer.lastvaluebool(True) = CBool(DK.lastvalue)
+                            oDKViewer.lastvaluebool(True) = If(CBool(DK.lastvalue), 1, 0)
                         Case clsDataKonfig.DataKonfigTyp._Integer
                             oDKViewer.lastvalueint(True) = CLng(DK.lastvalue)
                         Case clsDataKonfig.DataKonfigTyp._Numeric
