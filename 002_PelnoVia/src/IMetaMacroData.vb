@@ -109,12 +109,12 @@ Public Class clsMacroMetaData
     End Function
 
     ''' <summary>
-    ''' Only Replaces is copied. ID, MetaMacroType, MacroTemplate and MacroTriggerDKs of the
-    ''' result keep their initial values.
+    ''' ID, MetaMacroType and MacroTemplate are copied, MacroTriggerDKs into a new list, and each
+    ''' entry of Replaces as its own deep clone.
     ''' </summary>
     Public Function DeepClone() As clsMacroMetaData Implements ICloneable(Of clsMacroMetaData).DeepClone
 
-        Dim result As New clsMacroMetaData
+        Dim result As New clsMacroMetaData With {.ID = Me.ID, .MetaMacroType = Me.MetaMacroType, .MacroTemplate = Me.MacroTemplate, .MacroTriggerDKs = New List(Of String)(If(Me.MacroTriggerDKs, New List(Of String)))}
 
         ' With Replaces set to Nothing, the result still gets its own empty dictionary.
         If Me.Replaces Is Nothing Then Return result

@@ -327,7 +327,8 @@ Public Class clsUserProfile
              .HostIdentifier = hostname,
              .ProfileGroup = groupname,
              .ProfileType = CType(If(isRemote, UserProfileType.Online, UserProfileType.Lokal), UserProfileType),
-             .LoginName = username
+             .LoginName = username,
+             .ForceRouterConnection = forceRouter
             }
 
         Return newUser
@@ -885,8 +886,8 @@ Public Class clsUserProfileContainer
     End Property
 
     ''' <summary>
-    ''' Only HasProfiles, HasProfileBags and the counts of Profiles and ProfileBags are checked up
-    ''' front. Membership is then checked from this object towards other.
+    ''' HasProfiles, HasProfileBags and the counts of Profiles, ProfileBags and ProfilesWithoutBag
+    ''' are checked up front. Membership is then checked from this object towards other.
     ''' </summary>
     Public Overloads Function Equals(other As clsUserProfileContainer) As Boolean Implements IEquatable(Of clsUserProfileContainer).Equals
         'Check some heuristic parameters to decide that the objects are not equal
@@ -894,6 +895,7 @@ Public Class clsUserProfileContainer
         If HasProfileBags <> other.HasProfileBags Then Return False
         If Profiles.Count <> other.Profiles.Count Then Return False
         If ProfileBags.Count <> other.ProfileBags.Count Then Return False
+        If ProfilesWithoutBag.Count <> other.ProfilesWithoutBag.Count Then Return False
 
         'Tests if the values of this object and "other" are identical
         For Each p As clsUserProfile In Profiles

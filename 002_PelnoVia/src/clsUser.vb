@@ -23,9 +23,10 @@ Public Class clsUser
     Public Shared BasicSaltLength As Integer = 100
     ''' <summary>
     ''' Each instance copies this into HashIterations when it is created, so changing it later
-    ''' leaves existing users unchanged.
+    ''' leaves existing users unchanged. Stored users keep the count saved with their hash.
+    ''' 1,300,000 rounds of PBKDF2 with HMAC-SHA1 make each guess at a stored hash costly.
     ''' </summary>
-    Public Shared BasicIterations As Integer = 10
+    Public Shared BasicIterations As Integer = 1300000
 
 
 #Region "Notify Changes"

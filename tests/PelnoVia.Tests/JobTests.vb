@@ -143,6 +143,9 @@ Public Class JobTests
         Dim profiles = clsUserProfile.LoadProfilesFromFileLines(lines)
         Assert.Equal(2, profiles.Count)
         Assert.True(profiles(0).Equals(clsUserProfile.CreateUser("admin", "router1", True)))
+        Assert.True(clsUserProfile.CreateUser("admin", "router1", True, forceRouter:=True).ForceRouterConnection)
+        ' a container without profiles outside a bag is not equal to one that has them
+        Assert.False(New clsUserProfileContainer(profiles:=profiles).Equals(New clsUserProfileContainer(profiles:=profiles, profilesWithoutBag:=profiles)))
         Assert.Equal(UserProfileType.Lokal, profiles(1).ProfileType)
         Assert.Equal({"pw1", "pw2"}, clsUserProfile.LoadProfilesAndPasswordsFromFileLines(lines).Select(Function(x) x.Pwd))
         Assert.True(profiles(1).ApplyFilterString("BENCH"))
