@@ -512,6 +512,16 @@ Partial Public MustInherit Class SQLDBHandlingBase
     ''' schema that includes itself directly or through another, is left empty.
     ''' </summary>
     <ThreadStatic> Protected Shared _SchemaIncludeChain As HashSet(Of String)
+
+    ''' <summary>
+    ''' Puts sName into _SchemaIncludeChain and tells whether includeName may be loaded, that is,
+    ''' whether it is not in the chain. The loader takes sName out again in its Finally.
+    ''' </summary>
+    Protected Shared Function EnterSchemaInclude(sName As String, includeName As String) As Boolean
+        If _SchemaIncludeChain Is Nothing Then _SchemaIncludeChain = New HashSet(Of String)
+        _SchemaIncludeChain.Add(sName)
+        Return Not _SchemaIncludeChain.Contains(includeName)
+    End Function
     Public MustOverride Function LoadSchemaXAMLBySName(ByVal sName As String, ByRef _titel As String) As String
     Public MustOverride Function LoadSchemaXAMLBySNameAsClass(ByVal sName As String) As clsSchemaXAML
     Public MustOverride Function LoadAllSchemaXAML() As ObservableCollection(Of clsSchemaXAML)

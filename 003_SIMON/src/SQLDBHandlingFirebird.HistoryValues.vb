@@ -186,15 +186,6 @@ Partial Public Class SQLDBHandlingFirebird
         End Try
 
         ReleaseFBObjects(objFBCommand.Connection, objFBCommand, objFBreader)
-        If Not IsNothing(objFBCommand) Then
-            objFBCommand.Dispose()
-            objFBCommand = Nothing
-        End If
-        If Not IsNothing(objFBreader) Then
-            objFBreader.Close()
-            objFBreader.Dispose()
-            objFBreader = Nothing
-        End If
         Return dtAll
     End Function
 

@@ -294,9 +294,7 @@ Partial Public Class SQLDBHandlingFirebird
                         ' expanded first. The included schema's title goes into a local, so the
                         ' caller's _titel keeps the outer schema's title.
                         Dim includeTitel As String = ""
-                        If _SchemaIncludeChain Is Nothing Then _SchemaIncludeChain = New HashSet(Of String)
-                        _SchemaIncludeChain.Add(sName)
-                        If Not _SchemaIncludeChain.Contains(includeIsName) Then includeIsXAML = LoadSchemaXAMLBySName(includeIsName, includeTitel)
+                        If EnterSchemaInclude(sName, includeIsName) Then includeIsXAML = LoadSchemaXAMLBySName(includeIsName, includeTitel)
                         'Replacements ?
                         ix = includeStart.IndexOf("ReplaceTag=""")
                         If ix > 0 Then
@@ -395,9 +393,7 @@ Partial Public Class SQLDBHandlingFirebird
                             ' The nested call has already filled in the data values of the
                             ' included part. ReplaceTag pairs therefore act on the substituted
                             ' values, not on the $DK$ placeholders.
-                            If _SchemaIncludeChain Is Nothing Then _SchemaIncludeChain = New HashSet(Of String)
-                            _SchemaIncludeChain.Add(sName)
-                            If Not _SchemaIncludeChain.Contains(includeIsName) Then includeIsXAML = LoadSchemaXAMLBySNameAsClass(includeIsName).bXAML
+                            If EnterSchemaInclude(sName, includeIsName) Then includeIsXAML = LoadSchemaXAMLBySNameAsClass(includeIsName).bXAML
                             'Replacements ?
                             ix = includeStart.IndexOf("ReplaceTag=""")
                             If ix > 0 Then

@@ -50,9 +50,7 @@ Partial Public Class SQLDBHandlingSQLServer
                         ' a chain of n nested includes holds n connections at once. The included
                         ' schema's bez goes into a local, so _titel keeps the outer schema's.
                         Dim incTitel As String = ""
-                        If _SchemaIncludeChain Is Nothing Then _SchemaIncludeChain = New HashSet(Of String)
-                        _SchemaIncludeChain.Add(sName)
-                        If Not _SchemaIncludeChain.Contains(mSchem) Then newMockup = LoadSchemaXAMLBySName(mSchem, incTitel)
+                        If EnterSchemaInclude(sName, mSchem) Then newMockup = LoadSchemaXAMLBySName(mSchem, incTitel)
                         indBegin = xaml.IndexOf("ReplaceTag=""")
                         If indBegin > 0 Then
                             indEnd = xaml.IndexOf("""", indBegin + 12)
@@ -135,9 +133,7 @@ Partial Public Class SQLDBHandlingSQLServer
                         ' The recursive call also replaces the included schema's $DK$ placeholders
                         ' with live values before ReplaceTag runs, so ReplaceTag pairs cannot
                         ' rename $DK$ names inside an include.
-                        If _SchemaIncludeChain Is Nothing Then _SchemaIncludeChain = New HashSet(Of String)
-                        _SchemaIncludeChain.Add(sName)
-                        If Not _SchemaIncludeChain.Contains(mSchem) Then newMockup = LoadSchemaXAMLBySNameAsClass(mSchem).bXAML
+                        If EnterSchemaInclude(sName, mSchem) Then newMockup = LoadSchemaXAMLBySNameAsClass(mSchem).bXAML
                         indBegin = xaml.IndexOf("ReplaceTag=""")
                         If indBegin > 0 Then
                             indEnd = xaml.IndexOf("""", indBegin + 12)
