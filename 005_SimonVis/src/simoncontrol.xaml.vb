@@ -241,7 +241,9 @@ DefaultValue:=0, Flags:=FrameworkPropertyMetadataOptions.AffectsRender, property
                                             If CDec(NewValue) <= CDec(MinValue) Then NewValue = MinValue
                                         End If
                                     End If
-                                    If MaxValue <> "" Then
+                                    ' A MaxValue left at its default "0" under a positive MinValue is no
+                                    ' upper limit.
+                                    If MaxValue <> "" AndAlso Not (MaxValue = 0 AndAlso MinValue > 0) Then
                                         If PortingFromFramework.IsNumeric(MaxValue) Then
                                             If CDec(NewValue) >= CDec(MaxValue) Then NewValue = MaxValue
                                         End If
@@ -323,7 +325,7 @@ DefaultValue:=0, Flags:=FrameworkPropertyMetadataOptions.AffectsRender, property
                                             If CDec(NewValue) <= CDec(MinValue) Then NewValue = MinValue
                                         End If
                                     End If
-                                    If MaxValue <> "" Then
+                                    If MaxValue <> "" AndAlso Not (MaxValue = 0 AndAlso MinValue > 0) Then
                                         If PortingFromFramework.IsNumeric(MaxValue) Then
                                             If CDec(NewValue) >= CDec(MaxValue) Then NewValue = MaxValue
                                         End If
